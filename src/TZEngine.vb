@@ -532,7 +532,7 @@ Public Class TZEngine
 
         myW.Factory = New SlimDX.DXGI.Factory
         myW.Swap = New SlimDX.DXGI.SwapChain(myW.Factory, mDev, myW.SwapDescription)
-        myW.BackBuffer = Resource.FromSwapChain(Of Texture2D)(myW.Swap, 0)
+        myW.BackBuffer = Direct3D11.Resource.FromSwapChain(Of Texture2D)(myW.Swap, 0)
         myW.RenderTargetView = New RenderTargetView(mDev, myW.BackBuffer)
 
 
@@ -749,7 +749,7 @@ Public Class TZEngine
                     Dim myFormat As Format = mWindows(WindowID).SwapDescription.ModeDescription.Format
                     mWindows(WindowID).Swap.ResizeBuffers(1, Width, Height, myFormat, SlimDX.DXGI.SwapChainFlags.None)
 
-                    myW.BackBuffer = Resource.FromSwapChain(Of Texture2D)(myW.Swap, 0)
+                    myW.BackBuffer = Direct3D11.Resource.FromSwapChain(Of Texture2D)(myW.Swap, 0)
                     myW.RenderTargetView = New RenderTargetView(mDev, myW.BackBuffer)
                     myW.DepthStencil = New Texture2D(mDev, mStencilDescription)
                     myW.DepthStencilView = New DepthStencilView(mDev, myW.DepthStencil)
@@ -975,7 +975,7 @@ Public Class TZEngine
         ' frames. The image is read from this window's back buffer after Present.
         If mDoScreenShot Then
             mDoScreenShot = False
-            Resource.SaveTextureToFile(mImmediateContext, mWindows(WindowID).BackBuffer, ImageFileFormat.Png, mScreenShotPath)
+            Direct3D11.Resource.SaveTextureToFile(mImmediateContext, mWindows(WindowID).BackBuffer, ImageFileFormat.Png, mScreenShotPath)
         End If
         ' Per-frame counters and tick flags reset here. Mouse state is cleared too, unless the
         ' caller passed False.

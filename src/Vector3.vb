@@ -116,7 +116,7 @@ Public Structure Vector3
         Dim vZ As Single = mVector3.X * Mat.M13 + mVector3.Y * Mat.M23 + mVector3.Z * Mat.M33 + Mat.M43
         ' If the last column is (0, 0, 0, 1), vW is 1 and the division leaves the point unchanged.
         ' A vW of 0 gives infinite components, because Single division does not throw.
-        Dim vW As Single = vX * Mat.M14 + vY * Mat.M24 + vZ * Mat.M34 + Mat.M44
+        Dim vW As Single = mVector3.X * Mat.M14 + mVector3.Y * Mat.M24 + mVector3.Z * Mat.M34 + Mat.M44
 
         vW = 1.0F / vW
         mVector3.X = vX * vW
@@ -198,7 +198,7 @@ Public Structure Vector3
         Dim vX As Single = Source.X * Mat.M11 + Source.Y * Mat.M21 + Source.Z * Mat.M31 + Mat.M41
         Dim vY As Single = Source.X * Mat.M12 + Source.Y * Mat.M22 + Source.Z * Mat.M32 + Mat.M42
         Dim vZ As Single = Source.X * Mat.M13 + Source.Y * Mat.M23 + Source.Z * Mat.M33 + Mat.M43
-        Dim vW As Single = vX * Mat.M14 + vY * Mat.M24 + vZ * Mat.M34 + Mat.M44
+        Dim vW As Single = Source.X * Mat.M14 + Source.Y * Mat.M24 + Source.Z * Mat.M34 + Mat.M44
 
         ' Same rule as the instance version: an affine matrix gives vW = 1, and a vW of 0 gives
         ' infinities rather than an exception.
@@ -221,7 +221,7 @@ Public Structure Vector3
         Dim vX As Single = Source.X * Mat.M11 + Source.Y * Mat.M21 + Source.Z * Mat.M31 + Mat.M41
         Dim vY As Single = Source.X * Mat.M12 + Source.Y * Mat.M22 + Source.Z * Mat.M32 + Mat.M42
         Dim vZ As Single = Source.X * Mat.M13 + Source.Y * Mat.M23 + Source.Z * Mat.M33 + Mat.M43
-        Dim vW As Single = vX * Mat.M14 + vY * Mat.M24 + vZ * Mat.M34 + Mat.M44
+        Dim vW As Single = Source.X * Mat.M14 + Source.Y * Mat.M24 + Source.Z * Mat.M34 + Mat.M44
 
         Return New Vector4(vX, vY, vZ, vW)
     End Function

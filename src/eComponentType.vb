@@ -20,4 +20,5 @@ Public Enum eComponentType As Byte
  CloudPoints
  CloudMeshs
  Sound
+ Geometry = SubMesh
 End Enum

@@ -38,6 +38,7 @@ Public Enum eTexFormat As Byte
  D16_UNorm = 55
  D24_UNorm_S8_UInt = 45
  D32_Float = 40
+ D32F_Lockable = D32_Float
  D32_Float_S8X24_UInt = 20
  G8R8_G8B8_UNorm = 69
  R1_UNorm = 66

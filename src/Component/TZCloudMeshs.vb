@@ -323,7 +323,7 @@ Namespace Component
                     For i As Integer = 0 To mBaseMesh.mMeshData.mMeshCount - 1
 
                         'Set Material:
-                        mMaterial = mBaseMesh.get_Material(i)
+                        mMaterial = mBaseMesh.Material(i)
 
                         With mShaderInstancing
 
@@ -422,6 +422,11 @@ Namespace Component
         Friend Overrides Sub Updating_Render()
             'Do nothing
         End Sub
+
+        Public Overrides Function Clone() As TZComponent
+            mManager.mLog.Write("CLOUDMESHS: Clone not implemented, return nothing", eLogState.Error)
+            Return Nothing
+        End Function
 
     End Class
 

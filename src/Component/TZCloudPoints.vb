@@ -628,7 +628,7 @@ Namespace Component
                 ' Rebuilt every frame so actor and camera moves apply without resending the
                 ' points.
                 .WORLDVIEWPROJ = mActor.Matrix_Absolut * mManager.mEngine.mCamera_Active.mVIEWPROJ
-                .Center = New SlimDX.Vector4(mActor.Bounding_Box.Center.mVector3.X, mActor.Bounding_Box.Center.mVector3.Y, mActor.Bounding_Box.Center.mVector3.Z, 1.0!)
+                .Center = New Vector4(mActor.Bounding_Box.Center.mVector3.X, mActor.Bounding_Box.Center.mVector3.Y, mActor.Bounding_Box.Center.mVector3.Z, 1.0!)
                 .WORLD = mActor.Matrix_Absolut
 
             End With

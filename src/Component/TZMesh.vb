@@ -380,11 +380,11 @@ Namespace Component
 
                 With NewActor
                     '; Transform to build the GeometryBox (for Mouse Selection AutoBox)
-                    Dim Matrix As MathsF.Matrix = MathsF.Matrix.Translation(.Position)
+                    Dim Matrix As Matrix = Matrix.Translation(.Position)
                     ' Only the actor position is applied to the box corners, not its rotation or
                     ' scale. Example: box Min (-1,-1,-1) at position (5,0,0) gives (4,-1,-1).
-                    Dim Min As Vector3 = MathsF.Vector3.TransformCoordinate(mMeshData.mData(Index).mBoundingBox.Min, Matrix)
-                    Dim Max As Vector3 = MathsF.Vector3.TransformCoordinate(mMeshData.mData(Index).mBoundingBox.Max, Matrix)
+                    Dim Min As Vector3 = Vector3.TransformCoordinate(mMeshData.mData(Index).mBoundingBox.Min, Matrix)
+                    Dim Max As Vector3 = Vector3.TransformCoordinate(mMeshData.mData(Index).mBoundingBox.Max, Matrix)
 
                     '; Build the GeometryBox (for Mouse Selection AutoBox)
                     Geometry_Analyze(Min)
@@ -545,9 +545,9 @@ Namespace Component
                     ' Pivot arms scale with the sphere. Example: radius 50 gives 2, so each axis
                     ' line is 4 long, centered on the pivot.
                     Dim PivotSize As Single = mActor.Bounding_Sphere.Radius / 25
-                    mManager.mLines.Draw_Line(mActor.Pivot - New Vector3(-PivotSize, 0.0, 0.0), mActor.Pivot - New Vector3(PivotSize, 0.0, 0.0), System.Drawing.Color.Red, MathsF.Matrix.Identity, 0.1F, True)
-                    mManager.mLines.Draw_Line(mActor.Pivot - New Vector3(0.0, -PivotSize, 0.0), mActor.Pivot - New Vector3(0.0, PivotSize, 0.0), System.Drawing.Color.Green, MathsF.Matrix.Identity, 0.1F, True)
-                    mManager.mLines.Draw_Line(mActor.Pivot - New Vector3(0.0, 0.0, -PivotSize), mActor.Pivot - New Vector3(0.0, 0.0, PivotSize), System.Drawing.Color.Blue, MathsF.Matrix.Identity, 0.1F, True)
+                    mManager.mLines.Draw_Line(mActor.Pivot - New Vector3(-PivotSize, 0.0, 0.0), mActor.Pivot - New Vector3(PivotSize, 0.0, 0.0), System.Drawing.Color.Red, Matrix.Identity, 0.1F, True)
+                    mManager.mLines.Draw_Line(mActor.Pivot - New Vector3(0.0, -PivotSize, 0.0), mActor.Pivot - New Vector3(0.0, PivotSize, 0.0), System.Drawing.Color.Green, Matrix.Identity, 0.1F, True)
+                    mManager.mLines.Draw_Line(mActor.Pivot - New Vector3(0.0, 0.0, -PivotSize), mActor.Pivot - New Vector3(0.0, 0.0, PivotSize), System.Drawing.Color.Blue, Matrix.Identity, 0.1F, True)
                 End If
 
                 If mManager.mEngine.Show_BoundingVolume Then
@@ -1034,8 +1034,8 @@ Namespace Component
 
             Dim o = 0
             For i As Integer = 0 To SubMesh_Count - 1
-                ' BEPU vectors are converted to SlimDX vectors component by component.
-                Dim mTempPoints = Array.ConvertAll(Of BEPUutilities.Vector3, SlimDX.Vector3)(mList_SubMesh(i).mBEPU_Vertices.ToArray, _
+                ' BEPU vectors are converted to engine vectors component by component.
+                Dim mTempPoints = Array.ConvertAll(Of BEPUutilities.Vector3, Vector3)(mList_SubMesh(i).mBEPU_Vertices.ToArray, _
                                                                                              Function(vec As BEPUutilities.Vector3) New Vector3(vec.X, vec.Y, vec.Z))
                 Array.Copy(mTempPoints, 0, mPoints, o, mTempPoints.Length)
                 o += mTempPoints.Length

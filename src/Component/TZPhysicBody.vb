@@ -3,7 +3,7 @@ Imports BEPUphysics
 Imports BEPUphysics.BroadPhaseEntries
 Imports BEPUphysics.CollisionShapes.ConvexShapes
 Imports BEPUutilities.ResourceManagement
-Imports ValdeNor.BEPU.TZBEPUExtension
+Imports ValdeNor.Physic.TZBEPUExtension
 Imports ValdeNor.Geometry
 
 Namespace Component

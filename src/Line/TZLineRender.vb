@@ -384,7 +384,7 @@ Namespace Line
         ''' Read this before adding to a NoClear list to learn the Index to pass later to
         ''' Remove_Point.
         ''' </summary>
-        Public ReadOnly Property Get_Array_Count(ByVal Depth As Boolean, ByVal AutoClear_Array As Boolean) As Integer
+        Default Public ReadOnly Property Get_Array_Count(ByVal Depth As Boolean, ByVal AutoClear_Array As Boolean) As Integer
             Get
                 If Depth Then
                     If AutoClear_Array Then
@@ -872,7 +872,7 @@ Namespace Line
             Dim pt1() As Vector3 = New Vector3(Split) {}
             ' 360 / Split is a floating division, so Split 12 gives 30 degrees per step. Split
             ' must be at least 2, as Build_LineSphere requires.
-            Dim angle As Single = TZGlobal.Maths.DegToRad(360 / Split)
+            Dim angle As Single = TZGlobal.Maths.DegToRad(CSng(360 / Split))
             ' Two vertices per ring segment.
             Dim tmpLine() As TZGlobal.Vertices.PosColVertexSize = New TZGlobal.Vertices.PosColVertexSize(Split * 2 - 1) {}
 
@@ -929,7 +929,7 @@ Namespace Line
             ' each with Split segments. Split 8 gives 45 degrees per step and 3 * 16 = 48
             ' vertices.
             Dim pt1() As Vector3 = New Vector3(Split) {}
-            Dim angle As Single = TZGlobal.Maths.DegToRad(360 / Split)
+            Dim angle As Single = TZGlobal.Maths.DegToRad(CSng(360 / Split))
             ' pt1 and tmpLine serve all three rings. Each ring is queued by Build_LineSphere
             ' before the next loop overwrites them.
             Dim tmpLine() As TZGlobal.Vertices.PosColVertexSize = New TZGlobal.Vertices.PosColVertexSize(Split * 2 - 1) {}

@@ -818,7 +818,7 @@ Namespace Scene
             SyncLock mLockActors
                 For mInc_I = 0 To mList_Actor.Count - 1
 
-                    If mList_Actor(mInc_I).HaveComponent(Component.TZComponent.eComponentType.Camera, True) Then
+                    If mList_Actor(mInc_I).HaveComponent(eComponentType.Camera, True) Then
                         ' When the debug camera is enabled, the actor holding it is passed over,
                         ' so the main camera is the first other root actor that has a camera.
                         If Manager.mEngine.mCamera_Debug_Enable = False OrElse mList_Actor(mInc_I).GetCamera().mGuid <> Manager.mEngine.mCamera_Debug.mGuid Then
@@ -844,9 +844,9 @@ Namespace Scene
 
             For mInc_I = 0 To mList_Actor.Count - 1
 
-                If mList_Actor(mInc_I).HaveComponent(Component.TZComponent.eComponentType.Camera, True) Then
+                If mList_Actor(mInc_I).HaveComponent(eComponentType.Camera, True) Then
 
-                    pArray = mList_Actor(mInc_I).Get_ComponentArray(Component.TZComponent.eComponentType.Camera, True)
+                    pArray = mList_Actor(mInc_I).Get_ComponentArray(eComponentType.Camera, True)
 
                     For J = 0 To pArray.Count - 1
 
@@ -877,7 +877,7 @@ Namespace Scene
             ' An actor not yet in the scene is loaded and added only when it has a camera
             ' somewhere in its tree. An actor already present is used as it is.
             If Get_Actor(CameraActor.Name) Is Nothing Then
-                If Not CameraActor.HaveComponent(Component.TZComponent.eComponentType.Camera, True) Then
+                If Not CameraActor.HaveComponent(eComponentType.Camera, True) Then
                     Manager.Log.Write("Can't add CameraActor to scene: Camera not found", eLogState.Error)
 
                     Exit Sub
@@ -980,9 +980,9 @@ Namespace Scene
 
             With Manager.LightEngine
 
-                .Ambient(Graphics.TZTiledLight.eAmbient.Up) = mAmbientColor(0)
-                .Ambient(Graphics.TZTiledLight.eAmbient.Middle) = mAmbientColor(1)
-                .Ambient(Graphics.TZTiledLight.eAmbient.Down) = mAmbientColor(2)
+                .Ambient(eAmbient.Up) = mAmbientColor(0)
+                .Ambient(eAmbient.Middle) = mAmbientColor(1)
+                .Ambient(eAmbient.Down) = mAmbientColor(2)
 
                 .Fog_Enable = mfogEnable
 

@@ -5,7 +5,7 @@ Namespace Shader
 
         Friend mShader_Current As TZShader
         Friend mGlobalShaderMaterial As Boolean
-        Private ReadOnly Manager As Manager.TZManager = Manager.TZManager.Instance()
+        Private ReadOnly Manager As Manager.TZManager = ValdeNor.Manager.TZManager.Instance()
 
         Private Shared _TZShaderManager As TZShaderManager
         Private Shared ReadOnly mylock As New Object

@@ -8,7 +8,7 @@ Namespace Component.Type
         Friend Class SkinMesh : Implements IDisposable
             Friend Node_With_Anim_Trans As ModelNode
             Friend Name As String
-            Friend Overloads ReadOnly Property CombinedFinalTransform As SlimDX.Matrix
+            Friend Overloads ReadOnly Property CombinedFinalTransform As Matrix
                 Get
                     ' Throws if no node was ever attached to this mesh.
                     Return Node_With_Anim_Trans.Combined_mtx
@@ -28,7 +28,7 @@ Namespace Component.Type
             ''' <summary>
             ''' Length is the bone count plus one; slot 0 is identity.
             ''' </summary>
-            Friend Shader_Matrices As SlimDX.Matrix()
+            Friend Shader_Matrices As Matrix()
             Friend Material_Index As Integer
             Friend Material_Name As String
             Friend mBoundingBox As ValdeNor.Geometry.Cube

@@ -7,7 +7,7 @@ Namespace State.Type
     Friend Class StateBlend
         Implements IDisposable
 
-        Private ReadOnly Manager As Manager.TZManager = Manager.TZManager.Instance()
+        Private ReadOnly Manager As Manager.TZManager = ValdeNor.Manager.TZManager.Instance()
 
         Friend Sub New()
             ' The key holds all eight blend settings, so each distinct combination maps to exactly
@@ -93,8 +93,8 @@ Namespace State.Type
             If disposing Then
                 ' Disposes every cached state, so callers must not use any returned BlendState
                 ' after this.
-                For Each state In list_blend.Keys
-                    list_blend.Item(state).Dispose()
+                For Each key In list_blend.Keys
+                    list_blend.Item(key).Dispose()
                 Next
                 list_blend.Clear()
                 ' Get_Blend fails after Dispose because the cache is gone.

@@ -1,0 +1,49 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The engine is a singleton: it is started once on a form, the way a game starts it, and shared
+''' by every test of the "Engine" collection. The console output of the start is kept.
+''' </summary>
+Public Class EngineFixture
+    Implements IDisposable
+
+    Public ReadOnly Form As Form
+    Public ReadOnly Engine As TZEngine
+    Public ReadOnly StartLog As String
+    Public ReadOnly DataPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data")
+
+    Public Sub New()
+        Form = New Form With {.ClientSize = New Size(640, 480)}
+        Engine = TZEngine.Instance()
+        Dim output As IO.TextWriter = Console.Out
+        Dim captured As New IO.StringWriter
+        Console.SetOut(captured)
+        Try
+            Engine.Debug_LogOutput = True
+            Engine.Init(Form.Handle)
+        Finally
+            Console.SetOut(output)
+        End Try
+        StartLog = captured.ToString
+        Engine.Add_MediaPath(DataPath)
+    End Sub
+
+    ''' <summary>Renders one frame of the current scene; Between runs after Render and before Render_End.</summary>
+    Public Sub Frame(Optional Between As Action = Nothing)
+        Application.DoEvents()
+        Engine.Render_Begin(Color.Black)
+        Engine.Render()
+        If Between IsNot Nothing Then Between()
+        Engine.Render_End()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Engine.Dispose()
+        Form.Dispose()
+    End Sub
+End Class
+
+<CollectionDefinition("Engine")>
+Public Class EngineCollection
+    Implements ICollectionFixture(Of EngineFixture)
+End Class

@@ -1,0 +1,38 @@
+<Collection("Engine")>
+Public Class StartTests
+    Private ReadOnly F As EngineFixture
+
+    Public Sub New(Fixture As EngineFixture)
+        F = Fixture
+    End Sub
+
+    <Fact>
+    Public Sub Engine_Starts_Loads_A_Scene_And_Renders()
+        Assert.Contains("Engine Ready", F.StartLog)
+        Assert.True(F.Engine.DoRender)
+        Assert.Equal(F.Form.ClientSize.Width, F.Engine.Viewport_Width())
+        Assert.Equal(F.Form.ClientSize.Height, F.Engine.Viewport_Height())
+
+        Dim scene As New TZScene("Start")
+        Dim camera As New TZCamera("StartCamera")
+        scene.Add(New TZActor("StartCameraActor", camera))
+        camera.LookAt(New Vector3(0, 0, -5), Vector3.Zero)
+        Dim cube As New TZMesh("StartCube")
+        cube.Create_Cube(1, 1, 1)
+        scene.Add(New TZActor("StartCubeActor", cube))
+        F.Engine.Load_Scene(scene, True)
+        F.Engine.WaitLoad(False, False, False, False)
+
+        Dim drawCalls As Integer = 0
+        Dim active As TZCamera = Nothing
+        For n As Integer = 1 To 3
+            F.Frame(Sub()
+                        active = F.Engine.Camera_Active
+                        drawCalls = CInt(GetType(TZEngine).GetField("mDrawCall", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(F.Engine))
+                    End Sub)
+        Next
+        Assert.True(cube.Loaded)
+        Assert.Same(camera, active)
+        Assert.True(drawCalls > 0)
+    End Sub
+End Class
