@@ -156,9 +156,12 @@ Namespace Texture
 #End Region
 
 #Region "Targets"
+        ' Targets start loading at once whatever Load says: TZTiledLight reads its unordered-access
+        ' texture's resource right after creating it.
+
         ''' <summary>A render target texture (internal path "texturetarget_" and the name).</summary>
         Public Function Create_TextureTarget(ByVal Width As Integer, ByVal Height As Integer, ByVal Name As String, ByVal Format As eTexFormat, ByVal Load As Boolean) As TZTexture
-            Return New TZTexture(New TZGlobal.Textures.TextureLoadInfo("texturetarget_" & Name, Name, eTextureLoadType.TextureTarget, Width, Height, 0, Format), Nothing, Load)
+            Return New TZTexture(New TZGlobal.Textures.TextureLoadInfo("texturetarget_" & Name, Name, eTextureLoadType.TextureTarget, Width, Height, 0, Format), Nothing, True)
         End Function
 
         ''' <summary>Count render targets named Name_0, Name_1 ... so each has its own resource.</summary>
@@ -172,7 +175,7 @@ Namespace Texture
 
         ''' <summary>A texture for compute shaders to write (internal path "unorderedaccess_" and the name).</summary>
         Public Function Create_UnorderedAccess(ByVal Width As Integer, ByVal Height As Integer, ByVal Name As String, ByVal Format As eTexFormat, ByVal Load As Boolean) As TZTexture
-            Return New TZTexture(New TZGlobal.Textures.TextureLoadInfo("unorderedaccess_" & Name, Name, eTextureLoadType.UnorderedAccess, Width, Height, 0, Format), Nothing, Load)
+            Return New TZTexture(New TZGlobal.Textures.TextureLoadInfo("unorderedaccess_" & Name, Name, eTextureLoadType.UnorderedAccess, Width, Height, 0, Format), Nothing, True)
         End Function
 #End Region
 
@@ -326,7 +329,7 @@ Namespace Texture
         ''' file name (model file name and "*n" for an embedded image). Detail types have no slot.
         ''' </summary>
         Friend Function Get_Texture_Filename(ByVal Path As String, ByVal Mat As Assimp.Material, ByVal TexType As eTextureType, ByRef Name As String, ByVal Scene As Assimp.Scene) As String
-            Dim slot As Assimp.TextureSlot
+            Dim slot As Assimp.TextureSlot = Nothing
             If TexType > eTextureType.Reflection Then Return Nothing
             If Not Mat.GetMaterialTexture(CType(TexType, Assimp.TextureType), 0, slot) Then Return Nothing
             Dim file As String = slot.FilePath
