@@ -8,13 +8,17 @@ Public Class EngineFixture
     Implements IDisposable
 
     Public ReadOnly Form As Form
-    Public ReadOnly Engine As TZEngine
+    ''' <summary>The current engine instance (a test that disposes it starts a new one on Form).</summary>
+    Public ReadOnly Property Engine As TZEngine
+        Get
+            Return TZEngine.Instance()
+        End Get
+    End Property
     Public ReadOnly StartLog As String
     Public ReadOnly DataPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data")
 
     Public Sub New()
         Form = New Form With {.ClientSize = New Size(640, 480)}
-        Engine = TZEngine.Instance()
         Dim output As IO.TextWriter = Console.Out
         Dim captured As New IO.StringWriter
         Console.SetOut(captured)
