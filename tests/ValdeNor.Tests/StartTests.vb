@@ -35,4 +35,16 @@ Public Class StartTests
         Assert.Same(camera, active)
         Assert.True(drawCalls > 0)
     End Sub
+    <Fact>
+    Public Sub IndexManager_Hands_Out_Consecutive_Indices_And_Sizes_The_Mesh_Batch()
+        Dim index As Manager.IndexManager = Manager.TZManager.Instance.Index
+        Dim first As Integer = index.Get_Index
+        Assert.Equal(first + 1, index.Get_Index)
+        Dim mesh As Integer = index.Get_IndexMesh
+        For n As Integer = 1 To 1000
+            Assert.Equal(mesh + n, index.Get_IndexMesh)
+        Next
+        Dim slots As Array = CType(GetType(TZMeshBatch).GetField("Meshs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(TZMeshBatch.Instance), Array)
+        Assert.True(slots.Length > mesh + 1000)
+    End Sub
 End Class
