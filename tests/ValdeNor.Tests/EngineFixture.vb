@@ -26,6 +26,7 @@ Public Class EngineFixture
             Engine.Debug_LogOutput = True
             Engine.Init(Form.Handle)
         Finally
+            Engine.Debug_LogOutput = False
             Console.SetOut(output)
         End Try
         StartLog = captured.ToString
