@@ -38,10 +38,10 @@ Namespace Texture
         ''' the empty material, which uses them.
         ''' </summary>
         Public Sub Init()
-            mTexture_White = New TZTexture("solrorix_texture_white", Solid(Color.White))
-            mTexture_Normal = New TZTexture("solrorix_texture_normal", Solid(Color.FromArgb(255, 128, 128, 255)))
-            mTexture_RedGreenBlue = New TZTexture("solrorix_texture_redgreenblue", Solid(Color.Red, Color.Lime, Color.Blue))
-            mTexture_Entities = New TZTexture("solrorix_texture_entities", Entities_Atlas())
+            mTexture_White = New TZTexture("engine_texture_white", Solid(Color.White))
+            mTexture_Normal = New TZTexture("engine_texture_normal", Solid(Color.FromArgb(255, 128, 128, 255)))
+            mTexture_RedGreenBlue = New TZTexture("engine_texture_redgreenblue", Solid(Color.Red, Color.Lime, Color.Blue))
+            mTexture_Entities = New TZTexture("engine_texture_entities", Entities_Atlas())
 
             mMaterial_Empty = New TZMaterial
             With mMaterial_Empty
