@@ -20,8 +20,6 @@ Namespace Graphics
         Private mTexture As ValdeNor.Texture.TZTexture
         ' Index 0 holds the 2D queue, index 1 the 3D queue.
         Private ReadOnly mSprites(1) As TZSprite
-        Private ReadOnly mGlyph_Count(1) As Integer
-        Private ReadOnly mHanded(1) As Boolean
         Private mCell As Vector2
         Private mKerning As Single
         Private mColor_Separator As String = "~"
@@ -129,16 +127,6 @@ Namespace Graphics
             End Set
         End Property
 
-        ''' <summary>
-        ''' Glyph sprites queued in the 2D (Is3D False) or 3D queue since that queue was last
-        ''' handed over by RenderText or Rendering; after a handover it keeps that batch's count
-        ''' until the next Write_Text into the queue. Spaces and control characters queue nothing.
-        ''' </summary>
-        Public ReadOnly Property Glyph_Count(ByVal Is3D As Boolean) As Integer
-            Get
-                Return mGlyph_Count(If(Is3D, 1, 0))
-            End Get
-        End Property
 
         Public Sub Filter(ByVal TextureFilter As eFilter)
             mSprites(0).Filter(TextureFilter)
@@ -175,10 +163,6 @@ Namespace Graphics
         Private Sub Queue_Text(ByVal Text As String, ByVal Position As Vector2, ByVal Color As Color, ByVal Scale As Single, ByVal Depth As Single, ByVal World As Matrix, ByVal Is3D As Boolean)
             If String.IsNullOrEmpty(Text) Then Exit Sub
             Dim q As Integer = If(Is3D, 1, 0)
-            If mHanded(q) Then
-                mHanded(q) = False
-                mGlyph_Count(q) = 0
-            End If
 
             Dim mySprite As TZSprite = mSprites(q)
             Dim myColor As Vector4 = TZGlobal.Colors.Get_ColorVector4(Color)
@@ -212,7 +196,6 @@ Namespace Graphics
                 ElseIf c <> ControlChars.Cr Then
                     If c <> " "c AndAlso AscW(c) >= 32 Then
                         mySprite.Draw(Glyph_Source(Glyph_Index(c)), New Vector4(myX, myY, mCell.X * Scale, mCell.Y * Scale), myColor, World, Depth)
-                        mGlyph_Count(q) += 1
                     End If
                     myX += myAdvance
                 End If
@@ -240,7 +223,6 @@ Namespace Graphics
         ''' </summary>
         Public Sub RenderText(ByVal Actor As Scene.TZActor, ByVal Is3D As Boolean, ByVal DepthTest As Boolean)
             Dim q As Integer = If(Is3D, 1, 0)
-            mHanded(q) = True
             ' Until the glyph texture has loaded the sprite would keep its queue from frame to
             ' frame, so the queue is dropped instead.
             If Not mTexture.Loaded Then
@@ -265,7 +247,6 @@ Namespace Graphics
         ''' Draws the 2D queue at once, without the sprite batch.
         ''' </summary>
         Public Sub Rendering()
-            mHanded(0) = True
             If Not mTexture.Loaded Then
                 mSprites(0).Clear()
                 Exit Sub
