@@ -203,10 +203,8 @@ Namespace Audio
             Dim test = Flags And SlimDX.X3DAudio.CalculateFlags.Doppler
             If test = SlimDX.X3DAudio.CalculateFlags.Doppler Then
 
-                ' The ratio is scaled from its current value, not from 1.0. A current ratio of 2.0
-                ' with a factor of 0.9 gives 1.8.
-                Dim vor = Voice.FrequencyRatio
-                Voice.FrequencyRatio = Settings.DopplerFactor * vor
+                ' The Doppler factor is the whole pitch ratio for the current velocities.
+                Voice.FrequencyRatio = Settings.DopplerFactor
 
             End If
 

@@ -127,6 +127,8 @@ Namespace Component
         ''' Update_Time milliseconds have passed since mSaved_Time.
         ''' </summary>
         Friend Overrides Sub Updating()
+            ' A sound whose file failed to load counts as loaded but has no voice or emitter.
+            If mSoundData.Load_Failed Then Exit Sub
             With mEmitter
                 .Position = mActor.Position.mVector3
                 .OrientFront = mActor.Direction.mVector3
@@ -137,6 +139,7 @@ Namespace Component
             End With
 
             If (mManager.mEngine.ElapsedMilliseconds - mSaved_Time) >= mManager.mSounds.Update_Time Then
+                mSaved_Time = mManager.mEngine.ElapsedMilliseconds
                 mManager.mSounds.Calculate(mEmitter, mSourceVoice, CalculateFlags.Matrix Or CalculateFlags.Doppler)
             End If
         End Sub
@@ -221,6 +224,7 @@ Namespace Component
             If Not Waiting_For_UnLoad() Then Exit Sub
 
             mQueryLoad = False
+            If mSoundData.Load_Failed Then Unload_Done() : Exit Sub
 
             ' The voice is stopped before it and the buffer it plays are disposed.
             mSourceVoice.Stop()

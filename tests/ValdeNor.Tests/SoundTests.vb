@@ -1,0 +1,211 @@
+<Collection("Engine")>
+Public Class SoundTests
+    Private ReadOnly F As EngineFixture
+
+    Public Sub New(Fixture As EngineFixture)
+        F = Fixture
+    End Sub
+
+    ''' <summary>Writes a PCM WAV of silence into the temp folder and returns its path.</summary>
+    Private Shared Function MakeWav(Name As String, Channels As Short, Bits As Short, Rate As Integer, Samples As Integer) As String
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "valdenor_sound_" & Name)
+        Dim align As Short = CShort(Channels * Bits \ 8)
+        Dim data As Integer = Samples * align
+        Using w As New IO.BinaryWriter(IO.File.Create(path))
+            w.Write(Text.Encoding.ASCII.GetBytes("RIFF")) : w.Write(36 + data) : w.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            w.Write(16) : w.Write(CShort(1)) : w.Write(Channels) : w.Write(Rate) : w.Write(Rate * align) : w.Write(align) : w.Write(Bits)
+            w.Write(Text.Encoding.ASCII.GetBytes("data")) : w.Write(data) : w.Write(New Byte(data - 1) {})
+        End Using
+        Return path
+    End Function
+
+    Private Shared Function Field(Of T)(Owner As Object, Name As String) As T
+        Return CType(Owner.GetType().GetField(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Owner), T)
+    End Function
+
+    Private Shared Function WaitFor(Condition As Func(Of Boolean), Milliseconds As Integer) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Do Until Condition()
+            If sw.ElapsedMilliseconds > Milliseconds Then Return False
+            Threading.Thread.Sleep(5)
+        Loop
+        Return True
+    End Function
+
+    <Fact>
+    Public Sub Sound_On_Actor_Pans_To_Camera_Listener_Doppler_Plays_Loops_Stops_And_Ends()
+        Dim sounds As Audio.TZSoundManager = ValdeNor.Manager.TZManager.Instance.Sounds
+        Assert.NotNull(sounds.mSoundDevice)
+        Assert.Equal(1.0F, sounds.Volume)
+
+        ' 2400 mono samples at 8000 Hz: 0.3 s.
+        Dim path As String = MakeWav("actor_mono.wav", 1, 16, 8000, 2400)
+        Dim scene As New TZScene("SoundScene")
+        Dim camera As New TZCamera("SoundCamera")
+        Dim cameraActor As New TZActor("SoundCameraActor", camera)
+        scene.Add(cameraActor)
+        Dim snd As New Component.TZSound("SoundFx", path)
+        Dim sndActor As New TZActor("SoundFxActor", snd)
+        scene.Add(sndActor)
+        sndActor.Position = New Vector3(3, 0, 0)
+        sndActor.Position = New Vector3(3, 0, 0) ' still: no velocity
+        F.Engine.Load_Scene(scene, True)
+        F.Engine.WaitLoad(False, False, False, False)
+        Assert.True(snd.Loaded)
+        Dim voice As SlimDX.XAudio2.SourceVoice = Field(Of SlimDX.XAudio2.SourceVoice)(snd, "mSourceVoice")
+        Assert.Equal(1, voice.VoiceDetails.InputChannels)
+
+        Dim updateTime As Single = sounds.Update_Time
+        Try
+            ' Every frame recalculates the 3D sound.
+            sounds.Update_Time = 0
+            Dim frame As Action = Sub()
+                                      sounds.From_CameraActor(cameraActor)
+                                      F.Frame()
+                                  End Sub
+            ' The listener (camera at the origin, facing +Z) hears the sound 3 units to its right.
+            frame() : frame()
+            Dim m As Single() = voice.GetOutputMatrix(1, 2)
+            Assert.Equal(0.0F, m(0), 3)
+            Assert.Equal(1 / 3.0F, m(1), 3)
+            Assert.Equal(1.0F, voice.FrequencyRatio, 4)
+
+            ' Moving 1 unit toward the listener each frame raises the pitch by c / (c - 1).
+            sndActor.Position = New Vector3(2, 0, 0)
+            frame() : frame() : frame()
+            Assert.Equal(340.29F / 339.29F, voice.FrequencyRatio, 4)
+            sndActor.Position = New Vector3(2, 0, 0)
+            frame()
+            Assert.Equal(1.0F, voice.FrequencyRatio, 4)
+
+            ' The camera moves past the sound: it is now on the listener's left, 2 units away.
+            cameraActor.Position = New Vector3(4, 0, 0)
+            cameraActor.Position = New Vector3(4, 0, 0)
+            frame() : frame()
+            m = voice.GetOutputMatrix(1, 2)
+            Assert.Equal(0.5F, m(0), 3)
+            Assert.Equal(0.0F, m(1), 3)
+
+            ' The 3D calculation runs at most once per Update_Time ms.
+            sounds.Update_Time = 400
+            Threading.Thread.Sleep(450)
+            frame()
+            sndActor.Position = New Vector3(6, 0, 0)
+            sndActor.Position = New Vector3(6, 0, 0)
+            frame()
+            Assert.Equal(0.5F, voice.GetOutputMatrix(1, 2)(0), 3)
+            Threading.Thread.Sleep(450)
+            frame()
+            Assert.Equal(0.5F, voice.GetOutputMatrix(1, 2)(1), 3)
+        Finally
+            sounds.Update_Time = updateTime
+        End Try
+
+        ' Played once, the sound ends after its 2400 samples.
+        Dim start As Long = voice.State.SamplesPlayed
+        snd.Play(False, False)
+        Assert.Equal(eSoundSate.Playing, snd.State)
+        Assert.True(WaitFor(Function() snd.State = eSoundSate.Stopped, 3000))
+        Assert.Equal(2400L, voice.State.SamplesPlayed - start)
+
+        ' Looped, it goes on past its length until stopped.
+        snd.Play(True, False)
+        Threading.Thread.Sleep(700)
+        Assert.Equal(eSoundSate.Playing, snd.State)
+        snd.Stop()
+        Assert.Equal(eSoundSate.Stopped, snd.State)
+        Dim played As Long = voice.State.SamplesPlayed
+        Assert.True(played - start > 2 * 2400)
+        Threading.Thread.Sleep(100)
+        Assert.Equal(played, voice.State.SamplesPlayed)
+    End Sub
+
+    <Fact>
+    Public Sub Sound_With_Missing_File_Fails_With_Its_Log_Line()
+        Dim scene As New TZScene("SoundMissingScene")
+        Dim camera As New TZCamera("SoundMissingCamera")
+        scene.Add(New TZActor("SoundMissingCameraActor", camera))
+        Dim snd As New Component.TZSound("SoundMissing", "valdenor_no_such_sound.wav")
+        scene.Add(New TZActor("SoundMissingActor", snd))
+        Dim output As IO.TextWriter = Console.Out
+        Dim captured As New IO.StringWriter
+        Console.SetOut(captured)
+        Try
+            F.Engine.Debug_LogOutput = True
+            F.Engine.Load_Scene(scene, True)
+            F.Engine.WaitLoad(False, False, False, False)
+        Finally
+            F.Engine.Debug_LogOutput = False
+            Console.SetOut(output)
+        End Try
+        Assert.Contains("AUDIODATA: LOAD: valdenor_no_such_sound.wav FAILED! File not found.", captured.ToString())
+        Assert.True(snd.Loaded)
+        Assert.Null(Field(Of SlimDX.XAudio2.SourceVoice)(snd, "mSourceVoice"))
+        ' The scene still renders and unloads.
+        F.Frame()
+        scene.Unload()
+        Assert.False(snd.Loaded)
+    End Sub
+
+    <Fact>
+    Public Sub Sound_Pool_Plays_At_Once_Up_To_Its_Size_With_Pan_And_Volume_And_Reuses_Ended_Voices()
+        ' 8820 stereo samples at 44100 Hz: 0.2 s.
+        Dim path As String = MakeWav("pool_stereo.wav", 2, 16, 44100, 8820)
+        Dim pool As New Audio.TZSound(2)
+        Try
+            Assert.Equal(0, pool.Add(path, 0.0F, "shot", True))
+            pool.Set_Listener(New Vector2(0, 0), New Vector2(1, 0))
+            pool.Play("shot", False, New Vector2(1, -1))
+            pool.Volume("shot", 0.5F)
+            pool.Play("shot", False, New Vector2(2, 0))
+            pool.Play("shot")
+
+            Dim voices As SlimDX.XAudio2.SourceVoice() = Field(Of SlimDX.XAudio2.SourceVoice())(pool, "mVoice")
+            Dim free As Queue(Of Integer) = Field(Of Queue(Of Integer))(pool, "FreeVoice")
+            Assert.Equal(0, free.Count)
+            ' The first voice, at -45° from the listener's facing: left full, right 3/4; Volume then sets its voice to 0.5.
+            Dim first As Single() = voices(0).GetChannelVolumes(2)
+            Assert.Equal(1.0F, first(0), 3)
+            Assert.Equal(0.75F, first(1), 3)
+            Assert.Equal(0.5F, voices(0).Volume)
+            ' The second, straight ahead, plays both channels at the sound's volume 0.5; the third finds no voice.
+            Dim second As Single() = voices(1).GetChannelVolumes(2)
+            Assert.Equal(0.5F, second(0), 3)
+            Assert.Equal(0.5F, second(1), 3)
+            Assert.Equal(1, voices(0).State.BuffersQueued)
+            Assert.Equal(1, voices(1).State.BuffersQueued)
+
+            ' Both end after 0.2 s and return to the pool; the next play takes a freed voice.
+            Assert.True(WaitFor(Function() free.Count = 2, 3000))
+            Assert.Equal(8820L, voices(0).State.SamplesPlayed)
+            pool.Play("shot")
+            Assert.Equal(1, free.Count)
+            Assert.Equal(1, voices(0).State.BuffersQueued + voices(1).State.BuffersQueued)
+        Finally
+            pool.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Sound_Pool_Duration_Follows_The_File_Format_And_Delay_Blocks_Replays()
+        Dim pool As New Audio.TZSound(3)
+        Try
+            ' 0.5 s of 8-bit mono, 0.2 s of 16-bit stereo.
+            pool.Add(MakeWav("dur_mono8.wav", 1, 8, 8000, 4000), "mono8")
+            pool.Add(MakeWav("dur_stereo16.wav", 2, 16, 44100, 8820), 1.0F, "stereo16")
+            Assert.Equal(500, pool("mono8"))
+            Assert.Equal(200, pool("stereo16"))
+            Assert.Equal(0, pool("unknown"))
+            Assert.Equal(-1, pool.Add("valdenor_no_such_pool.wav", "missing"))
+
+            ' Within its duration × delay factor (from the engine clock) the same sound does not start again.
+            Assert.True(WaitFor(Function() F.Engine.ElapsedMilliseconds > 250, 1000))
+            Dim free As Queue(Of Integer) = Field(Of Queue(Of Integer))(pool, "FreeVoice")
+            pool.Play("stereo16")
+            pool.Play("stereo16")
+            Assert.Equal(2, free.Count)
+        Finally
+            pool.Dispose()
+        End Try
+    End Sub
+End Class
