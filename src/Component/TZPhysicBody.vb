@@ -185,6 +185,8 @@ Namespace Component
             mEntity.AngularVelocity = mEntityData.AngularVelocity.ToBEPU
             mEntity.ActivityInformation.IsAlwaysActive = mEntityData.IsAlwaysActive
             With mEntity
+                .LinearMomentum = mEntityData.LinearMomentum.ToBEPU
+                .LinearVelocity = mEntityData.LinearVelocity.ToBEPU
                 ' Queued impulses are applied once and their flags cleared, so a later reload does
                 ' not apply them again.
                 If mEntityData.IsApplyAngularImpulse Then
@@ -204,11 +206,10 @@ Namespace Component
                     .BecomeKinematic()
                 End If
                 .IgnoreShapeChanges = mEntityData.IgnoreShapeChanges
-                .InverseMass = mEntityData.InverseMass
+                ' Only an inverse mass set through InversMass replaces the shape's mass.
+                If mEntityData.IsInverseMass Then .InverseMass = mEntityData.InverseMass
                 .IsAffectedByGravity = mEntityData.IsAffectedByGravity
                 .LinearDamping = mEntityData.LinearDamping
-                .LinearMomentum = mEntityData.LinearMomentum.ToBEPU
-                .LinearVelocity = mEntityData.LinearVelocity.ToBEPU
 
                 ' An explicit tensor set before load overrides the shape's; otherwise the entity's
                 ' tensor is copied back so the getter has a value.
@@ -290,6 +291,8 @@ Namespace Component
 
         Friend Overrides Sub Starting()
             If Not Loaded Then Load()
+            ' Bodies of actors that joined after the scene started enter its world here.
+            mActor.mCurrentScene.Physic.Add(Me)
             If Not mStarted Then mStarted = True
         End Sub
 

@@ -2,7 +2,7 @@ Namespace Physic
     ''' <summary>
     ''' One physics world per scene: a BEPU space with gravity (0, -9.81, 0). Add puts a loaded
     ''' body's entity, static mesh or character controller into it; Update steps it by the
-    ''' engine's physics delta time once Start was called, while the engine allows physics updates.
+    ''' engine's frame delta time once Start was called, while the engine allows physics updates.
     ''' </summary>
     Public Class TZPhysic
         Implements IDisposable
@@ -27,17 +27,14 @@ Namespace Physic
 
         ''' <summary>
         ''' Adds what the loaded body built; a body that built nothing (not loaded) is skipped, and
-        ''' one already added is only brought up to date. Unless an inverse mass was set on the
-        ''' body, its entity gets the shape description's mass (0 or less: kinematic).
+        ''' one already added is only brought up to date. Bodies starting in the parallel update
+        ''' pass call it, so adds are serialized.
         ''' </summary>
         Public Sub Add(Body As Component.TZPhysicBody)
             If mSpace Is Nothing Then Exit Sub
+            SyncLock mBodies
             With Body
                 If .mEntity IsNot Nothing Then
-                    If Not .mEntityData.IsInverseMass Then
-                        .mEntity.Mass = .mShapeDescription.Mass
-                        .mEntityData.InverseMass = .mEntity.InverseMass
-                    End If
                     If .mEntity.Space IsNot mSpace Then
                         If .mEntity.Space IsNot Nothing Then .mEntity.Space.Remove(.mEntity)
                         mSpace.Add(.mEntity)
@@ -57,6 +54,7 @@ Namespace Physic
                 End If
             End With
             If Not mBodies.Contains(Body) Then mBodies.Add(Body)
+            End SyncLock
         End Sub
 
         ''' <summary>Takes the body's objects out of this world; a body that is not in it is ignored.</summary>
@@ -79,7 +77,7 @@ Namespace Physic
             If Not mStarted OrElse mSpace Is Nothing Then Exit Sub
             Dim Engine As TZEngine = TZEngine.Instance()
             If Not Engine.CanUpdatePhysics Then Exit Sub
-            Dim DeltaTime As Single = Engine.PhysicDeltaTime
+            Dim DeltaTime As Single = Engine.DeltaTime
             If DeltaTime > 0 Then mSpace.Update(DeltaTime)
         End Sub
 
