@@ -673,11 +673,11 @@ Public Class TZCamera
         ' forward axis.
         m_accumPitchDegrees = Maths.RadtoDeg(CSng(Math.Asin(mMatrixTemp.M23)))
         m_orientation = orientation
+        UpdateViewMatrix()
 
         If m_behavior = eCameraMode.First_Person Then
             ' When in first person we want the orientation to rotate the direction part of the transform
             LookAt(mActor.Position, mActor.Position + mActor.Direction, WORLD_YAXIS)
-            UpdateViewMatrix()
         End If
     End Sub
 

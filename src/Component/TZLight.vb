@@ -275,7 +275,7 @@ Namespace Component
                 If Value <> mMovingType AndAlso mMovingGUID <> -1 Then
                     mManager.mMovingDetector.Remove(mMovingGUID, mMovingType)
 
-                    Select Case Type
+                    Select Case Value
                         Case eLight_Type.Point
                             mMovingGUID = mManager.mMovingDetector.Add(mActor.Bounding_Sphere.Center, mActor.Bounding_Sphere.Radius, mDataLight.Enable)
                             mMovingType = eMovingDetectorType.Point

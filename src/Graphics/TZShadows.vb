@@ -439,7 +439,7 @@ Namespace Graphics
         End Function
 
         ''' <summary>
-        ''' Relies on all-or-nothing allocation: if ID(0) is set, every element is a real slot.
+        ''' A spot light holds only ID(0), so only the elements that are real slots are freed.
         ''' Freeing the same IDs twice puts duplicates in the free list, so follow this with
         ''' Reset_ID.
         ''' </summary>
@@ -447,7 +447,7 @@ Namespace Graphics
             If ID(0) = -1 Then Exit Sub
 
             For i = 0 To ID.Count - 1
-                mFreeSlot.Add(ID(i))
+                If ID(i) <> -1 Then mFreeSlot.Add(ID(i))
             Next
 
         End Sub
