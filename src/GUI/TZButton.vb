@@ -47,9 +47,9 @@ Namespace GUI
         End Sub
         Private Sub Button_MouseHover(sender As TZControl, e As EventArgs) Handles Me.MouseHover
             BackColor = HoverColor
-            ' For example, mBorderSizeSaved 2 and BorderSize 2 give 1. BorderSize 5 gives 2.5,
-            ' which CInt rounds to even as 2.
-            mBorderSize = CInt(Math.Max(Math.Min(mBorderSizeSaved, 1), BorderSize / 2))
+            ' Half the saved size, so it holds while hovered: 2 gives 1; 5 gives 2.5, which CInt
+            ' rounds to even as 2.
+            mBorderSize = CInt(Math.Max(Math.Min(mBorderSizeSaved, 1), mBorderSizeSaved / 2))
         End Sub
         Private Sub Button_MouseLeave(sender As TZControl, e As EventArgs) Handles Me.MouseLeave
             BackColor = UpColor

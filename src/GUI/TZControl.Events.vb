@@ -72,8 +72,8 @@ Namespace GUI
             ' Nothing happens when no control holds focus or when ctl already holds it. Identity
             ' is compared by MyIndex, not by reference.
             If (Windows.FocusedControl IsNot Nothing) AndAlso (ctl.MyIndex <> Manager.mWindows.FocusedControl.MyIndex) Then
-                ' OnLostFocus clears FocusedControl and the focus flags of the control it is
-                ' passed, so it has to run before the new holder and its mIsFocused are set below.
+                ' OnLostFocus clears FocusedControl and the old holder's focus flags; ctl, the
+                ' control taking focus, is handed to its LostFocus event.
                 Windows.FocusedControl.OnLostFocus(ctl)
 
                 ' Change de focus
@@ -91,8 +91,8 @@ Namespace GUI
             End If
         End Sub
         Protected Overridable Sub OnLostFocus(ctl As TZControl)
-            ctl.mIsFocused = False
-            ctl.mIsClicked = False
+            mIsFocused = False
+            mIsClicked = False
             Windows.FocusedControl = Nothing 'But there's nothing in List now...so be careful for that issue in 'OnFocus' ?
 
             RaiseEvent LostFocus(ctl)

@@ -305,7 +305,7 @@ Namespace GUI
                 Next
                 Return Me
             Else
-                For i As Integer = Me.Parent.mChildren.Count - 1 To ctl.mID + 1 Step -1
+                For i As Integer = ctl.mID - 1 To 0 Step -1
                     If Me.Parent.mChildren(i).TabIndex <= Me.TabIndex Then
                         Return Me.Parent.mChildren(i)
                     End If
@@ -650,7 +650,7 @@ Namespace GUI
                 ' * End *
                 ' At the end, if a Parent exist at this new position, finish to tran
                 If (ctr.Parent.Parent IsNot Nothing) Then
-                    ctr.Parent.Parent.Sorting(ctr.Parent.Parent.mDepth) 'Add the new orientate win in top level control
+                    ctr.Parent.Sorting(ctr.Parent.mDepth) 'Add the new orientate win in top level control
                 End If
             End If
         End Sub

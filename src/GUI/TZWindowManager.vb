@@ -90,6 +90,7 @@ Namespace GUI
 
             mText = New TZFont("Verdana", 11, FontStyle.Regular, eTextEffect.None)
             mText.Kerning = -3
+            mText.Color_Separator = "#"
 
             '*********
             'Init containers
