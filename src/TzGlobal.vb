@@ -1479,8 +1479,8 @@ Public NotInheritable Class TZGlobal
                 p = text.IndexOf(ColorSeparator, p, StringComparison.Ordinal)
                 p2 = text.IndexOf(ColorSeparator, p + 1, StringComparison.Ordinal)
 
-                'Ce caractère n'existe pas
-                If p = -1 Then
+                'Ce caractère n'existe pas (an unmatched separator is kept as text)
+                If p = -1 OrElse p2 = -1 Then
                     Exit Do
                 End If
 

@@ -243,9 +243,9 @@ Friend Class TZCloudPointsManager
         ' old values. Example: 100 maximum, 90 used, Count 20 is skipped.
         If Me.mLastIndexPoint + Count <= Me.mMaxPoints Then
             Array.Copy(Me.mCPoints, 0, Me.mArrayPoints, Me.mLastIndexPoint, Count)
+            CP.mIndexArrayPoint = Me.mLastIndexPoint
+            CP.mCountArrayPoint = Count
             Me.mLastIndexPoint += Count
-            CP.mIndexArrayPoint = Offset
-            CP.mCountRange = Count
         End If
 
     End Sub

@@ -148,7 +148,11 @@ Namespace Component
 
             ' The text is measured again every frame, so a changed string or separator shows
             ' without a reload.
+            ' The font reads the colour codes with this component's separator, then gets its own back.
+            Dim mySeparator As String = Font.Color_Separator
+            Font.Color_Separator = ColorSeparator
             Font.Write_Text(mText, (Text_Position - Font.Text_Size(mText, 0.5, ColorSeparator)), Text_Color, Text_Scale, Depth, mActor.Matrix_Absolut)
+            Font.Color_Separator = mySeparator
             Font.RenderText(Actor, True, DepthTest)
 
             ' The box needs both bounding-box display (engine or actor) and the engine's

@@ -54,8 +54,8 @@ Namespace Graphics
                 Dim value As Struct_Sprite
 
                 value = CType(obj, Struct_Sprite)
-                ' Screen sprites, those with no actor, come before actor sprites and keep their
-                ' insertion order by ZOrder. Actor sprites draw in order of decreasing Position.Z.
+                ' Actor sprites come first, in order of decreasing Position.Z. Screen sprites, those
+                ' with no actor, come after them and keep their insertion order by ZOrder.
                 ' List.Sort is unstable, so sprites with equal Z have no fixed order.
                 If Actor Is Nothing AndAlso value.Actor Is Nothing AndAlso ZOrder < value.ZOrder Then
                     Return -1

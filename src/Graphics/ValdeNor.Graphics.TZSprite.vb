@@ -106,14 +106,17 @@ Public Class TZSprite
     Private Sub Create_InstanceDada(ByVal Instance_Count As Integer)
         MaxInstanceCount = Instance_Count
 
-        If Not InstanceData Is Nothing Then
-            InstanceData.Close()
-            InstanceData.Dispose()
-            InstanceData = Nothing
-        End If
+        ' What is already queued is copied into the new stream, so growing mid-frame keeps it.
+        Dim myQueued As DataStream = InstanceData
 
         ' For example, 1000 instances need 116 * 1000 = 116000 bytes.
         InstanceData = New DataStream(Struct_InstanceData.mySize * MaxInstanceCount, False, True)
+
+        If Not myQueued Is Nothing Then
+            InstanceData.WriteRange(myQueued.DataPointer, myQueued.Position)
+            myQueued.Close()
+            myQueued.Dispose()
+        End If
 
         If Not mInstanceBuffer Is Nothing Then
             mInstanceBuffer.Dispose()
@@ -122,7 +125,6 @@ Public Class TZSprite
 
         ' Dynamic usage with CPU write access is needed for the WriteDiscard map in Rendering.
         mInstanceBuffer = New Buffer(Manager.mEngine.mDev, Struct_InstanceData.mySize * MaxInstanceCount, ResourceUsage.Dynamic, BindFlags.VertexBuffer, CpuAccessFlags.Write, ResourceOptionFlags.None, 3 * 16)
-        InstanceData.Position = 0
         If mVertexBufferBindingInstance <> Nothing Then
             mVertexBufferBindingInstance = Nothing
         End If
@@ -194,21 +196,20 @@ Public Class TZSprite
             If mInstanceFrameCount + 1 > MaxInstanceCount Then
                 Manager.mLog.Write("Resize Sprite Instance buffer: " & MaxInstanceCount, eLogState.Warning)
                 Create_InstanceDada(mInstanceFrameCount + 1)
-            Else
-                With mData
-                    .Color = Color
-                    .Source = Source
-                    .Destination = Destination
-                    .Depth = Depth
-                    .Mat = Transform
-                End With
-
-                ' Writes at the stream's current position. The position and mInstanceFrameCount
-                ' must advance together, because Rendering copies mySize * count bytes from the
-                ' start of the stream.
-                InstanceData.Write(mData)
-                mInstanceFrameCount += 1
             End If
+            With mData
+                .Color = Color
+                .Source = Source
+                .Destination = Destination
+                .Depth = Depth
+                .Mat = Transform
+            End With
+
+            ' Writes at the stream's current position. The position and mInstanceFrameCount
+            ' must advance together, because Rendering copies mySize * count bytes from the
+            ' start of the stream.
+            InstanceData.Write(mData)
+            mInstanceFrameCount += 1
         End If
     End Sub
 

@@ -885,15 +885,14 @@ Namespace Line
                 ' OuterConeRad in the XY plane at Z = Range. Range 10 and OuterConeRad 0.5 give
                 ' radius 5 at Z 10. A spoke from Position goes to every third point. With Split 12
                 ' these are points 0, 3, 6, 9 and 12, and point 12 equals point 0, so that spoke
-                ' is drawn twice. Spokes always use mLine_Size and the auto-clear lists, whatever
-                ' AutoClear_Array says.
+                ' is drawn twice. Spokes use mLine_Size and go to the same list as the ring.
                 pt1(mInc_J) = New Vector3(System.Math.Cos(mInc_J * angle) * OuterConeRad, System.Math.Sin(mInc_J * angle) * OuterConeRad, Range)
                 ' Only the ring points go through Mat. Position is used as given, so it must
                 ' already be in the space the ring ends up in.
                 pt1(mInc_J) = Vector3.TransformCoordinate(pt1(mInc_J), Mat)
 
                 '' Line with Vertex
-                If mInc_J Mod 3 = 0 Then Draw_Line(Position, pt1(mInc_J), Color, mLine_Size, Depth)
+                If mInc_J Mod 3 = 0 Then Draw_Line(Position, pt1(mInc_J), Color, mLine_Size, Depth, AutoClear_Array)
             Next
 
             '' Build
