@@ -1057,6 +1057,8 @@ Namespace Component
                 ' released.
                 If mList_SubMesh IsNot Nothing Then
                     For Index As Integer = 0 To mList_SubMesh.Count - 1
+                        ' The sub-mesh actor leaves the tree; a reload builds a new one.
+                        mActor.Remove_Child(mList_SubMesh(Index).Actor)
                         mList_SubMesh(Index).Dispose()
                         mList_SubMesh(Index) = Nothing
                     Next

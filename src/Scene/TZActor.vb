@@ -1783,6 +1783,8 @@ Namespace Scene
             mChildren(i).Unload()
         Next
         mLoaded = False
+        ' A reload starts the actor and its components again.
+        mStarted = False
         mOnLoad = False
     End Sub
 
@@ -1827,8 +1829,9 @@ Namespace Scene
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Friend Sub Start()
 
-        ' Start runs once until Add_Component clears mStarted. When the actor is not loaded, this
-        ' call only loads it and neither starts the children nor calls Starting on the components.
+        ' Start runs once until Add_Component or Unload clears mStarted. When the actor is not
+        ' loaded, this call only loads it and neither starts the children nor calls Starting on
+        ' the components.
         If mStarted Then Exit Sub
         mStarted = True
 
@@ -1974,8 +1977,7 @@ Namespace Scene
                 Mesh.Add_Ref()
 
                 ' One child actor is created per sub-mesh and named Name~i, for example "Tree~0"
-                ' and "Tree~1". Remove_Component looks these up by the same name, so the actor's
-                ' name at removal must match its name here.
+                ' and "Tree~1".
                 For i As Integer = 0 To Mesh.SubMesh_Count - 1
                     Dim SubMeshActor As New TZActor(Name & "~" & i.ToString) With {
                         .Inherit_Parent_Scaling = True
@@ -2031,9 +2033,9 @@ Namespace Scene
                 Mesh.Sub_Ref()
                 For i As Integer = 0 To Mesh.SubMesh_Count - 1
                     Dim SubMesh As Component.TZSubMesh = Mesh(i)
-                    ' The sub-mesh actor must exist under the name Name~i; Get_Child returns
-                    ' Nothing otherwise.
-                    Dim SubMeshActor As TZActor = Get_Child(Name & "~" & i)
+                    ' The sub-mesh actor is the child holding this sub-mesh, whichever name the
+                    ' mesh gave it when loading (part name, or mesh name~i).
+                    Dim SubMeshActor As TZActor = mChildren.Find(Function(c) c.Get_Components.Contains(SubMesh))
                     SubMeshActor.Remove_Component(SubMesh)
                     Remove_Child(SubMeshActor)
                 Next
