@@ -203,7 +203,7 @@ Namespace Component
                 ' Every instance shares Scale and has no rotation.
                 mMatrix = Matrix.Set_World(Position(i), Scale, Vector3.Zero)
 
-                Geometry_Analyze(Position(i) - mBaseMesh.Geometry_Min)
+                Geometry_Analyze(Position(i) + mBaseMesh.Geometry_Min)
 
                 Geometry_Analyze(Position(i) + mBaseMesh.Geometry_Max)
 
@@ -246,7 +246,7 @@ Namespace Component
             For i As Integer = 0 To mInstanceCount - 1
 
                 ' Bounds use the instance position before the actor matrix is applied.
-                Geometry_Analyze(Meshs(i).Mat.Position - mBaseMesh.Geometry_Min)
+                Geometry_Analyze(Meshs(i).Mat.Position + mBaseMesh.Geometry_Min)
 
                 Geometry_Analyze(Meshs(i).Mat.Position + mBaseMesh.Geometry_Max)
 

@@ -149,10 +149,8 @@ Namespace Component.Type
 
                     Dim myVertex() As TZGlobal.Vertices.Vertex
                     ReDim myVertex(23)
-                    ' Height is passed before Width here and in the bounding box at 159, so the
-                    ' two stay consistent. Swap both or neither.
                     Manager.mMeshs.Construct_CubeVertex(myVertex,
-                                                        Height, Width, Depth)
+                                                        Width, Height, Depth)
                     ' 6 faces times 4 vertices is 24, and 6 faces times 2 is 12 triangles.
                     mTotalVertexCount = 24
                     mTotalTriangleCount = 12
@@ -174,8 +172,8 @@ Namespace Component.Type
                         .mBoundingBox = New Geometry.Cube
 
                         .mBoundingBox.Reset()
-                        .mBoundingBox.Min = New Vector3(-Height, -Width, -Depth)
-                        .mBoundingBox.Max = New Vector3(Height, Width, Depth)
+                        .mBoundingBox.Min = New Vector3(-Width, -Height, -Depth)
+                        .mBoundingBox.Max = New Vector3(Width, Height, Depth)
 
                         .mBEPU_Vertices = New List(Of BEPUutilities.Vector3)
                         .mBEPU_Vertices.AddRange(BEPU_Vertices)
@@ -445,7 +443,7 @@ Namespace Component.Type
                             ' Vertices are shifted by mCenter before the GPU and BEPU copies are
                             ' made, so render and collision geometry share the same shifted
                             ' origin; mCenter keeps the offset that was taken away.
-                            .mCenter = .mBoundingBox.Center + .mBoundingBox.Min
+                            .mCenter = .mBoundingBox.Center
                             ' The box is reset and rebuilt in the second pass, so it describes the
                             ' shifted vertices, not the model-space ones measured above.
                             .mBoundingBox.Reset()

@@ -1,4 +1,4 @@
-' Stand-in for SlimDX's Direct3D 11 renderer: resources keep their descriptions; a buffer's memory is allocated when it is first mapped or filled, a texture never holds pixels.
+' Stand-in for SlimDX's Direct3D 11 renderer: resources keep their descriptions; a buffer's or texture's memory (4 bytes a texel) is allocated when it is first mapped or filled.
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports SlimDX.DXGI
@@ -97,6 +97,12 @@ Namespace SlimDX.Direct3D11
         Public ReadOnly Property Description As Texture2DDescription
             Get
                 Return mDescription
+            End Get
+        End Property
+
+        Friend Overrides ReadOnly Property SizeInBytes As Integer
+            Get
+                Return mDescription.Width * mDescription.Height * 4 * Math.Max(1, mDescription.ArraySize)
             End Get
         End Property
     End Class
