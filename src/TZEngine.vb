@@ -663,13 +663,13 @@ Public Class TZEngine
         mQuerySwitch = True
         If mWindows(WindowID).Swap.IsFullScreen Then
             mWindows(WindowID).Swap.IsFullScreen = False
-            Resize(Window_Width, Window_Height)
+            Resize(Window_Width, Window_Height, WindowID)
             ' The control ends up 16 wider and 38 taller than the requested size; for example,
             ' 1280x720 gives 1296x758.
             mWindows(WindowID).Control.Width = Window_Width + 16
             mWindows(WindowID).Control.Height = Window_Height + 38
         Else
-            Resize(FullScreen_Width, FullScreen_Height)
+            Resize(FullScreen_Width, FullScreen_Height, WindowID)
             mWindows(WindowID).Swap.IsFullScreen = True
         End If
         mQuerySwitch = False

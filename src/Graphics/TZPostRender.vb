@@ -75,6 +75,11 @@ Public Class TZPostRender
         mCurrentViewport.X = Manager.mEngine.Viewport_Width
         mCurrentViewport.Y = Manager.mEngine.Viewport_Height
         Rtt_Texture_Source.Texture.Resize(Manager.mEngine.Viewport_Width, Manager.mEngine.Viewport_Height)
+        ' The target is rebuilt because it was made over the texture before the resize.
+        Rtt_Source.Dispose()
+        Manager.mLog.MuteOne()
+        Rtt_Source = New TZRenderToTexture(Rtt_Texture_Source)
+        Rtt_Source.Device_Stencil = False
     End Sub
     Private Sub Resize_Destination()
         mCurrentViewport.X = Manager.mEngine.Viewport_Width

@@ -35,7 +35,7 @@ Namespace Graphics
         End Sub
 
         ''' <summary>
-        ''' Init runs on the first Set_Face call.
+        ''' Init runs on the first Render_Begin or Set_Face call.
         ''' </summary>
         Friend Sub Init()
 
@@ -106,6 +106,7 @@ Namespace Graphics
         ''' This only sets the face viewport. Render targets are bound per face by Set_Face.
         ''' </summary>
         Public Sub Render_Begin()
+            If mInited = False Then Init()
             Manager.mEngine.mImmediateContext.Rasterizer.SetViewports(mViewport)
         End Sub
 
