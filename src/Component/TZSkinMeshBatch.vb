@@ -92,17 +92,20 @@ Namespace Component
 
 #Region "MATERIAL Variables"
         ''' <summary>
-        ''' One queued draw. It holds the mesh, the actor's world matrix as it was when queued, and
-        ''' the material to use.
+        ''' One queued draw. It holds the mesh, the actor's world matrix and bone matrices as they
+        ''' were when queued, and the material to use.
         ''' </summary>
         Private Structure Struct_SkinModels
             Public Skin As Type.SkinnedData.SkinMesh
             Public World As Matrix
             Public Material As Texture.TZMaterial
+            Public Bones As Matrix()
             Public Sub New(ByRef SkinMesh As SkinMesh, World As Matrix, Material As Texture.TZMaterial)
                 Me.Skin = SkinMesh
                 Me.World = World
                 Me.Material = Material
+                ' Actors sharing a model share its mesh, so the pose is copied when queued.
+                Me.Bones = SkinMesh.Shader_Matrices.Clone()
             End Sub
         End Structure
         Private mSkinModel_List As Generic.List(Of Struct_SkinModels)
@@ -156,7 +159,7 @@ Namespace Component
                             .SendValue("TEXTURE_DETAIL_NORMAL", Texture.Texture_Detail_Normal)
                             .SendValue("TEXTURE_DETAIL", Texture.Texture_Detail)
                         End If
-                        .SendValue("Bones", SkinnedM.Shader_Matrices)
+                        .SendValue("Bones", mySkinMesh.Bones)
                     End With
 
                     ' The material is uploaded once per mesh and must be bound before ApplyPass,
@@ -207,7 +210,7 @@ Namespace Component
                         'SEND Matrix
                         .SendValue("WORLD", mySkinMesh.World * SkinnedM.Node_With_Anim_Trans.Combined_mtx)
                         .SendValue("TEXTURE_DIFFUSE", Texture.Texture_Diffuse)
-                        .SendValue("Bones", SkinnedM.Shader_Matrices)
+                        .SendValue("Bones", mySkinMesh.Bones)
                     End With
 
                     mShaderSkinnedMeshDepth.ApplyPass(0)

@@ -427,12 +427,14 @@ Namespace Component
         <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
         Public Overrides Sub Unload()
             If Not Waiting_For_UnLoad() Then Return
-            mSkinnedMeshData.Dispose()
+            ' The model data and its clips are shared by every component with this path: only the
+            ' last release disposes them, and this component disposes only its extra clips.
+            Dim ModelClips As Integer = mSkinnedMeshData.mAnimations.Count
+            mSkinnedMeshData.Release()
             mSkinnedMeshData = Nothing
             If mLogic IsNot Nothing Then
                 If mLogic.Animations.Count > 0 Then
-                    ' Disposes the extra animations as well, since they share the list.
-                    For i As Integer = 0 To mLogic.Animations.Count - 1
+                    For i As Integer = ModelClips To mLogic.Animations.Count - 1
                         mLogic.Animations(i).Dispose()
                     Next
                     mLogic.Animations.Clear()

@@ -66,6 +66,8 @@ Friend Function Loading_Start() As Boolean
             Dim spath As String = mPath
             If s.Count > 1 Then spath = s(0)
             If System.IO.File.Exists(spath) = True Then
+                ' The file as it is now is no change: reading it raises watcher events too.
+                lastRead = System.IO.File.GetLastWriteTime(spath)
                 If mFileWatcher Is Nothing Then mFileWatcher = New Global.System.IO.FileSystemWatcher
                 With mFileWatcher
                     .NotifyFilter =

@@ -43,8 +43,7 @@ Friend Class TZResourceManager
 
         If m_ressources.Contains(Path) Then
             Res = m_ressources(Path)
-            ' Only the mesh overload calls Load again on a cached entry whose Loaded flag is
-            ' False.
+            ' A cached entry whose Loaded flag is False (released by its last user) loads again.
             If Res.Loaded = False Then Res.Load()
             ' Every Load call adds one reference, so each caller must call Release once for each
             ' Load.
@@ -64,6 +63,7 @@ Friend Class TZResourceManager
         If String.IsNullOrEmpty(Path) Then Path = "primitive://missing|1|1|1"
         If m_ressources.Contains(Path) Then
             Res = m_ressources(Path)
+            If Res.Loaded = False Then Res.Load()
             Res.Add_Ref()
         Else
             Res = New SkinnedData With {.Path = Path, .LoadingFlag = flag}

@@ -677,7 +677,8 @@ Namespace Component.Type
             'VERY LARGE NUMBERS IN DOUBLE CAN'T BE CONVERTED TO SINGLE -> Single is not big enough to hold that value.:
             'The exception is raised because the Single type is not able to hold the specified value: ex: DOUBLE VALUE = 7.55361113353446E+18
             'You need to change the TotalTimeInTick to something smaller. On return it will be detected that there is an overload of small value:
-            InstanceData.CurrentAnimFrameTime = CSng((TotalTimeInTick - Logic.TimeStart) / Logic.Animations(Logic.CurrentAnimation).TickPerSecond)
+            ' The engine time is in milliseconds; the clip time is in ticks (seconds x ticks per second).
+            InstanceData.CurrentAnimFrameTime = CSng((TotalTimeInTick - Logic.TimeStart) / 1000 * Logic.Animations(Logic.CurrentAnimation).TickPerSecond)
             Dim maxTime As Single = CSng(Logic.Animations(Logic.CurrentAnimation).DurationInTicks + Logic.Animations(Logic.CurrentAnimation).DurationInTickAdded)
             'OVERRIDE LOOP:
             If InstanceData.OverrideAnimFrameTime >= 0 Then
@@ -753,6 +754,8 @@ Namespace Component.Type
                     mAiScene = Nothing
                 End If
                 'LOADING
+                mTotalVertexCount = 0
+                mTotalTriangleCount = 0
                 Loaded = False
             End If
         End Sub
