@@ -19,9 +19,6 @@ Public Class CameraLightTests
         Return cam
     End Function
 
-    Private Shared Function Field(Of T)(Owner As Object, Name As String) As T
-        Return CType(Owner.GetType().GetField(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Owner), T)
-    End Function
 
     Private Shared Sub Near(Expected As Vector3, Actual As Vector3)
         Assert.True((Expected - Actual).Length < 0.001F, Expected.ToString() & " <> " & Actual.ToString())

@@ -42,11 +42,35 @@ Public Class EngineFixture
         Engine.Render_End()
     End Sub
 
+    ''' <summary>Renders one frame and returns the draw calls the engine counted in it.</summary>
+    Public Function DrawCalls() As Integer
+        Dim count As Integer
+        Frame(Sub() count = Field(Of Integer)(Engine, "mDrawCall"))
+        Return count
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Engine.Dispose()
         Form.Dispose()
     End Sub
 End Class
+
+''' <summary>Reads what the engine keeps in a field that a game can't see (its class or a base class's).</summary>
+Friend Module Peek
+    Private Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance
+
+    Friend Function Field(Of T)(Owner As Object, Name As String) As T
+        Return CType(Field(Owner, Name), T)
+    End Function
+
+    Friend Function Field(Owner As Object, Name As String) As Object
+        Dim Holder As Type = Owner.GetType()
+        While Holder.GetField(Name, Flags) Is Nothing
+            Holder = Holder.BaseType
+        End While
+        Return Holder.GetField(Name, Flags).GetValue(Owner)
+    End Function
+End Module
 
 <CollectionDefinition("Engine")>
 Public Class EngineCollection

@@ -52,8 +52,8 @@ Public Class GuiInputTests
 
     ''' <summary>The first Count instances a sprite (Nothing: the GUI font's) last drew: colour (0-3), source (4-7), destination (8-11).</summary>
     Private Function Drawn(Sprite As Graphics.TZSprite, Count As Integer) As Single()()
-        If Sprite Is Nothing Then Sprite = CType(GetType(Graphics.TZFont).GetField("mSprites", NP).GetValue(Windows.mText), Graphics.TZSprite())(0)
-        Dim stream As Object = GetType(Graphics.TZSprite).GetField("InstanceData", NP).GetValue(Sprite)
+        If Sprite Is Nothing Then Sprite = Field(Of Graphics.TZSprite())(Windows.mText, "mSprites")(0)
+        Dim stream As Object = Field(Sprite, "InstanceData")
         Dim ptr As IntPtr = CType(stream.GetType().GetProperty("DataPointer").GetValue(stream), IntPtr)
         Dim result(Count - 1)() As Single
         For i As Integer = 0 To Count - 1

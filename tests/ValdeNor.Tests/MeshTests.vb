@@ -35,12 +35,6 @@ Public Class MeshTests
         Return captured.ToString
     End Function
 
-    Private Function DrawCalls() As Integer
-        Dim count As Integer
-        F.Frame(Sub() count = CInt(GetType(TZEngine).GetField("mDrawCall", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(F.Engine)))
-        Return count
-    End Function
-
     Private Shared Sub AssertBox(Box As Cube, MinX As Single, MinY As Single, MinZ As Single, MaxX As Single, MaxY As Single, MaxZ As Single)
         Dim got As Single() = {Box.Min.X, Box.Min.Y, Box.Min.Z, Box.Max.X, Box.Max.Y, Box.Max.Z}
         Dim want As Single() = {MinX, MinY, MinZ, MaxX, MaxY, MaxZ}
@@ -164,14 +158,14 @@ Public Class MeshTests
             actors(i).Position = New Vector3(i - 1, 0, 0)
         Next
         LoadScene("MTDrawScene", actors)
-        Dim shared3 As Integer = DrawCalls()
+        Dim shared3 As Integer = F.DrawCalls()
         ' Another colour is another material: one more instanced draw.
         Dim mat As ValdeNor.Texture.TZMaterial = cubes(1).Material(0)
         mat.ColorDiffuse = Color.Green
         cubes(1).Material(0) = mat
-        Assert.Equal(shared3 + 1, DrawCalls())
+        Assert.Equal(shared3 + 1, F.DrawCalls())
         cubes(1).Visible(0) = False
-        Assert.Equal(shared3, DrawCalls())
+        Assert.Equal(shared3, F.DrawCalls())
 
         ' A cloud draws its mesh once for all instances.
         Dim cloud As New TZCloudMeshs("MTCloud", cubes(0), 3)
@@ -183,13 +177,12 @@ Public Class MeshTests
                     F.Frame()
                 End Sub)
         cloud.Set_Meshs({New Vector3(0, 0, 0), New Vector3(10, 0, 0), New Vector3(0, 5, 0), New Vector3(99, 0, 0)}, Vector3.One)
-        Assert.Equal(shared3 + 1, DrawCalls())
-        Dim count = GetType(TZCloudMeshs).GetField("mInstanceCount", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Assert.Equal(3, CInt(count.GetValue(cloud)))
+        Assert.Equal(shared3 + 1, F.DrawCalls())
+        Assert.Equal(3, Field(Of Integer)(cloud, "mInstanceCount"))
         AssertBox(cloudActor.Bounding_Box, -0.375F, -0.375F, -0.375F, 10.375F, 5.375F, 0.375F)
         Dim one As New TZCloudMeshs.Struct_Instance With {.Color = New Vector3(1, 0, 0), .Mat = Matrix.Translation(New Vector3(0, 0, 4))}
         cloud.Set_Meshs({one})
-        Assert.Equal(1, CInt(count.GetValue(cloud)))
+        Assert.Equal(1, Field(Of Integer)(cloud, "mInstanceCount"))
         AssertBox(New Cube With {.Min = cloud.Geometry_Min, .Max = cloud.Geometry_Max}, -0.375F, -0.375F, 3.625F, 0.375F, 0.375F, 4.375F)
     End Sub
 

@@ -8,14 +8,6 @@ Public Class RenderTests
         M = ValdeNor.Manager.TZManager.Instance()
     End Sub
 
-    ''' <summary>Reads a non-public field (searching base classes).</summary>
-    Private Shared Function Field(o As Object, name As String) As Object
-        Dim t As Type = o.GetType()
-        While t.GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance) Is Nothing
-            t = t.BaseType
-        End While
-        Return t.GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(o)
-    End Function
     ''' <summary>The value the effect holds for a shader variable.</summary>
     Private Shared Function Sent(shader As Object, name As String) As Object
         Return Field(Field(CType(shader, ValdeNor.Shader.TZShader).HLSL.mEffect.GetVariableByName(name), "mStorage"), "Value")

@@ -265,7 +265,7 @@ Public Class SceneTests
     ''' <summary>Renders one frame and returns how many shadow maps the engine redrew in it.</summary>
     Private Function ShadowUpdates() As Integer
         Dim n As Integer
-        F.Frame(Sub() n = CInt(GetType(TZEngine).GetField("mShadowsUpdate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(F.Engine)))
+        F.Frame(Sub() n = Field(Of Integer)(F.Engine, "mShadowsUpdate"))
         Return n
     End Function
 

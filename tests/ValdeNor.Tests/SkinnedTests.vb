@@ -176,7 +176,7 @@ Public Class SkinnedTests
             IO.File.Delete(path)
         End Try
         Assert.Equal(2, sk.Animation_Count)
-        Dim clip = DirectCast(GetType(TZSkinnedMesh).GetField("mLogic", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(sk), Component.Type.SkinnedData.AnimationLogic).Animations(1)
+        Dim clip = Field(Of Component.Type.SkinnedData.AnimationLogic)(sk, "mLogic").Animations(1)
         Assert.Equal("Wave", clip.Animation_Name)
         ' channels: Bone1 bound to the model's node, Ghost (not in the model) left unbound
         Assert.Equal({Node(sk, "Bone1"), Nothing}, clip.AnimatedNodes.Select(Function(n) n.NodeRef).ToArray)
@@ -213,7 +213,7 @@ Public Class SkinnedTests
         a.Rendering()
         b.Rendering()
         Dim t1 As Long = F.Engine.ElapsedMilliseconds
-        Dim queue = DirectCast(GetType(Component.TZSkinMeshBatch).GetField("mSkinModel_List", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Component.TZSkinMeshBatch.Instance()), IList)
+        Dim queue = Field(Of IList)(Component.TZSkinMeshBatch.Instance(), "mSkinModel_List")
         Dim drawn As List(Of Matrix()) = queue.Cast(Of Object).Select(Function(item) DirectCast(item.GetType.GetField("Bones").GetValue(item), Matrix())).ToList
         F.Frame()
         Assert.Equal(2, drawn.Count)
@@ -256,11 +256,10 @@ Public Class SkinnedTests
     Public Sub Skinned_Meshes_Are_Queued_And_Drawn()
         Dim sk As New TZSkinnedMesh("skinned.gltf", "SkDrawModel")
         Dim actor As TZActor = LoadScene("SkDraw", sk)(0)
-        Dim field = GetType(TZEngine).GetField("mDrawCall", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         Dim calls As New List(Of Integer)
         For Each visible In {True, False}
             actor.Visible = visible
-            F.Frame(Sub() calls.Add(CInt(field.GetValue(F.Engine))))
+            calls.Add(F.DrawCalls())
         Next
         actor.Visible = True
         Assert.True(calls(0) > calls(1))

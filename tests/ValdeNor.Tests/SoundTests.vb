@@ -19,9 +19,6 @@ Public Class SoundTests
         Return path
     End Function
 
-    Private Shared Function Field(Of T)(Owner As Object, Name As String) As T
-        Return CType(Owner.GetType().GetField(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Owner), T)
-    End Function
 
     Private Shared Function WaitFor(Condition As Func(Of Boolean), Milliseconds As Integer) As Boolean
         Dim sw As Stopwatch = Stopwatch.StartNew()

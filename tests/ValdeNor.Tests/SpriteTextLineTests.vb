@@ -1,15 +1,11 @@
 <Collection("Engine")>
 Public Class SpriteTextLineTests
     Private ReadOnly F As EngineFixture
-    Private Shared ReadOnly Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
 
     Public Sub New(Fixture As EngineFixture)
         F = Fixture
     End Sub
 
-    Private Shared Function Field(Of T)(Target As Object, Name As String) As T
-        Return CType(Target.GetType().GetField(Name, Flags).GetValue(Target), T)
-    End Function
 
     ' Instance Index of a sprite queue: colour 0-3, source 4-7, destination 8-11, depth 12, matrix 13-28.
     Private Shared Function Staged(Sprite As Graphics.TZSprite, Index As Integer) As Single()
@@ -75,7 +71,7 @@ Public Class SpriteTextLineTests
         screen2.Render(white)
         screen2.Render(white, False)
         Dim batch As Object = Manager.TZManager.Instance.mSprites
-        Dim list As Object = batch.GetType().GetField("mListSprites", Flags).GetValue(batch)
+        Dim list As Object = Field(batch, "mListSprites")
         list.GetType().GetMethod("Sort", Type.EmptyTypes).Invoke(list, Nothing)
         Dim order As New List(Of Graphics.TZSprite)
         For Each item As Object In CType(list, IEnumerable)

@@ -28,7 +28,7 @@ Public Class StartTests
         For n As Integer = 1 To 3
             F.Frame(Sub()
                         active = F.Engine.Camera_Active
-                        drawCalls = CInt(GetType(TZEngine).GetField("mDrawCall", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(F.Engine))
+                        drawCalls = Field(Of Integer)(F.Engine, "mDrawCall")
                     End Sub)
         Next
         Assert.True(cube.Loaded)
@@ -44,7 +44,7 @@ Public Class StartTests
         For n As Integer = 1 To 1000
             Assert.Equal(mesh + n, index.Get_IndexMesh)
         Next
-        Dim slots As Array = CType(GetType(TZMeshBatch).GetField("Meshs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(TZMeshBatch.Instance), Array)
+        Dim slots As Array = Field(Of Array)(TZMeshBatch.Instance, "Meshs")
         Assert.True(slots.Length > mesh + 1000)
     End Sub
 End Class
