@@ -70,6 +70,21 @@ Friend Module Peek
         End While
         Return Holder.GetField(Name, Flags).GetValue(Owner)
     End Function
+
+    ''' <summary>The engine's log lines written while Work runs.</summary>
+    Friend Function Logged(Work As Action) As String
+        Dim output As IO.TextWriter = Console.Out
+        Dim log As New IO.StringWriter
+        Console.SetOut(log)
+        Try
+            TZEngine.Instance.Debug_LogOutput = True
+            Work()
+        Finally
+            TZEngine.Instance.Debug_LogOutput = False
+            Console.SetOut(output)
+        End Try
+        Return log.ToString
+    End Function
 End Module
 
 <CollectionDefinition("Engine")>

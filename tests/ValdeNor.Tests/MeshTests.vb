@@ -8,7 +8,7 @@ Public Class MeshTests
 
     ''' <summary>Loads a scene (with a camera) holding the actors, renders one frame; returns the console log.</summary>
     Private Function LoadScene(Name As String, ParamArray Actors() As TZActor) As String
-        Return Capture(Sub()
+        Return Logged(Sub()
                            Dim scene As New TZScene(Name)
                            Dim camera As New TZCamera(Name & "Camera")
                            scene.Add(New TZActor(Name & "CameraActor", camera))
@@ -22,18 +22,6 @@ Public Class MeshTests
                        End Sub)
     End Function
 
-    Private Shared Function Capture(Work As Action) As String
-        Dim output As IO.TextWriter = Console.Out, captured As New IO.StringWriter
-        Console.SetOut(captured)
-        Try
-            TZEngine.Instance.Debug_LogOutput = True
-            Work()
-        Finally
-            TZEngine.Instance.Debug_LogOutput = False
-            Console.SetOut(output)
-        End Try
-        Return captured.ToString
-    End Function
 
     Private Shared Sub AssertBox(Box As Cube, MinX As Single, MinY As Single, MinZ As Single, MaxX As Single, MaxY As Single, MaxZ As Single)
         Dim got As Single() = {Box.Min.X, Box.Min.Y, Box.Min.Z, Box.Max.X, Box.Max.Y, Box.Max.Z}
@@ -171,7 +159,7 @@ Public Class MeshTests
         Dim cloud As New TZCloudMeshs("MTCloud", cubes(0), 3)
         Dim cloudActor As New TZActor("MTCloudActor", cloud)
         Dim scene As TZScene = F.Engine.Current_Scene
-        Capture(Sub()
+        Logged(Sub()
                     scene.Add(cloudActor)
                     F.Engine.WaitLoad(False, False, False, False)
                     F.Frame()
@@ -222,7 +210,7 @@ Public Class MeshTests
         Dim png As String = IO.Path.Combine(dir, "c.png")
         IO.File.Copy(IO.Path.Combine(F.DataPath, "checker.png"), png)
         Dim t As New Dictionary(Of String, ValdeNor.Texture.TZTexture)
-        Dim log As String = Capture(Sub()
+        Dim log As String = Logged(Sub()
                                         For Each name In {"a.bmp", "b.jpg", "c.png", "raw.tga", "rle.tga", "grey.tga", "greyrle.tga", "none.png"}
                                             t(name) = New ValdeNor.Texture.TZTexture(IO.Path.Combine(dir, name), "MT_" & name)
                                         Next

@@ -26,20 +26,6 @@ Public Class SkinnedTests
         Return actors.ToArray
     End Function
 
-    ''' <summary>The engine's log lines written while Work runs.</summary>
-    Private Shared Function Logged(Work As Action) As String
-        Dim output As IO.TextWriter = Console.Out
-        Dim log As New IO.StringWriter
-        Console.SetOut(log)
-        Try
-            TZEngine.Instance.Debug_LogOutput = True
-            Work()
-        Finally
-            TZEngine.Instance.Debug_LogOutput = False
-            Console.SetOut(output)
-        End Try
-        Return log.ToString
-    End Function
 
     ''' <summary>Starts a clip, waits, renders one frame and returns the bounds of the clip time (ms) the frame used.</summary>
     Private Function PlayFor(Sk As TZSkinnedMesh, Clip As Integer, WaitMs As Integer) As Double()

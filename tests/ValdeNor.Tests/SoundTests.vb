@@ -124,18 +124,11 @@ Public Class SoundTests
         scene.Add(New TZActor("SoundMissingCameraActor", camera))
         Dim snd As New Component.TZSound("SoundMissing", "valdenor_no_such_sound.wav")
         scene.Add(New TZActor("SoundMissingActor", snd))
-        Dim output As IO.TextWriter = Console.Out
-        Dim captured As New IO.StringWriter
-        Console.SetOut(captured)
-        Try
-            F.Engine.Debug_LogOutput = True
-            F.Engine.Load_Scene(scene, True)
-            F.Engine.WaitLoad(False, False, False, False)
-        Finally
-            F.Engine.Debug_LogOutput = False
-            Console.SetOut(output)
-        End Try
-        Assert.Contains("AUDIODATA: LOAD: valdenor_no_such_sound.wav FAILED! File not found.", captured.ToString())
+        Dim log As String = Logged(Sub()
+                                       F.Engine.Load_Scene(scene, True)
+                                       F.Engine.WaitLoad(False, False, False, False)
+                                   End Sub)
+        Assert.Contains("AUDIODATA: LOAD: valdenor_no_such_sound.wav FAILED! File not found.", log)
         Assert.True(snd.Loaded)
         Assert.Null(Field(Of SlimDX.XAudio2.SourceVoice)(snd, "mSourceVoice"))
         ' The scene still renders and unloads.
