@@ -20,7 +20,6 @@ Namespace Debug
 
         Private mLast As Struct_Log
         Private mMuteNext As Boolean
-        Private mManager As ValdeNor.Manager.TZManager
         Private mAssimpStream As Assimp.LogStream
 
         ''' <summary>Echo every line to the console.</summary>
@@ -94,9 +93,8 @@ Namespace Debug
             Console.Out.Flush()
         End Sub
 
-        ''' <summary>Called once the Manager is built (end of Init_Manager).</summary>
+        ''' <summary>Called once the Manager is built (end of Init_Manager); the log needs nothing from it.</summary>
         Friend Sub Manager_Instance(Manager As ValdeNor.Manager.TZManager)
-            mManager = Manager
         End Sub
 
         ''' <summary>
@@ -122,7 +120,6 @@ Namespace Debug
                     mAssimpStream.Detach()
                     mAssimpStream = Nothing
                 End If
-                mManager = Nothing
                 Console.Out.Flush()
             End SyncLock
             SyncLock mylock

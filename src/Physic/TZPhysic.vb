@@ -7,13 +7,11 @@ Namespace Physic
     Public Class TZPhysic
         Implements IDisposable
 
-        Private ReadOnly mName As String
         Private mSpace As BEPUphysics.Space
         Private ReadOnly mBodies As New List(Of Component.TZPhysicBody)
         Private mStarted As Boolean
 
         Public Sub New(Name As String)
-            mName = Name
             mSpace = New BEPUphysics.Space
             mSpace.ForceUpdater.Gravity = New BEPUutilities.Vector3(0, -9.81F, 0)
         End Sub
@@ -33,27 +31,27 @@ Namespace Physic
         Public Sub Add(Body As Component.TZPhysicBody)
             If mSpace Is Nothing Then Exit Sub
             SyncLock mBodies
-            With Body
-                If .mEntity IsNot Nothing Then
-                    If .mEntity.Space IsNot mSpace Then
-                        If .mEntity.Space IsNot Nothing Then .mEntity.Space.Remove(.mEntity)
-                        mSpace.Add(.mEntity)
+                With Body
+                    If .mEntity IsNot Nothing Then
+                        If .mEntity.Space IsNot mSpace Then
+                            If .mEntity.Space IsNot Nothing Then .mEntity.Space.Remove(.mEntity)
+                            mSpace.Add(.mEntity)
+                        End If
+                    ElseIf .pStaticMesh IsNot Nothing Then
+                        If .pStaticMesh.Space IsNot mSpace Then
+                            If .pStaticMesh.Space IsNot Nothing Then .pStaticMesh.Space.Remove(.pStaticMesh)
+                            mSpace.Add(.pStaticMesh)
+                        End If
+                    ElseIf .mCharacterController IsNot Nothing Then
+                        If .mCharacterController.Body.Space IsNot Nothing AndAlso .mCharacterController.Body.Space IsNot mSpace Then
+                            .mCharacterController.Body.Space.Remove(.mCharacterController)
+                        End If
+                        mSpace.Add(.mCharacterController)
+                    Else
+                        Exit Sub
                     End If
-                ElseIf .pStaticMesh IsNot Nothing Then
-                    If .pStaticMesh.Space IsNot mSpace Then
-                        If .pStaticMesh.Space IsNot Nothing Then .pStaticMesh.Space.Remove(.pStaticMesh)
-                        mSpace.Add(.pStaticMesh)
-                    End If
-                ElseIf .mCharacterController IsNot Nothing Then
-                    If .mCharacterController.Body.Space IsNot Nothing AndAlso .mCharacterController.Body.Space IsNot mSpace Then
-                        .mCharacterController.Body.Space.Remove(.mCharacterController)
-                    End If
-                    mSpace.Add(.mCharacterController)
-                Else
-                    Exit Sub
-                End If
-            End With
-            If Not mBodies.Contains(Body) Then mBodies.Add(Body)
+                End With
+                If Not mBodies.Contains(Body) Then mBodies.Add(Body)
             End SyncLock
         End Sub
 

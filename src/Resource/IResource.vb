@@ -71,7 +71,8 @@ Friend Function Loading_Start() As Boolean
                 If mFileWatcher Is Nothing Then mFileWatcher = New Global.System.IO.FileSystemWatcher
                 With mFileWatcher
                     .NotifyFilter =
-                        Global.System.IO.NotifyFilters.LastWrite _
+                        Global.System.IO.NotifyFilters.LastAccess _
+                                            Or Global.System.IO.NotifyFilters.LastWrite _
                                             Or Global.System.IO.NotifyFilters.FileName _
                                             Or Global.System.IO.NotifyFilters.CreationTime
                     .Path = IO.Path.GetDirectoryName(spath)

@@ -182,13 +182,6 @@ Namespace Assimp
                     mesh.TextureCoordinateChannels(c).Add(New Vector3D(uv.X, If(flip, uv.Y, 1 - uv.Y), 0))
                 Next
             Next
-            For c As Integer = 0 To 7
-                accessor = p.GetVertexAccessor("COLOR_" & c)
-                If accessor Is Nothing Then Exit For
-                For Each col As N.Vector4 In accessor.AsColorArray(1.0F)
-                    mesh.VertexColorChannels(c).Add(New Color4D(col.X, col.Y, col.Z, col.W))
-                Next
-            Next
             If skin IsNot Nothing Then AddBones(mesh, p, skin)
             If (mSteps And PostProcessSteps.CalculateTangentSpace) <> 0 AndAlso Not mesh.HasTangentBasis Then CalculateTangents(mesh)
 

@@ -98,7 +98,6 @@ Namespace Assimp
         Public ReadOnly Property Tangents As New List(Of Vector3D)
         Public ReadOnly Property BiTangents As New List(Of Vector3D)
         Public ReadOnly Property TextureCoordinateChannels As List(Of Vector3D)() = NewChannels(Of Vector3D)()
-        Public ReadOnly Property VertexColorChannels As List(Of Color4D)() = NewChannels(Of Color4D)()
         Public ReadOnly Property Faces As New List(Of Face)
         Public ReadOnly Property Bones As New List(Of Bone)
 
@@ -155,10 +154,6 @@ Namespace Assimp
 
         Public Function HasTextureCoords(channel As Integer) As Boolean
             Return channel >= 0 AndAlso channel < 8 AndAlso TextureCoordinateChannels(channel).Count > 0
-        End Function
-
-        Public Function HasVertexColors(channel As Integer) As Boolean
-            Return channel >= 0 AndAlso channel < 8 AndAlso VertexColorChannels(channel).Count > 0
         End Function
 
         ''' <summary>All face indices in face order.</summary>
