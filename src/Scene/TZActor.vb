@@ -272,9 +272,9 @@ Namespace Scene
             Next
             'Ajout des children
             For i As Integer = 0 To mChildren.Count - 1
-                ' Exist is True when the clone has no child with this name. Mesh components have
-                ' already created Name~i children named after the clone, so they only collide when
-                ' the names are equal.
+                ' Sub-mesh children are skipped: the clone's own mesh components have already
+                ' made them. Exist is True when the clone has no child with this name.
+                If mChildren(i).HaveComponent(eComponentType.SubMesh) Then Continue For
                 Exist = True
                 For j As Integer = 0 To Result.mChildren.Count - 1
                     If .mChildren(j).Name = mChildren(i).Name Then
@@ -871,6 +871,7 @@ Namespace Scene
         End Get
         Set(value As TZActor)
             mTarget = value
+            Compute_Transform(True, False, True)
         End Set
     End Property
 
@@ -920,8 +921,8 @@ Namespace Scene
     ''' <remarks></remarks>
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Sub Add_Child(Child As TZActor)
-        ' Re-adding a child to its current parent does nothing. Child must not be Nothing.
-        If Child.mParent IsNot Nothing AndAlso Child.mParent Is Me Then Exit Sub
+        ' Re-adding a child already in this list does nothing. Child must not be Nothing.
+        If Child.mParent Is Me AndAlso mChildren.Contains(Child) Then Exit Sub
         ' Detaching takes the old parent's lock, not this one.
         If Child.mParent IsNot Nothing Then Child.mParent.Remove_Child(Child)
         SyncLock mLockChild
@@ -1028,6 +1029,7 @@ Namespace Scene
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Sub LookatNode(Target As TZActor)
         mTarget = Target
+        Compute_Transform(True, False, True)
     End Sub
 
 #End Region
@@ -1043,10 +1045,9 @@ Namespace Scene
             Return mTargetLook
         End Get
         Set(value As Vector3)
-            ' Setting this does not mark the transform dirty, so it is applied at the next
-            ' Transform_Down that actually rebuilds.
             mTargetLook = value
             mLookingTarget = True
+            Compute_Transform(True, False, True)
         End Set
     End Property
 
@@ -1063,12 +1064,12 @@ Namespace Scene
                 value = Matrix.Invert(mParent.Matrix_Absolut) * value
             End If
             ' Only the translation is copied back into mPosition; rotation and scale are not
-            ' written to mAngles or mScale. The value is replaced at the next rebuild.
+            ' written to mAngles or mScale. The value is replaced at the rebuild marked here.
             mMatrix_Relative = value
             mPosition.X = mMatrix_Relative.M41
             mPosition.Y = mMatrix_Relative.M42
             mPosition.Z = mMatrix_Relative.M43
-            Compute_Bounding()
+            Modified_Transform(True, False, False, False)
         End Set
     End Property
 
@@ -1083,9 +1084,8 @@ Namespace Scene
         Set(value As Matrix)
             SyncLock mLockMatrix
 
-                ' This setter does not mark the transform dirty. The value holds until something
-                ' else raises a flag, and then the next Transform_Down rebuilds it from S, P, R
-                ' and T.
+                ' Only the translation is kept: the flag raised below makes the next
+                ' Transform_Down rebuild the matrix from S, P, R and T with the new position.
                 mMatrix_Relative = value
 
                 ' The old position is kept in mVelocity and subtracted afterwards; going from
@@ -1096,7 +1096,7 @@ Namespace Scene
                 mPosition.Z = mMatrix_Relative.M43
                 mVelocity = mPosition - mVelocity
 
-                Compute_Bounding()
+                Modified_Transform(True, False, False, False)
             End SyncLock
         End Set
     End Property
@@ -1864,7 +1864,9 @@ Namespace Scene
     Friend Sub Update(ByRef Scene As TZScene)
         If Not mLoaded Then Exit Sub
 
-        ' The transform is refreshed before components update so that they read current matrices.
+        ' The transform is refreshed before components update so that they read current matrices;
+        ' an actor with a target is re-aimed at it each update.
+        If mTarget IsNot Nothing Then Compute_Transform(True, False)
         Transform_Down()
 
         mCurrentScene = Scene
@@ -1883,11 +1885,14 @@ Namespace Scene
             Next
         End If
         If Manager.mEngine.Optimize_Parallel_Update_Child Then
+            ' A child that a new component left unloaded and unstarted is started (and loaded) here.
             Parallel.For(0, mChildren.Count, Sub(index)
+                                                 mChildren(index).Start()
                                                  mChildren(index).Update(mCurrentScene)
                                              End Sub)
         Else
             For i As Integer = 0 To mChildren.Count - 1
+                mChildren(i).Start()
                 mChildren(i).Update(Scene)
             Next
         End If
@@ -2057,10 +2062,9 @@ Namespace Scene
     ''' </summary>
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Sub Remove_Component(Name As String)
-        For i As Integer = 0 To mComponents.Count - 1
-            ' The loop bound is fixed at entry while removals shrink the list; the i < Count test
-            ' keeps the index in range.
-            If i < mComponents.Count AndAlso mComponents(i).Name = Name Then
+        ' Backwards, so a removal does not skip the next component.
+        For i As Integer = mComponents.Count - 1 To 0 Step -1
+            If mComponents(i).Name = Name Then
                 Remove_Component(mComponents(i))
             End If
         Next

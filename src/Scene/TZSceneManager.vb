@@ -75,7 +75,8 @@ Public Class TZSceneManager
         End If
     End Sub
     Friend Sub Remove(ByVal Scene As TZScene)
-        If mList_Scene.ContainsKey(Scene.Name.ToLower()) Then
+        ' Only this scene's own entry is removed, not another scene registered under its name.
+        If mList_Scene.ContainsKey(Scene.Name.ToLower()) AndAlso mList_Scene(Scene.Name.ToLower()) Is Scene Then
             mList_Scene.Remove(Scene.Name.ToLower())
         End If
     End Sub

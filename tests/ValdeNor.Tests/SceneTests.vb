@@ -72,6 +72,7 @@ Public Class SceneTests
         Dim b = MakeScene("RegB")
         Assert.Same(a, scenes.Get_Scene("rega"))
         Dim dup As New TZScene("REGA")
+        dup.Dispose()
         Assert.Same(a, scenes.Get_Scene("RegA"))
         scenes.Rename("RegA", "RegB")
         Assert.Equal("RegA", a.Name)
@@ -112,6 +113,8 @@ Public Class SceneTests
         Dim grand As New TZActor("TreeGrand", New CountingBehavior("TreeScript"))
         root.Add_Child(child)
         grand.Attach(child)
+        Dim front = Cube("TreeFront", Vector3.Zero)
+        root.Add_Child(front)
         Dim scene = NewScene("Tree", root)
         Assert.Same(grand, scene.Get_Actor("TreeGrand"))
 
@@ -128,6 +131,11 @@ Public Class SceneTests
         Assert.NotSame(grand.GetBehavior, copyGrand.GetBehavior)
         Assert.Same(copyGrand, copyGrand.GetBehavior.Actor)
         Assert.Same(grand.GetBehavior, root.Clone("TreeShared").Get_Child("TreeGrand").GetBehavior)
+        ' A clone of a child joins its parent's children; a mesh actor's clone has one sub-mesh child, as its source.
+        root.Add_Child(front.Clone("TreeFront2"))
+        Assert.Equal(3, root.Child_Count)
+        Assert.Equal(1, root.Get_Child("TreeFront2").Child_Count)
+        Assert.Equal(1, front.Clone("TreeFront3", False, True).Child_Count)
 
         scene.Remove(root)
         Assert.Null(scene.Get_Actor("TreeRoot"))
@@ -138,7 +146,10 @@ Public Class SceneTests
         Dim parent As New TZActor("TrParent")
         Dim child As New TZActor("TrChild")
         child.Attach(parent)
-        Dim scene = NewScene("Tr", parent)
+        Dim looker As New TZActor("TrLook")
+        Dim target As New TZActor("TrTarget") With {.Position = New Vector3(0, 0, -5)}
+        Dim follower As New TZActor("TrFollow") With {.Position = New Vector3(0, 0, 1)}
+        Dim scene = NewScene("Tr", parent, looker, target, follower)
         parent.Position = New Vector3(10, 0, 0)
         child.Position = New Vector3(1, 0, 0)
         Near(New Vector3(11, 0, 0), child.Position)
@@ -164,20 +175,23 @@ Public Class SceneTests
         Near(New Vector3(0, 0, -1), Vector3.TransformNormal(New Vector3(1, 0, 0), q.Matrix_Absolut))
         Near(New Vector3(0, CSng(Math.PI / 2), 0), q.Angles)
 
-        Dim looker As New TZActor("TrLook")
         looker.LookAt = New Vector3(5, 0, 0)
-        looker.Position = New Vector3(0, 0, 0.0001F)
         Near(New Vector3(1, 0, 0), Dir(looker))
-        Dim target As New TZActor("TrTarget") With {.Position = New Vector3(0, 0, -5)}
-        Dim follower As New TZActor("TrFollow") With {.Target = target}
-        follower.Position = New Vector3(0, 0, 1)
+        looker.Matrix_Relative = Matrix.Translation(1, 2, 3)
+        Near(New Vector3(1, 2, 3), looker.Position)
+        follower.Target = target
         Near(New Vector3(0, 0, -1), Dir(follower))
+        target.Position = New Vector3(0, 0, 6)
+        F.Frame()
+        Near(New Vector3(0, 0, 1), Dir(follower))
     End Sub
 
     <Fact>
     Public Sub Behavior_Gets_Start_Update_Render_And_Destroy()
         Dim script As New CountingBehavior("BhScript")
         Dim actor As New TZActor("BhActor", script)
+        Dim child As New TZActor("BhChild")
+        child.Attach(actor)
         NewScene("Bh", actor)
         F.Frame()
         F.Frame()
@@ -197,6 +211,12 @@ Public Class SceneTests
         script.Enable = True
         F.Frame()
         Assert.Equal(4, script.Updates)
+        ' A behaviour added at run time to a child actor loads and starts as on a root actor.
+        Dim late As New CountingBehavior("BhLate")
+        child.Add_Component(late)
+        F.Frame()
+        Assert.True(child.Loaded AndAlso late.Loaded)
+        Assert.Equal(1, late.Starts)
 
         NewScene("Bh2")
         Assert.Equal(1, script.Destroys)
@@ -351,6 +371,7 @@ Public Class SceneTests
         Dim script As New CountingBehavior("CmpScript")
         actor.Add_Component(light)
         actor.Add_Component(script)
+        actor.Add_Component(New CountingBehavior("CmpScript"))
         NewScene("Cmp", actor)
         Assert.True(light.Loaded AndAlso script.Loaded AndAlso actor.GetMesh.Loaded AndAlso actor.Loaded(True))
         Assert.True(actor.HaveComponent(eComponentType.Light))
