@@ -38,6 +38,7 @@ Public Class TZPostRender
 
     Private mInited As Boolean = False
     Private mCurrentViewport As Vector2
+    Private mCurrentViewport_Effect As Vector2
     Private mTextureFormat As eTexFormat
     Private mTexture_Factor As Single
 
@@ -55,6 +56,7 @@ Public Class TZPostRender
         mInited = True
         mCurrentViewport.X = Manager.mEngine.Viewport_Width
         mCurrentViewport.Y = Manager.mEngine.Viewport_Height
+        mCurrentViewport_Effect = mCurrentViewport
         ' The scene target always keeps the full viewport size; the index suffix keeps texture
         ' names distinct between instances.
         Rtt_Texture_Source = Manager.mTextures.Create_TextureTarget(Manager.mEngine.Viewport_Width, Manager.mEngine.Viewport_Height, "PostRender_Source" & Manager.mIndex.Get_Index, eTexFormat.D32F_Lockable, True)
@@ -82,8 +84,8 @@ Public Class TZPostRender
         Rtt_Source.Device_Stencil = False
     End Sub
     Private Sub Resize_Destination()
-        mCurrentViewport.X = Manager.mEngine.Viewport_Width
-        mCurrentViewport.Y = Manager.mEngine.Viewport_Height
+        mCurrentViewport_Effect.X = Manager.mEngine.Viewport_Width
+        mCurrentViewport_Effect.Y = Manager.mEngine.Viewport_Height
         Dim i As Integer
         For i = 0 To mTexture.Count - 1
             mTexture(i).Texture.Resize(Manager.mEngine.Viewport_Width * mTexture_Factor, Manager.mEngine.Viewport_Height * mTexture_Factor)
@@ -116,7 +118,7 @@ Public Class TZPostRender
     Public Sub Process()
         If Not mInited Then Init()
         If Manager.mEngine.CanRender = False Then Exit Sub
-        If mCurrentViewport <> New Vector2(Manager.mEngine.Viewport_Width, Manager.mEngine.Viewport_Height) Then Resize_Destination()
+        If mCurrentViewport_Effect <> New Vector2(Manager.mEngine.Viewport_Width, Manager.mEngine.Viewport_Height) Then Resize_Destination()
         ' Blending is off so every pass overwrites its target instead of mixing with what was
         ' there.
         Manager.mStates.Blend_Disable()
@@ -133,8 +135,11 @@ Public Class TZPostRender
             mPassCount = v.Shader.Begin()
             ' The quad has no object transform or material, so identity and the empty material are
             ' sent.
-            v.Shader.HLSL.Sender.Set_Need(Matrix.Identity, v.Shader, Manager.mTextures.Material_Empty)
-            v.Shader.ApplyAuto()
+            ' Only a shader made with AutoSearch has a Sender.
+            If v.Shader.HLSL.AutoSearch Then
+                v.Shader.HLSL.Sender.Set_Need(Matrix.Identity, v.Shader, Manager.mTextures.Material_Empty)
+                v.Shader.ApplyAuto()
+            End If
             If v.WithSource = True Then v.Shader.SendValue("SOURCE_MAP", mTexture(If(mFirst_Pass, 1, 0)))
             For k = 0 To mPassCount - 1
                 v.Shader.ApplyPass(k)

@@ -107,7 +107,7 @@ Namespace Graphics
         ''' </summary>
         Public Sub Render_Begin()
             If mInited = False Then Init()
-            Manager.mEngine.mImmediateContext.Rasterizer.SetViewports(mViewport)
+            Manager.mEngine.Set_Viewport(mViewport)
         End Sub
 
         Public Sub Set_Face(ByVal Face As Integer)

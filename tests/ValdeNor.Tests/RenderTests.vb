@@ -79,6 +79,7 @@ Public Class RenderTests
         F.Frame(Sub()
                     rc.Render_Begin()
                     Assert.Equal(32.0F, View().Width)
+                    Assert.Equal(32, F.Engine.Viewport_Width())
                     For face As Integer = 0 To 5
                         rc.Set_Face(face, colors(face))
                         Assert.Equal(face, CType(Field(Targets()(0), "mDescription"), SlimDX.Direct3D11.RenderTargetViewDescription).FirstArraySlice)
@@ -93,8 +94,10 @@ Public Class RenderTests
 
     <Fact>
     Public Sub Post_Render_Runs_Its_Shaders_In_Order()
-        Dim first As New ValdeNor.Shader.TZShader("string://technique11 a {}", "PostFirst")
-        Dim second As New ValdeNor.Shader.TZShader("string://technique11 b {}", "PostSecond")
+        Dim fx As String = IO.Path.Combine(IO.Path.GetTempPath(), "post_second.fx")
+        IO.File.WriteAllText(fx, "Texture2D SOURCE_MAP;" & vbLf & "cbuffer c { float4 VIEWPORT_SIZE; }" & vbLf & "technique11 b {}")
+        Dim first As New ValdeNor.Shader.TZShader("string://technique11 a {}", "PostFirst", False)
+        Dim second As New ValdeNor.Shader.TZShader(fx, "PostSecond")
         Dim pr As New Graphics.TZPostRender(eTexFormat.R8G8B8A8_UNorm, 0.5)
         pr.Add_Shader(first, False)
         pr.Add_Shader(New ValdeNor.Shader.TZShader("missing_post_shader.fx", "PostMissing"), True)
@@ -120,6 +123,10 @@ Public Class RenderTests
             Assert.Equal(400.0F, View().Width)
             Assert.Same(CType(Field(pr, "Rtt_Texture_Source"), ValdeNor.Texture.TZTexture).Texture.ShaderResource.Resource, Field(Targets()(0), "mResource"))
             pr.Render_End()
+            pr.Process()
+            ' the effect targets follow the resize too, and the shader is sent their viewport
+            Assert.Equal(New Size(200, 150), New Size(pr.Texture.Width, pr.Texture.Height))
+            Assert.Equal(New SlimDX.Vector4(0, 0, 200, 150), Sent(second, "VIEWPORT_SIZE"))
             F.Engine.Render_End(id, True)
         Finally
             F.Engine.CurrentTargetID = 0

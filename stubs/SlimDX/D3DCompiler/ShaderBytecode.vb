@@ -7,6 +7,8 @@ Namespace SlimDX.D3DCompiler
         Inherits ComObject
 
         Private ReadOnly mBytes As Byte()
+        ''' <summary>The source text it was compiled from; Nothing for compiled bytes.</summary>
+        Friend Source As String
 
         Private Sub New(bytes As Byte())
             mBytes = bytes
@@ -30,7 +32,7 @@ Namespace SlimDX.D3DCompiler
 
         Public Shared Function Compile(source As Byte(), profile As String, shaderFlags As ShaderFlags, effectFlags As EffectFlags, defines As ShaderMacro(), include As Include, ByRef compilationErrors As String) As ShaderBytecode
             compilationErrors = ""
-            Return New ShaderBytecode(CType(source.Clone(), Byte()))
+            Return New ShaderBytecode(CType(source.Clone(), Byte())) With {.Source = System.Text.Encoding.UTF8.GetString(source)}
         End Function
 
         Public Shared Function Compile(source As String, entryPoint As String, profile As String, shaderFlags As ShaderFlags, effectFlags As EffectFlags, defines As ShaderMacro(), include As Include, ByRef compilationErrors As String) As ShaderBytecode

@@ -1,5 +1,7 @@
 ' Stand-in for SlimDX's Direct3D 11 renderer: an effect accepts any bytecode, has a one-pass technique for any
-' name and a variable for any name; variables store what is set on them.
+' name and a variable for any name; variables store what is set on them. An effect built from source lists as its
+' global variables the ones the source declares (name and type), found by a deliberately small reader of the
+' source, not a compiler; compiled bytes declare none.
 Imports SlimDX.D3DCompiler
 
 Namespace SlimDX.Direct3D11
@@ -12,9 +14,70 @@ Namespace SlimDX.Direct3D11
         Private ReadOnly mTechniques As New Dictionary(Of String, EffectTechnique)
 
         Public Sub New(device As Device, data As ShaderBytecode)
+            If data.Source Is Nothing Then Exit Sub
+            For Each v In Declared(data.Source)
+                If mVariables.ContainsKey(v.Key) Then Continue For
+                mVariables.Add(v.Key, New EffectVariable.Storage With {.Name = v.Key, .Type = v.Value})
+                mOrder.Add(v.Key)
+            Next
         End Sub
 
-        ''' <summary>Counts the variables and constant buffers asked for so far, and the one technique.</summary>
+        ''' <summary>
+        ''' The global variables a source declares, in order, as name and type: declarations at file level or in a
+        ''' cbuffer/tbuffer, skipping comments, preprocessor lines, functions, structs, techniques, typedefs and
+        ''' static variables. There is no preprocessing.
+        ''' </summary>
+        Private Shared Function Declared(source As String) As List(Of KeyValuePair(Of String, String))
+            Dim list As New List(Of KeyValuePair(Of String, String))
+            Dim code As String = Text.RegularExpressions.Regex.Replace(source, "//[^\n]*|/\*.*?\*/|^[ \t]*#[^\n]*", " ", Text.RegularExpressions.RegexOptions.Singleline Or Text.RegularExpressions.RegexOptions.Multiline)
+            Dim statement As New System.Text.StringBuilder
+            Dim angle, depth As Integer
+            Dim i As Integer = 0
+            While i < code.Length
+                Dim c As Char = code(i)
+                If c = "<"c Then angle += 1
+                If c = ">"c AndAlso angle > 0 Then angle -= 1
+                If c = "{"c AndAlso angle = 0 Then
+                    Dim head As String = statement.ToString().Trim()
+                    If Text.RegularExpressions.Regex.IsMatch(head, "^[ct]buffer\b") Then
+                        statement.Clear() ' the buffer's declarations are globals
+                    Else
+                        ' a body, a state block or an initializer list is skipped whole
+                        depth = 0
+                        Do
+                            If code(i) = "{"c Then depth += 1
+                            If code(i) = "}"c Then depth -= 1
+                            i += 1
+                        Loop Until depth = 0 OrElse i = code.Length
+                        i -= 1
+                        If head.Contains("(") OrElse Text.RegularExpressions.Regex.IsMatch(head, "^(struct|class|interface|technique\w*|fxgroup)\b") Then statement.Clear()
+                    End If
+                ElseIf c = "}"c AndAlso angle = 0 Then
+                    statement.Clear() ' the end of a cbuffer
+                ElseIf c = ";"c AndAlso angle = 0 Then
+                    AddDeclared(statement.ToString(), list)
+                    statement.Clear()
+                Else
+                    statement.Append(c)
+                End If
+                i += 1
+            End While
+            Return list
+        End Function
+
+        ''' <summary>Adds the names one declaration statement declares: modifiers, a type, then names.</summary>
+        Private Shared Sub AddDeclared(statement As String, list As List(Of KeyValuePair(Of String, String)))
+            Dim m = Text.RegularExpressions.Regex.Match(statement, "^\s*((?:(?:static|const|uniform|shared|extern|volatile|row_major|column_major|precise|groupshared|typedef)\s+)*)(\w+(?:\s*<[^>]*>)?)\s+(\w+)\s*(\[[^\]]*\])?")
+            If Not m.Success OrElse Text.RegularExpressions.Regex.IsMatch(m.Groups(1).Value, "static|typedef") Then Exit Sub
+            list.Add(New KeyValuePair(Of String, String)(m.Groups(3).Value, m.Groups(2).Value & m.Groups(4).Value))
+            ' further names after commas, once calls, annotations and strings are taken out
+            Dim rest As String = Text.RegularExpressions.Regex.Replace(statement.Substring(m.Length), "\([^()]*\)|<[^<>]*>|""[^""]*""", "")
+            For Each more As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(rest, ",\s*([A-Za-z_]\w*)\s*(\[[^\]]*\])?")
+                list.Add(New KeyValuePair(Of String, String)(more.Groups(1).Value, m.Groups(2).Value & more.Groups(2).Value))
+            Next
+        End Sub
+
+        ''' <summary>Counts the declared global variables and the constant buffers asked for so far, and the one technique.</summary>
         Public ReadOnly Property Description As EffectDescription
             Get
                 Return New EffectDescription With {.GlobalVariableCount = mOrder.Count, .ConstantBufferCount = mConstantBuffers.Count, .TechniqueCount = 1}
@@ -23,10 +86,7 @@ Namespace SlimDX.Direct3D11
 
         Public Function GetVariableByName(name As String) As EffectVariable
             SyncLock mVariables
-                If Not mVariables.ContainsKey(name) Then
-                    mVariables.Add(name, New EffectVariable.Storage With {.Name = name})
-                    mOrder.Add(name)
-                End If
+                If Not mVariables.ContainsKey(name) Then mVariables.Add(name, New EffectVariable.Storage With {.Name = name})
                 Return New EffectVariable(mVariables(name))
             End SyncLock
         End Function
@@ -103,6 +163,8 @@ Namespace SlimDX.Direct3D11
     Public Class EffectVariable
         Friend Class Storage
             Friend Name As String
+            ''' <summary>The type the source declares, such as float4x4 or Texture2D; Nothing for an undeclared name.</summary>
+            Friend Type As String
             Friend Value As Object
         End Class
 
