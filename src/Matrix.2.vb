@@ -690,7 +690,7 @@ Public Structure Quaternion
     ''' </summary>
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Sub Rotate(ByVal Yaw As Single, ByVal Pitch As Single, ByVal Roll As Single)
-        SlimDX.Quaternion.RotationYawPitchRoll(TZGlobal.Maths.RadtoDeg(Yaw), TZGlobal.Maths.RadtoDeg(Pitch), TZGlobal.Maths.RadtoDeg(Roll), mQuaternion)
+        SlimDX.Quaternion.RotationYawPitchRoll(Yaw, Pitch, Roll, mQuaternion)
     End Sub
 
     <MethodImpl(MethodImplOptions.AggressiveInlining)>

@@ -371,7 +371,7 @@ Public NotInheritable Class TZGlobal
 
         <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
         Public Shared Function Get_Angle(ByVal X As Single, ByVal Y As Single) As Single
-            Return Math.Atan2(X, Y)
+            Return Math.Atan2(Y, X)
         End Function
 
         ''' <summary>

@@ -182,7 +182,7 @@ Public Structure Vector3
     End Function
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Shared Function Scale(Source As Vector3, ScaleFactor As Single) As Vector3
-        Return New Vector3(Source.X / ScaleFactor, Source.Y / ScaleFactor, Source.Z / ScaleFactor)
+        Return New Vector3(Source.X * ScaleFactor, Source.Y * ScaleFactor, Source.Z * ScaleFactor)
     End Function
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Shared Function Multiply(Left As Vector3, Right As Vector3) As Vector3

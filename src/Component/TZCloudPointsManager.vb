@@ -288,13 +288,16 @@ Friend Class TZCloudPointsManager
 
         If Count = 0 Then Exit Sub
         ' Example: 10 points, index 3, Count 4 gives a new length of 6. Items 0..2 are kept, then
-        ' 7..9 move to 3..5.
+        ' 7..9 move to 3..5; a cloud saved at 7 now starts at 3.
         Dim tmp() As Vector3 = New Vector3(mArrayPoints.Count - Count - 1) {}
 
         Array.Copy(Me.mArrayPoints, 0, tmp, 0, index)
         Array.Copy(Me.mArrayPoints, index + Count, tmp, index, Me.mArrayPoints.Count - (index + Count))
         Me.mArrayPoints = Nothing
         Me.mArrayPoints = tmp
+        For Each C As TZCloudPoints In Me.mCP_Sender
+            If C.mIndexArrayPoint > index Then C.mIndexArrayPoint -= Count
+        Next
 
     End Sub
 
@@ -308,6 +311,9 @@ Friend Class TZCloudPointsManager
         Me.mArrayPoints = tmp.ToArray
         tmp.Clear()
         tmp = Nothing
+        For Each C As TZCloudPoints In Me.mCP_Sender
+            If C.mIndexArrayPoint > index Then C.mIndexArrayPoint -= Count
+        Next
 
     End Sub
 

@@ -78,7 +78,7 @@ Namespace Component
                 'Have to reload the text :)
                 Dim mSize As Vector2 = Font.Text_Size(mText, 0.5, ColorSeparator)
                 Geometry_Reset()
-                Geometry_Analyze(New Cube(Vector3.Vector2(Text_Position - mSize, 0.5), mSize.XYZ))
+                Geometry_Analyze(New Cube(Vector3.Vector2(Text_Position - mSize, 0.5), (Text_Position + mSize).XYZ))
             End Set
         End Property
         Public Property DepthTest As Boolean
@@ -129,7 +129,7 @@ Namespace Component
             ' Font must be set before Load, because it is used here without a check.
             Dim mSize As Vector2 = Font.Text_Size(mText, 0.5, ColorSeparator)
             Geometry_Reset()
-            Geometry_Analyze(New Cube(Vector3.Vector2(Text_Position - mSize, 0.5), mSize.XYZ))
+            Geometry_Analyze(New Cube(Vector3.Vector2(Text_Position - mSize, 0.5), (Text_Position + mSize).XYZ))
 
             Load_Done()
         End Sub

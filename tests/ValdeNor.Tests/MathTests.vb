@@ -67,6 +67,15 @@ Public Class MathTests
     End Sub
 
     <Fact>
+    Public Sub Scale_Multiplies_Rotate_Takes_Radians_Angle_Of_XY_Starts_At_X()
+        Near(New Vector3(4, 8, 12), Vector3.Scale(New Vector3(2, 4, 6), 2))
+        Dim q As New Quaternion
+        q.Rotate(CSng(Math.PI / 2), 0, 0)
+        Near(New Vector3(1, 0, 0), q.Forward)
+        Assert.Equal(CSng(Math.PI / 2), TZGlobal.Maths.Get_Angle(0, 1), 4)
+    End Sub
+
+    <Fact>
     Public Sub Planes_FrustumFromViewProjection()
         Dim planes(5) As Plane
         TZFrustum.Build_From_Cone(New Vector3(0, 0, -10), New Vector3(0, 0, 1), CSng(Math.PI / 2), 1, 1, 100, planes)

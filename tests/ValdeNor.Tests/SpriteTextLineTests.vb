@@ -189,6 +189,19 @@ Public Class SpriteTextLineTests
     End Sub
 
     <Fact>
+    Public Sub Text_Bounds_Are_Centred_On_Text_Position()
+        Dim label As New TZText("PlacedText") With {.Font = F.Engine.mText, .Text = "AB", .Text_Position = New Vector2(100, 0)}
+        Load("PlacedTextScene", New TZActor("PlacedTextActor", label))
+        Dim width As Single = F.Engine.mText.Text_Size("AB", 1, "~").X
+        ' Built by Load, then again by the Text setter.
+        For n As Integer = 0 To 1
+            Assert.Equal(100, (label.Geometry_Max.X + label.Geometry_Min.X) / 2, 3)
+            Assert.Equal(width, label.Geometry_Max.X - label.Geometry_Min.X, 3)
+            label.Text = "AB"
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Lines_Queue_Shapes_In_Auto_Clear_And_Persistent_Lists_And_Debug_Views_Draw_Through_Them()
         Dim lines As Line.TZLineRender = Manager.TZManager.Instance.mLines
         Dim cube As New TZMesh("LineCube")
@@ -317,5 +330,20 @@ Public Class SpriteTextLineTests
         Next
         F.Engine.CloudsPoint_Clear_BrutForce()
         Assert.Null(F.Engine.Get_CloudPoints())
+    End Sub
+
+    <Fact>
+    Public Sub CloudPoints_Clear_Every_Saved_Cloud_When_The_First_Saved_Clears_First()
+        Dim a As New TZCloudPoints("CloudA", 100, True), b As New TZCloudPoints("CloudB", 50, True)
+        Load("CloudsScene", New TZActor("CloudA", a), New TZActor("CloudB", b) With {.Position = New Vector3(0, 50, 0)})
+        For Each clear As Action In New Action() {AddressOf F.Engine.CloudsPoints_Clear_All_New_1, AddressOf F.Engine.CloudsPoints_Clear_All_New_2}
+            F.Frame()
+            a.Set_Points({Vector3.One, Vector3.One})
+            b.Set_Points({Vector3.One})
+            Dim length As Integer = F.Engine.Get_CloudPoints().Length
+            clear()
+            Assert.Equal(length - 3, F.Engine.Get_CloudPoints().Length)
+            Assert.DoesNotContain(New Vector3(1, 51, 1), F.Engine.Get_CloudPoints())
+        Next
     End Sub
 End Class
