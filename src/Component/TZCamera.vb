@@ -262,9 +262,6 @@ Public Class TZCamera
             End If
             mEye += mForwards * dz
 
-            ' The world-space step just taken is added into m_currentVelocity, so the next
-            ' Update_Position displacement includes it.
-            m_currentVelocity += (mEye - mActor.Position)
             mActor.Position = mEye
 
             UpdateViewMatrix()
@@ -828,14 +825,18 @@ Public Class TZCamera
             ' Camera is no longer moving along the x axis.
 
             If m_currentVelocity.X > 0.0F Then
-                ' With no input, the speed is set to zero only once one more deceleration step
-                ' would carry it past zero.
+                ' With no input, the speed drops by one deceleration step, and is set to zero
+                ' once that step would carry it past zero.
                 If m_currentVelocity.X - m_acceleration.X * elapsedTimeSec < 0.0F Then
                     m_currentVelocity.X = 0.0F
+                Else
+                    m_currentVelocity.X -= m_acceleration.X * elapsedTimeSec
                 End If
             Else
                 If m_currentVelocity.X + m_acceleration.X * elapsedTimeSec > 0.0F Then
                     m_currentVelocity.X = 0.0F
+                Else
+                    m_currentVelocity.X += m_acceleration.X * elapsedTimeSec
                 End If
             End If
         End If
@@ -858,10 +859,14 @@ Public Class TZCamera
             If m_currentVelocity.Y > 0.0F Then
                 If m_currentVelocity.Y - m_acceleration.Y * elapsedTimeSec < 0.0F Then
                     m_currentVelocity.Y = 0.0F
+                Else
+                    m_currentVelocity.Y -= m_acceleration.Y * elapsedTimeSec
                 End If
             Else
                 If m_currentVelocity.Y + m_acceleration.Y * elapsedTimeSec > 0.0F Then
                     m_currentVelocity.Y = 0.0F
+                Else
+                    m_currentVelocity.Y += m_acceleration.Y * elapsedTimeSec
                 End If
             End If
         End If
@@ -883,10 +888,14 @@ Public Class TZCamera
             If m_currentVelocity.Z > 0.0F Then
                 If m_currentVelocity.Z - m_acceleration.Z * elapsedTimeSec < 0.0F Then
                     m_currentVelocity.Z = 0.0F
+                Else
+                    m_currentVelocity.Z -= m_acceleration.Z * elapsedTimeSec
                 End If
             Else
                 If m_currentVelocity.Z + m_acceleration.Z * elapsedTimeSec > 0.0F Then
                     m_currentVelocity.Z = 0.0F
+                Else
+                    m_currentVelocity.Z += m_acceleration.Z * elapsedTimeSec
                 End If
             End If
         End If
@@ -1099,16 +1108,12 @@ Public Class TZCamera
             Case eCameraProjection.Perspective
                 ' The ByRef Center is only filled on the perspective path. The orthographic call
                 ' receives a fresh vector instead.
-                Return Maths.CalculateFrustumCorner(mActor.Position, m_zAxis, m_znear, m_zfar, m_fovx, m_aspectRatio, m_yAxis, Center)
+                Return Maths.CalculateFrustumCorner(mActor.Position, m_zAxis, m_znear, m_zfar, m_fovx, If(AutoAspect, CSng(mManager.mEngine.Viewport_Width / mManager.mEngine.Viewport_Height), m_aspectRatio), m_yAxis, Center)
 
             Case Else
+                ' The extent is the one Built_Proj last used: its size times the zoom.
                 Return Maths.CalculateFrustumCornerOrthographic(mActor.Position, m_zAxis, m_znear, m_zfar,
-                                                                If(mManager.mEngine.mCamera_Active.mGuid = mGuid,
-                                                                   mManager.mEngine.Viewport_Width,
-                                                                   mManager.mEngine.mResolution_Width),
-                                                                If(mManager.mEngine.mCamera_Active.mGuid = mGuid,
-                                                                   mManager.mEngine.Viewport_Height,
-                                                                   mManager.mEngine.mResolution_Height),
+                                                                mWidth * mOrthographic_Zoom, mHeight * mOrthographic_Zoom,
                                                                  m_yAxis, New Vector3())
         End Select
 
@@ -1256,7 +1261,7 @@ Public Class TZCamera
     Private Sub Update()
         'UPDATE ONLY IF CAMERA GAME IS ACTIVE
 
-        If Not mManager.mEngine.camera_Forced Then
+        If Not mManager.mEngine.camera_Forced AndAlso mActor.mCurrentScene.mCameraActor_Main Is Me Then
             mManager.mEngine.Camera_Update(Me)
         End If
 

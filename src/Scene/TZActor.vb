@@ -611,10 +611,12 @@ Namespace Scene
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Private Sub Rustine_Camera()
         If HaveComponent(eComponentType.Camera) Then
+            ' The view is the inverse of the actor's rotation, built as Transform_Down builds R
+            ' (mAngles.X is the pitch, Y the yaw).
             If mUseQuaternion Then
-                GetCamera.Correct_Camera(mRotation)
+                GetCamera.Correct_Camera(Quaternion.Conjugate(mRotation))
             Else
-                GetCamera.Correct_Camera(Quaternion.RotationYawPitchRoll(mAngles.X, mAngles.Y, mAngles.Z))
+                GetCamera.Correct_Camera(Quaternion.Conjugate(Quaternion.RotationYawPitchRoll(mAngles.Y, mAngles.X, mAngles.Z)))
             End If
         End If
     End Sub
@@ -1207,8 +1209,8 @@ Namespace Scene
                             ' representations agree after every rebuild.
                             mAngles = Quaternion.ToEuler(mRotation) * TZGlobal.Maths.DegToRad()
                         Else
-                            ' SlimDX takes (yaw, pitch, roll) here, so mAngles.X is used as yaw, Y
-                            ' as pitch and Z as roll.
+                            ' This overload takes (pitch, yaw, roll), so mAngles.X is the pitch, Y
+                            ' the yaw and Z the roll.
                             R = Matrix.RotationYawPitchRoll(mAngles.X, mAngles.Y, mAngles.Z)
                             mRotation = Quaternion.FromEuler(mAngles)
                         End If
@@ -1344,12 +1346,13 @@ Namespace Scene
                         Select Case mComponents(i).mComponentType
                             Case eComponentType.Light
                                 Dim Light As Component.TZLight = CType(mComponents(i), Component.TZLight)
-                                ' A spot light contributes its full range along Direction. Other
-                                ' lights pass half their range; a range of 20 passes 10.
+                                ' A spot light contributes its full range along its local
+                                ' forward axis (the absolute matrix turns it). Other lights reach
+                                ' their range all around.
                                 If Light.Type = eLight_Type.Spot Then
-                                    mGeometry_Components.Analyze(Vector3.Zero, Light.Range, Direction)
+                                    mGeometry_Components.Analyze(Vector3.Zero, Light.Range, New Vector3(0, 0, 1))
                                 Else
-                                    mGeometry_Components.Analyze(Vector3.Zero, Light.Range * 0.5F)
+                                    mGeometry_Components.Analyze(Vector3.Zero, Light.Range)
                                 End If
                             Case Else
                                 mGeometry_Components.Analyze(mComponents(i).Geometry_Min)

@@ -72,7 +72,7 @@ Namespace Scene
 
 
         Private mCurrentActorID As Integer
-        Private mCameraActor_Main As Component.TZCamera
+        Friend mCameraActor_Main As Component.TZCamera
 
 #End Region
 

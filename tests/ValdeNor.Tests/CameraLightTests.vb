@@ -106,6 +106,14 @@ Public Class CameraLightTests
         cam.Set_CurrentVelocity(0.0000001F, 0, 0)
         cam.Update_Position(Vector3.Zero, 0.5F)
         Near(V(0, 0, 1.5F), actor.Position)
+
+        ' Released input: the camera slows down (0.22 + 0.18 + 0.14 + 0.1 + 0.06) and stops.
+        cam.Set_CurrentVelocity(0, 0, 2)
+        For n As Integer = 1 To 40
+            cam.Update_Position(Vector3.Zero, 0.1F)
+        Next
+        Near(V(0, 0, 2.2F), actor.Position)
+        Assert.Equal(0.0F, cam.m_currentVelocity.Z, 5)
     End Sub
 
     <Fact>
@@ -126,6 +134,7 @@ Public Class CameraLightTests
                     visible(3) = cam.Frustrum.Sphere_Visible(V(9, 0, 5), 0.5F)
                 End Sub)
         Assert.Equal({True, False, False, False}, visible)
+        Near(V(-4 / 3.0F, -1, 1), cam.FrustumPoints()(0))
 
         cam.AutoAspect = False
         cam.Aspect = 1
@@ -148,6 +157,8 @@ Public Class CameraLightTests
         p = cam.Matrix_Projection
         Assert.Equal(2.0F / 320, p.M11, 5)
         Assert.Equal(0.1F, p.M33, 5)
+        ' Between frames too; the 320x240 span, widened by the corners' 10% margin.
+        Near(V(-176, -132, 0.5F), cam.FrustumPoints()(0))
         Assert.Equal(2.0F / 50, cam.Matrix_Projection(100, 60).M11, 5)
     End Sub
 
@@ -181,6 +192,51 @@ Public Class CameraLightTests
         End Try
         F.Frame(Sub() seen(2) = F.Engine.Camera_Active)
         Assert.Same(cam, seen(2))
+    End Sub
+
+    <Fact>
+    Public Sub Only_The_Scene_Camera_Is_Active_And_Looks_Where_Its_Actor_Faces()
+        Dim other As New TZCamera("CL_Two_Other")
+        Dim otherActor As New TZActor("CL_Two_OtherActor", other) With {.Rotation = V(0, 90, 0)}
+        Dim cam As TZCamera = Start("CL_Two", otherActor)
+        Dim seen As New List(Of TZCamera)
+        F.Frame()
+        For Each main As TZCamera In {cam, other, cam}
+            main.mActor.Scene.Set_Camera(main.mActor)
+            seen.Clear()
+            For n As Integer = 1 To 3
+                F.Frame(Sub() seen.Add(F.Engine.Camera_Active))
+            Next
+            Assert.All(seen, Sub(c) Assert.Same(main, c))
+        Next
+        Near(V(1, 0, 0), other.Direction)
+        Try
+            F.Engine.Camera_Debug_Enable(other) = True
+            F.Frame()
+            Near(V(1, 0, 0), F.Engine.Camera_Debug.Direction)
+        Finally
+            F.Engine.Camera_Debug_Enable(other) = False
+        End Try
+        otherActor.RotationQ = Quaternion.RotationAxis(V(0, 1, 0), Rad(-90))
+        Assert.Equal(-1.0F, other.Matrix_View.M13, 4)
+    End Sub
+
+    <Fact>
+    Public Sub Light_Bounds_Reach_The_Range()
+        Dim cube As New TZMesh("CL_LB_Cube")
+        cube.Create_Cube(1, 1, 1)
+        Dim point As New TZLight("CL_LB_Point") With {.Range = 20}
+        Dim spot As New TZActor("CL_LB_SpotActor", New TZLight("CL_LB_Spot") With {.Type = eLight_Type.Spot, .Range = 30}) With {.Position = V(-3, 0, 0), .Direction = V(1, 0, 0)}
+        Dim cam As TZCamera = Start("CL_LB", New TZActor("CL_LB_CubeActor", cube) With {.Position = V(0, 0, 5)},
+             New TZActor("CL_LB_PointActor", point) With {.Position = V(0, 0, -19)}, spot)
+        cam.LookAt(V(0, 0, 0), V(0, 0, 1))
+        Dim count As Integer
+        For n As Integer = 1 To 2
+            F.Frame(Sub() count = Field(Of Integer)(F.Engine, "mLightCount"))
+        Next
+        ' The point light 19 behind the eye reaches 1 into the view.
+        Assert.Equal(2, count)
+        Near(V(12, 0, 0), spot.Bounding_Sphere.Center)
     End Sub
 
     <Fact>
