@@ -206,7 +206,7 @@ Namespace Audio
             Dim St As New Struct_Sound
             St.Stream = New WaveStream(FileName)
             'trouve longueur son ecouté en millisecondes
-            St.Duration = St.Stream.Length / St.Stream.Format.AverageBytesPerSecond * 1000
+            St.Duration = St.Stream.Length / mWaveformat.AverageBytesPerSecond * 1000
             St.Delay_Factor = DelayFactor
             St.Volume = 1.0F
             St.filename = FileName

@@ -104,8 +104,7 @@ Namespace Component
             }
             mEmitter.Position = mActor.Position.mVector3
 
-            ' This reference is paired with the Release in Unload.
-            mSoundData.Add_Ref()
+            ' The reference the resource manager's Load took is paired with the Release in Unload.
             With mManager.Threads : .OnLoadSound -= 1 : End With
             Load_Done()
         End Sub
@@ -130,12 +129,13 @@ Namespace Component
             ' A sound whose file failed to load counts as loaded but has no voice or emitter.
             If mSoundData.Load_Failed Then Exit Sub
             With mEmitter
+                ' An actor that has not moved since the last update is still, whatever its last move was.
+                .Velocity = If(.Position.Equals(mActor.Position.mVector3), New SlimDX.Vector3, mActor.Velocity.mVector3)
                 .Position = mActor.Position.mVector3
                 .OrientFront = mActor.Direction.mVector3
                 .OrientTop = mActor.Up.mVector3
                 .ChannelCount = 1
                 .CurveDistance = 1
-                .Velocity = mActor.Velocity.mVector3
             End With
 
             If (mManager.mEngine.ElapsedMilliseconds - mSaved_Time) >= mManager.mSounds.Update_Time Then
@@ -149,13 +149,13 @@ Namespace Component
         End Sub
 
         ''' <summary>
-        ''' With WaitStopped, a call while stopped does nothing. Every other call submits the whole
-        ''' buffer again and starts the voice.
+        ''' With WaitStopped, a call while playing does nothing. A sound whose file failed to load
+        ''' does not play. Every other call submits the whole buffer again and starts the voice.
         ''' </summary>
         Public Sub Play([Loop] As Boolean, WaitStopped As Boolean)
-            If WaitStopped Then
-                If mState = eSoundSate.Stopped Then Exit Sub
-            ElseIf mState = eSoundSate.Stopped Then
+            If mSoundData.Load_Failed Then Exit Sub
+            If WaitStopped AndAlso mState = eSoundSate.Playing Then Exit Sub
+            If mState = eSoundSate.Stopped Then
                 mSourceVoice.Stop(PlayFlags.None)
                 mSourceVoice.FlushSourceBuffers()
             End If

@@ -151,9 +151,9 @@ Friend Class TZResourceManager
     Protected Friend Overridable Sub Dispose(disposing As Boolean)
         If m_ressources.Count > 0 Then
             Dim c As Integer = m_ressources.Count
-            For i As Integer = 1 To c
+            For i As Integer = c To 1 Step -1
                 ' Release_Force calls Remove, which shrinks this 1-based collection during the
-                ' loop, so indexes beyond the current Count are skipped.
+                ' loop; walking from the end, the items not yet released keep their indexes.
                 If i <= m_ressources.Count Then
                     With CType(m_ressources(i), IResource)
                         .Release_Force()

@@ -67,9 +67,9 @@ Public Class SoundTests
             Assert.Equal(1 / 3.0F, m(1), 3)
             Assert.Equal(1.0F, voice.FrequencyRatio, 4)
 
-            ' Moving 1 unit toward the listener each frame raises the pitch by c / (c - 1).
+            ' A move of 1 unit toward the listener raises the pitch by c / (c - 1) in the frame it is made.
             sndActor.Position = New Vector3(2, 0, 0)
-            frame() : frame() : frame()
+            frame()
             Assert.Equal(340.29F / 339.29F, voice.FrequencyRatio, 4)
             sndActor.Position = New Vector3(2, 0, 0)
             frame()
@@ -177,13 +177,13 @@ Public Class SoundTests
     End Sub
 
     <Fact>
-    Public Sub Sound_Pool_Duration_Follows_The_File_Format_And_Delay_Blocks_Replays()
+    Public Sub Sound_Pool_Duration_Is_The_Play_Time_At_The_Pool_Format_And_Delay_Blocks_Replays()
         Dim pool As New Audio.TZSound(3)
         Try
-            ' 0.5 s of 8-bit mono, 0.2 s of 16-bit stereo.
+            ' Each voice plays the file's bytes at the pool's 176400 bytes/s: 4000 bytes last 23 ms, 35280 bytes 200 ms.
             pool.Add(MakeWav("dur_mono8.wav", 1, 8, 8000, 4000), "mono8")
             pool.Add(MakeWav("dur_stereo16.wav", 2, 16, 44100, 8820), 1.0F, "stereo16")
-            Assert.Equal(500, pool("mono8"))
+            Assert.Equal(23, pool("mono8"))
             Assert.Equal(200, pool("stereo16"))
             Assert.Equal(0, pool("unknown"))
             Assert.Equal(-1, pool.Add("valdenor_no_such_pool.wav", "missing"))
@@ -197,5 +197,81 @@ Public Class SoundTests
         Finally
             pool.Dispose()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub Sound_Play_Skips_Failed_File_WaitStopped_Starts_Stopped_Sound_Still_Emitter_Keeps_Pitch()
+        Dim sounds As Audio.TZSoundManager = ValdeNor.Manager.TZManager.Instance.Sounds
+        Dim scene As New TZScene("SoundPlayScene")
+        Dim cameraActor As New TZActor("SoundPlayCameraActor", New TZCamera("SoundPlayCamera"))
+        scene.Add(cameraActor)
+        ' 4000 mono samples at 8000 Hz: 0.5 s.
+        Dim snd As New Component.TZSound("SoundPlay", MakeWav("play_mono.wav", 1, 16, 8000, 4000))
+        Dim sndActor As New TZActor("SoundPlayActor", snd)
+        scene.Add(sndActor)
+        Dim missing As New Component.TZSound("SoundPlayMissing", "valdenor_no_such_play.wav")
+        scene.Add(New TZActor("SoundPlayMissingActor", missing))
+        sndActor.Position = New Vector3(0, 0, 300) ' placed once, never moved again
+        F.Engine.Load_Scene(scene, True)
+        F.Engine.WaitLoad(False, False, False, False)
+        Dim updateTime As Single = sounds.Update_Time
+        Try
+            sounds.Update_Time = 0
+            sounds.From_CameraActor(cameraActor)
+            F.Frame()
+            missing.Play(False, False)
+            Assert.Equal(eSoundSate.Stopped, missing.State)
+
+            ' WaitStopped starts a stopped sound; still, it plays its 0.5 s at its own pitch.
+            Dim sw As Stopwatch = Stopwatch.StartNew()
+            snd.Play(False, True)
+            Assert.Equal(eSoundSate.Playing, snd.State)
+            Assert.True(WaitFor(Function() snd.State = eSoundSate.Stopped, 3000))
+            Assert.InRange(sw.ElapsedMilliseconds, 450L, 750L)
+
+            ' Closing in by 100 units a frame, it plays faster.
+            sndActor.Position = New Vector3(0, 0, 9000)
+            F.Frame()
+            sw.Restart()
+            snd.Play(False, False)
+            Do While snd.State = eSoundSate.Playing AndAlso sw.ElapsedMilliseconds < 3000
+                sndActor.Position = New Vector3(0, 0, sndActor.Position.Z - 100)
+                F.Frame()
+                Threading.Thread.Sleep(10)
+            Loop
+            Assert.InRange(sw.ElapsedMilliseconds, 1L, 430L)
+        Finally
+            sounds.Update_Time = updateTime
+            scene.Unload()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Sound_Data_Released_On_Unload_And_Every_Resource_At_Engine_Dispose()
+        Dim res As Resource.TZResourceManager = ValdeNor.Manager.TZManager.Instance.Resources
+        Dim before As Integer = res.Count
+        Dim scene As New TZScene("SoundReleaseScene")
+        scene.Add(New TZActor("SoundReleaseCameraActor", New TZCamera("SoundReleaseCamera")))
+        scene.Add(New TZActor("SoundReleaseActor", New Component.TZSound("SoundRelease", MakeWav("release.wav", 1, 16, 8000, 800))))
+        F.Engine.Load_Scene(scene, True)
+        F.Engine.WaitLoad(False, False, False, False)
+        Assert.Equal(before + 1, res.Count)
+        scene.Unload()
+        Assert.Equal(before, res.Count)
+
+        ' Sound data still held when the engine is disposed is all released.
+        Dim held As New List(Of Component.Type.AudioData)
+        For i As Integer = 1 To 4
+            Dim data As Component.Type.AudioData = Nothing
+            res.Load(MakeWav("held" & i & ".wav", 1, 16, 8000, 80), data)
+            held.Add(data)
+        Next
+        Try
+            F.Engine.Dispose()
+        Finally
+            F.Engine.Init(F.Form.Handle)
+            F.Engine.Add_MediaPath(F.DataPath)
+        End Try
+        Assert.All(held, Sub(d) Assert.False(d.Loaded))
     End Sub
 End Class
