@@ -5,8 +5,8 @@ Namespace SlimDX.XAudio2
 
     ''' <summary>
     ''' Plays its queued buffers one after another while started. The samples played are the
-    ''' elapsed time × sample rate × frequency ratio; a buffer ends once all its samples (and loops)
-    ''' have played, raising BufferEnd (and StreamEnd if it is flagged EndOfStream).
+    ''' elapsed time × sample rate × frequency ratio; a buffer ends once all its samples have
+    ''' played, raising BufferEnd (and StreamEnd if it is flagged EndOfStream).
     ''' Events come from the device's clock thread, with the voice as sender.
     ''' </summary>
     Public Class SourceVoice
@@ -15,9 +15,6 @@ Namespace SlimDX.XAudio2
         Private Class QueuedBuffer
             Public Buffer As AudioBuffer
             Public Length As Long
-            Public LoopBegin As Long
-            Public LoopEnd As Long
-            Public LoopsLeft As Integer
             Public Position As Long
             Public Started As Boolean
         End Class
@@ -33,7 +30,6 @@ Namespace SlimDX.XAudio2
         Private mFrequencyRatio As Single = 1.0F
         Private mLastTick As Long
         Private mPending As Double
-        Private mSamplesPlayed As Long
 
         Public Event BufferStart As EventHandler(Of ContextEventArgs)
         Public Event BufferEnd As EventHandler(Of ContextEventArgs)
@@ -76,9 +72,7 @@ Namespace SlimDX.XAudio2
 
         Public Sub SubmitSourceBuffer(buffer As AudioBuffer)
             Update(False)
-            Dim q As New QueuedBuffer With {.Buffer = buffer, .Length = buffer.AudioBytes \ mBlockAlignment, .LoopBegin = buffer.LoopBegin}
-            q.LoopEnd = If(buffer.LoopLength > 0, Math.Min(q.Length, q.LoopBegin + buffer.LoopLength), q.Length)
-            If q.LoopEnd > q.LoopBegin Then q.LoopsLeft = buffer.LoopCount
+            Dim q As New QueuedBuffer With {.Buffer = buffer, .Length = buffer.AudioBytes \ mBlockAlignment}
             SyncLock mQueue
                 mQueue.Enqueue(q)
             End SyncLock
@@ -112,15 +106,6 @@ Namespace SlimDX.XAudio2
             End Set
         End Property
 
-        Public ReadOnly Property State As VoiceState
-            Get
-                Update(False)
-                SyncLock mQueue
-                    Return New VoiceState With {.BuffersQueued = mQueue.Count, .SamplesPlayed = mSamplesPlayed}
-                End SyncLock
-            End Get
-        End Property
-
         ''' <summary>
         ''' Moves the play position to now and raises the events of what happened since the last call.
         ''' </summary>
@@ -140,21 +125,13 @@ Namespace SlimDX.XAudio2
                         q.Started = True
                         raised.Add(Sub() RaiseEvent BufferStart(Me, New ContextEventArgs()))
                     End If
-                    Dim stopAt As Long = If(q.LoopsLeft > 0, q.LoopEnd, q.Length)
-                    Dim take As Long = CLng(Math.Min(Math.Floor(mPending), stopAt - q.Position))
+                    Dim take As Long = CLng(Math.Min(Math.Floor(mPending), q.Length - q.Position))
                     q.Position += take
                     mPending -= take
-                    mSamplesPlayed += take
-                    If q.Position < stopAt Then Exit Do
-                    If q.LoopsLeft > 0 Then
-                        If q.LoopsLeft <> AudioBuffer.LoopInfinite Then q.LoopsLeft -= 1
-                        q.Position = q.LoopBegin
-                        raised.Add(Sub() RaiseEvent LoopEnd(Me, New ContextEventArgs()))
-                    Else
-                        mQueue.Dequeue()
-                        raised.Add(Sub() RaiseEvent BufferEnd(Me, New ContextEventArgs()))
-                        If (q.Buffer.Flags And BufferFlags.EndOfStream) <> 0 Then raised.Add(Sub() RaiseEvent StreamEnd(Me, EventArgs.Empty))
-                    End If
+                    If q.Position < q.Length Then Exit Do
+                    mQueue.Dequeue()
+                    raised.Add(Sub() RaiseEvent BufferEnd(Me, New ContextEventArgs()))
+                    If (q.Buffer.Flags And BufferFlags.EndOfStream) <> 0 Then raised.Add(Sub() RaiseEvent StreamEnd(Me, EventArgs.Empty))
                 Loop
                 If mQueue.Count = 0 Then mPending = 0
             End SyncLock

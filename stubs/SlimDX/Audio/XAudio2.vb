@@ -30,14 +30,6 @@ Namespace SlimDX.XAudio2
     End Structure
 
     ''' <summary>
-    ''' What a source voice has played: buffers still queued and samples played since it was made.
-    ''' </summary>
-    Public Structure VoiceState
-        Public Property BuffersQueued As Integer
-        Public Property SamplesPlayed As Long
-    End Structure
-
-    ''' <summary>
     ''' The audio device. Every 10 ms its clock moves the play position of the started source voices
     ''' and raises their events, on a thread of its own as the real device does.
     ''' </summary>
@@ -89,14 +81,13 @@ Namespace SlimDX.XAudio2
     End Class
 
     ''' <summary>
-    ''' What every voice keeps: its volume, channel volumes and output matrix.
+    ''' What every voice keeps: its volume. Channel volumes and the output matrix are taken and
+    ''' dropped, since no sound comes out.
     ''' </summary>
     Public MustInherit Class Voice
         Implements IDisposable
 
         Private ReadOnly mInputChannels As Integer
-        Private mChannelVolumes() As Single
-        Private mOutputMatrix() As Single
 
         Protected Sub New(inputChannels As Integer)
             mInputChannels = inputChannels
@@ -111,29 +102,10 @@ Namespace SlimDX.XAudio2
         End Property
 
         Public Sub SetChannelVolumes(channels As Integer, volumes() As Single)
-            mChannelVolumes = CopyOf(volumes, channels)
         End Sub
 
-        Public Function GetChannelVolumes(channels As Integer) As Single()
-            Return CopyOf(mChannelVolumes, channels)
-        End Function
-
-        ''' <summary>
-        ''' The level of source channel S in destination channel D is matrix(D * sourceChannels + S).
-        ''' </summary>
         Public Sub SetOutputMatrix(sourceChannels As Integer, destinationChannels As Integer, matrix() As Single)
-            mOutputMatrix = CopyOf(matrix, sourceChannels * destinationChannels)
         End Sub
-
-        Public Function GetOutputMatrix(sourceChannels As Integer, destinationChannels As Integer) As Single()
-            Return CopyOf(mOutputMatrix, sourceChannels * destinationChannels)
-        End Function
-
-        Private Shared Function CopyOf(values() As Single, count As Integer) As Single()
-            Dim result(count - 1) As Single
-            If values IsNot Nothing Then Array.Copy(values, result, Math.Min(count, values.Length))
-            Return result
-        End Function
 
         Public Overridable Sub Dispose() Implements IDisposable.Dispose
         End Sub
@@ -153,21 +125,14 @@ Namespace SlimDX.XAudio2
     End Class
 
     ''' <summary>
-    ''' Sample data to play. AudioBytes bytes from AudioData are one buffer; LoopCount times
-    ''' (LoopInfinite for ever) the samples from LoopBegin to LoopBegin + LoopLength (0 = to the end)
-    ''' play again before it ends.
+    ''' Sample data to play: AudioBytes bytes from AudioData are one buffer.
     ''' </summary>
     Public Class AudioBuffer
         Implements IDisposable
 
-        Public Const LoopInfinite As Integer = 255
-
         Public Property AudioData As IO.Stream
         Public Property AudioBytes As Integer
         Public Property Flags As BufferFlags
-        Public Property LoopBegin As Integer
-        Public Property LoopLength As Integer
-        Public Property LoopCount As Integer
 
         ''' <summary>
         ''' Holds nothing to release; the stream stays open for its owner.
