@@ -61,6 +61,13 @@ Namespace Component
                         mShapeDescription.PhysicShape = ePhysicShape.Sphere
                     End If
                 End If
+                ' Sizes at -1 are read from the actor's bounds, which exist only once the actor and
+                ' all its components are loaded (a mesh loads in the background). Such a body loads
+                ' unbuilt, settings wait in mEntityData, and Starting builds it.
+                If Not mStarted AndAlso Sizes_From_Bounds() Then
+                    Load_Done()
+                    Exit Sub
+                End If
                 Select Case mShapeDescription.PhysicShape
                     Case ePhysicShape.StaticMesh
                         ' The actor's absolute matrix is baked into the mesh at load. Update never
@@ -175,17 +182,28 @@ Namespace Component
                 Load_Done()
             End If
         End Sub
+        Private Function Sizes_From_Bounds() As Boolean
+            With mShapeDescription
+                Select Case .PhysicShape
+                    Case ePhysicShape.Box
+                        Return .Width = -1 OrElse .Height = -1 OrElse .Depth = -1
+                    Case ePhysicShape.Sphere
+                        Return .Radius = -1
+                    Case ePhysicShape.Capsule, ePhysicShape.Cylinder
+                        Return .Height = -1 OrElse .Radius = -1
+                End Select
+            End With
+            Return False
+        End Function
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Private Sub Load_UpdateData()
             ' Runs once per new entity, after creation and before the first update, to replay
             ' everything set while no entity existed.
             mEntity.AngularDamping = mEntityData.AngularDamping
 
-            mEntity.AngularMomentum = mEntityData.AngularMomentum.ToBEPU
             mEntity.AngularVelocity = mEntityData.AngularVelocity.ToBEPU
             mEntity.ActivityInformation.IsAlwaysActive = mEntityData.IsAlwaysActive
             With mEntity
-                .LinearMomentum = mEntityData.LinearMomentum.ToBEPU
                 .LinearVelocity = mEntityData.LinearVelocity.ToBEPU
                 ' Queued impulses are applied once and their flags cleared, so a later reload does
                 ' not apply them again.
@@ -228,6 +246,9 @@ Namespace Component
                     mEntityData.LocalInertiaTensorInverse = Matrix3x3.FromBEPU(mEntity.LocalInertiaTensorInverse)
                 End If
 
+                ' Momenta set before load add to the velocities once mass and inertia are final.
+                .ApplyLinearImpulse(mEntityData.LinearMomentum.ToBEPU)
+                .ApplyAngularImpulse(mEntityData.AngularMomentum.ToBEPU)
                 mEntity.PositionUpdateMode = mEntityData.PositionUpdateMode
                 If mEntityData.IsModifyAngularDamping Then
                     mEntity.ModifyAngularDamping(mEntityData.mModifyAngularDamping)
@@ -237,8 +258,8 @@ Namespace Component
                     mEntity.ModifyLinearDamping(mEntityData.mModifyLinearDamping)
                     mEntityData.IsModifyLinearDamping = False
                 End If
-                ' Any Mass set through the property before Load is replaced here by the shape
-                ' description's mass.
+                ' The body was built with the shape description's mass, which a Mass set before
+                ' Load has replaced.
                 mEntityData.Mass = mShapeDescription.Mass
                 ' The actor is stored on both the entity and its collidable so collision handlers
                 ' can get back to the actor from either.
@@ -290,10 +311,12 @@ Namespace Component
         End Sub
 
         Friend Overrides Sub Starting()
+            mStarted = True
+            ' A body left unbuilt by Load is built now, from the actor's bounds.
+            If mEntity Is Nothing AndAlso Sizes_From_Bounds() Then mLoaded = False
             If Not Loaded Then Load()
             ' Bodies of actors that joined after the scene started enter its world here.
             mActor.mCurrentScene.Physic.Add(Me)
-            If Not mStarted Then mStarted = True
         End Sub
 
         Friend Overrides Sub Updating()
@@ -362,8 +385,8 @@ Namespace Component
             End Get
             Set(value As Single)
                 mEntityData.Mass = value
-                ' Before Load only the stored value changes.
-                If mEntity IsNot Nothing Then mEntity.Mass = value
+                ' Before Load the body will be built with this mass.
+                If mEntity IsNot Nothing Then mEntity.Mass = value Else mShapeDescription.Mass = value
             End Set
         End Property
         Public Property AngularDamping As Single
@@ -377,6 +400,7 @@ Namespace Component
         End Property
         Public Property AngularMomentum As Vector3
             Get
+                If mEntity IsNot Nothing Then Return mEntity.AngularMomentum.FromBEPU
                 Return mEntityData.AngularMomentum
             End Get
             Set(value As Vector3)
@@ -386,6 +410,7 @@ Namespace Component
         End Property
         Public Property AngularVelocity As Vector3
             Get
+                If mEntity IsNot Nothing Then Return mEntity.AngularVelocity.FromBEPU
                 Return mEntityData.AngularVelocity
             End Get
             Set(value As Vector3)
@@ -497,6 +522,7 @@ Namespace Component
         End Property
         Public Property LinearMomentum As Vector3
             Get
+                If mEntity IsNot Nothing Then Return mEntity.LinearMomentum.FromBEPU
                 Return mEntityData.LinearMomentum
             End Get
             Set(value As Vector3)
@@ -508,6 +534,7 @@ Namespace Component
         End Property
         Public Property LinearVelocity As Vector3
             Get
+                If mEntity IsNot Nothing Then Return mEntity.LinearVelocity.FromBEPU
                 Return mEntityData.LinearVelocity
             End Get
             Set(value As Vector3)

@@ -7,7 +7,7 @@ Public Class PhysicsTests
     End Sub
 
     Private Shared Function Shape(Kind As ePhysicShape, Optional Mass As Single = 1) As Physic.TZPhysic.Struct_ShapeDescription
-        ' Sizes are given: bodies load before their actor's bounds exist.
+        ' Sizes are given, so these bodies do not depend on the actor's bounds.
         Dim desc As New Physic.TZPhysic.Struct_ShapeDescription(Kind) With {.Mass = Mass}
         If Kind <> ePhysicShape.Character Then desc.Width = 1 : desc.Height = 1 : desc.Depth = 1 : desc.Radius = 0.5F
         Return desc
@@ -118,6 +118,31 @@ Public Class PhysicsTests
     End Sub
 
     <Fact>
+    Public Sub Mass_And_Momenta_Set_Before_Loading_Hold_And_Getters_Read_The_Body()
+        Dim scene As TZScene = NewScene("PhyPre")
+        Dim heavy As TZPhysicBody = Body(scene, "PhyPreMass", Shape(ePhysicShape.Box), New Vector3(0, 0, 0))
+        heavy.Mass = 4
+        heavy.ApplyLinearImpulse(New Vector3(8, 0, 0))
+        Dim pushed As TZPhysicBody = Body(scene, "PhyPreMomentum", Shape(ePhysicShape.Box, 2), New Vector3(5, 0, 0))
+        pushed.LinearMomentum = New Vector3(6, 0, 0)
+        pushed.AngularMomentum = New Vector3(0, 1, 0)
+        For Each b As TZPhysicBody In {heavy, pushed}
+            b.IsAffectedByGravity = False
+            b.LinearDamping = 0
+        Next
+        Load(scene)
+        Run(3)
+
+        Assert.Equal(4, heavy.Mass, 4)
+        Near(New Vector3(2, 0, 0), heavy.LinearVelocity)
+        Near(New Vector3(8, 0, 0), heavy.LinearMomentum)
+        Near(New Vector3(3, 0, 0), pushed.LinearVelocity)
+        Assert.True(pushed.AngularVelocity.Y > 1)
+        ' Angular damping has slowed the spin since load.
+        Assert.InRange(pushed.AngularMomentum.Y, 0.9F, 0.9999F)
+    End Sub
+
+    <Fact>
     Public Sub Body_Of_An_Actor_Added_After_Start_Joins_The_World()
         Dim scene As TZScene = NewScene("PhyLate")
         Body(scene, "PhyLateFirst", Shape(ePhysicShape.Box), New Vector3(0, 0, 0))
@@ -146,6 +171,25 @@ Public Class PhysicsTests
         Assert.Equal(9.5F, hit.T, 3)
         Assert.False(box.RayCast(New Ray(New Vector3(0, 0, -10), New Vector3(0, 1, 0)), 100).IsHit)
         Assert.False(box.RayCast(New Ray(New Vector3(0, 0, -10), New Vector3(0, 0, 1)), 5).IsHit)
+    End Sub
+
+    <Fact>
+    Public Sub Sizes_Left_At_Minus_One_Come_From_The_Actor_Bounds()
+        Dim scene As TZScene = NewScene("PhySize")
+        Dim desc As New Physic.TZPhysic.Struct_ShapeDescription(ePhysicShape.Box) With {.Mass = 0}
+        Dim cube As TZPhysicBody = Body(scene, "PhySizeCube", desc, New Vector3(0, 0, 0))
+        Dim cameraActor As New TZActor("PhySizeCameraActor", New TZCamera("PhySizeCamera") With {.Physic_Shape = desc}) With {.Position = New Vector3(10, 0, 0)}
+        scene.Add(cameraActor)
+        Load(scene)
+        Run(1)
+
+        Dim ray As New Ray(New Vector3(0, 0, -10), New Vector3(0, 0, 1))
+        Assert.Equal(9.5F, cube.RayCast(ray, 100).T, 3)
+        Assert.False(cube.RayCast(New Ray(New Vector3(100, 0, -10), New Vector3(0, 0, 1)), 100).IsHit)
+        ' The camera's body takes the camera's icon-sized bounds.
+        Dim camBody As TZPhysicBody = cameraActor.GetPhysicBody()
+        Assert.Equal(10 - F.Engine.EntitiesIcons_Size, camBody.RayCast(New Ray(New Vector3(10, 0, -10), New Vector3(0, 0, 1)), 100).T, 3)
+        Assert.False(camBody.RayCast(ray, 100).IsHit)
     End Sub
 
     <Fact>
