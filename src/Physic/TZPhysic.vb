@@ -92,7 +92,7 @@ Namespace Physic
 
         ''' <summary>
         ''' How a body is built. Width, Height, Depth and Radius at -1 are taken from the actor's
-        ''' bounds when the body loads (not for a character, which uses them as given). A default
+        ''' bounds when the body starts (not for a character, which uses them as given). A default
         ''' (unset) description has PhysicShape None: no body.
         ''' </summary>
         Public Structure Struct_ShapeDescription
