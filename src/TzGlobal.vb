@@ -1516,7 +1516,8 @@ Public NotInheritable Class TZGlobal
 
                 If currentChar = "#"c Then
                     Dim tag_end As Integer = text.IndexOf("#", curChar + 1, StringComparison.Ordinal)
-                    curChar = tag_end + 1
+                    ' An unmatched separator is kept as text, as Clean_Text keeps it.
+                    If tag_end <> -1 Then curChar = tag_end + 1
                 End If
 
                 If currentChar = vbCr OrElse currentChar = vbLf Then

@@ -62,10 +62,13 @@ Public Class TZCombo
         If (Visible = False) Then Return
         MyBase.Render()
 
-        ' Rows are only resynced when the item count differs from the button count. ReDim Preserve
-        ' keeps the existing buttons, and new or reused rows always start hidden.
+        ' Rows are only resynced when the item count differs from the button count. Rows past
+        ' the new count are disposed (they leave the children), ReDim Preserve keeps the others,
+        ' and new or reused rows always start hidden.
         If (mList.Count <> mButton_List.Count) Then
-
+            For i As Integer = mList.Count To mButton_List.Count - 1
+                mButton_List(i).Dispose()
+            Next
             ReDim Preserve mButton_List(0 To mList.Count - 1)
             For i As Integer = 0 To mList.Count - 1
                 If (mButton_List(i) Is Nothing) Then

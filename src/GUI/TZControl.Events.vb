@@ -106,6 +106,24 @@ Namespace GUI
         Protected Overridable Sub OnKeyPress(ctl As TZControl, e As System.Windows.Forms.KeyPressEventArgs)
             RaiseEvent KeyPress(ctl, e)
         End Sub
+        ''' <summary>
+        ''' Hands this control the keys TZInput collected, as "{F5}a": a key named in braces raises
+        ''' KeyDown then KeyUp, any other character KeyPress.
+        ''' </summary>
+        Friend Sub Process_Keys(Typed As String)
+            Dim i As Integer = 0, k As System.Windows.Forms.Keys
+            Do While i < Typed.Length
+                Dim e As Integer = If(Typed(i) = "{"c, Typed.IndexOf("}"c, i), -1)
+                If e > i + 1 AndAlso Char.IsLetter(Typed(i + 1)) AndAlso [Enum].TryParse(Typed.Substring(i + 1, e - i - 1), True, k) Then
+                    OnKeyDown(Me, New KeyEventArgs(k))
+                    OnKeyUp(Me, New KeyEventArgs(k))
+                    i = e + 1
+                Else
+                    OnKeyPress(Me, New KeyPressEventArgs(Typed(i)))
+                    i += 1
+                End If
+            Loop
+        End Sub
 
         Protected Overridable Sub OnClick(ctl As TZControl, e As System.Windows.Forms.MouseEventArgs)
             ' Checks this instance's mIsInside rather than ctl's. Process passes Me, so the two
@@ -147,8 +165,8 @@ Namespace GUI
                     ctl.mIsMoving = False
                 End If
                 ' Releasing over the control ends the drag here and in the window manager, and
-                ' clears FocusTaken so the next press can move focus again. A release outside the
-                ' control skips all of this.
+                ' clears FocusTaken. A release outside the control skips this; the window manager
+                ' clears FocusTaken on the next frame with no button held.
                 Windows.StopMoving()
                 Windows.FocusTaken = False
                 RaiseEvent MouseUp(ctl, e)
@@ -240,7 +258,9 @@ Namespace GUI
             End If
         End Sub
         Protected Overridable Sub OnMouseWheel(ctl As TZControl, e As System.Windows.Forms.MouseEventArgs)
-            RaiseEvent MouseWheel(ctl, e)
+            If (ctl.mIsInside) Then
+                RaiseEvent MouseWheel(ctl, e)
+            End If
         End Sub
 
         Protected Overridable Sub OnMove(ctl As TZControl)

@@ -248,8 +248,14 @@ Namespace GUI
                     mChildren.Item(i).Dispose()
                 Next
 
-                ' Remove yourself from your parent control's child list
-                If Not Me.Parent Is Nothing Then Me.Parent.mChildren.Remove(Me)
+                ' Remove yourself from your parent control's child list; the siblings after it
+                ' move down one place, so their mDepth follows the list position again.
+                If Not Me.Parent Is Nothing Then
+                    Me.Parent.mChildren.Remove(Me)
+                    For i As Integer = 0 To Me.Parent.mChildren.Count - 1
+                        Me.Parent.mChildren.Item(i).mDepth = i
+                    Next
+                End If
 
                 mChildren.Clear()
                 mChildren = Nothing
@@ -289,8 +295,8 @@ Namespace GUI
 #Region "Find method"
         ''' <summary>
         ''' Scans the parent's list after ctl.mID for the first sibling whose TabIndex is at least
-        ''' Me.TabIndex; the backward branch scans from the end down to ctl.mID+1. Returns Me when
-        ''' nothing matches or there is no parent.
+        ''' Me.TabIndex; the backward branch scans from ctl.mID-1 down to 0 for the first whose
+        ''' TabIndex is at most Me.TabIndex. Returns Me when nothing matches or there is no parent.
         ''' </summary>
         Public Function GetNextControl(ctl As TZControl, forward As Boolean) As TZControl
             If (Me.Parent Is Nothing) Then
@@ -394,7 +400,7 @@ Namespace GUI
         Private Mouse_Buttons As MouseButtons
 
         ''' <summary>
-        ''' Per frame the order is enter, hover, leave, move, down, then click and up, then
+        ''' Per frame the order is enter, hover, leave, move, wheel, down, then click and up, then
         ''' children. Children run only when mCanRaiseEvents is set, so turning events off on a
         ''' control silences its whole subtree.
         ''' </summary>
@@ -432,6 +438,9 @@ Namespace GUI
 
                 If (Mouse_Relative.X <> 0) OrElse (Mouse_Relative.Y <> 0) Then
                     OnMouseMove(Me, Mouse_Event)
+                End If
+                If (Mouse_Relative.Z <> 0) Then
+                    OnMouseWheel(Me, Mouse_Event)
                 End If
                 If (Mouse_Left_Down) OrElse (Mouse_Right_Down) Then
                     OnMouseDown(Me, Mouse_Event)
@@ -563,9 +572,11 @@ Namespace GUI
         ''' Edges are inclusive: with X 10 and width 100, X 110 still hits. The point must also lie
         ''' inside the parent, checked recursively, so every ancestor clips. With WithChild set, a
         ''' point on a direct child returns False, so the control counts as hit only where no child
-        ''' covers it.
+        ''' covers it. A hidden control is never hit, so it takes no mouse events (only its leave)
+        ''' and covers nothing of its parent.
         ''' </summary>
         Protected Function Intersect(pt As Vector2, WithChild As Boolean) As Boolean
+            If Not Visible Then Return False
             ' Check for the main control
             If (pt.X >= Position.X) Then 'Check mouse X position regarding of Left/Right side
                 If (pt.Y >= Position.Y) Then
@@ -617,7 +628,7 @@ Namespace GUI
             End Get
         End Property
         ''' <summary>
-        ''' True when the cursor is within any direct child's own rectangle.
+        ''' True when the cursor is within any visible direct child's own rectangle.
         ''' </summary>
         Public ReadOnly Property MouseIsInsideChild As Boolean
             Get
@@ -626,7 +637,7 @@ Namespace GUI
                 ' Check for child too, it's the first (like Window.Manager) to check child intersection
                 ' Checking the child is the logical way, because it's on top of the main control
                 For mI = mChildren.Count - 1 To 0 Step -1
-                    If mChildren(mI).MouseIsInside Then ' If he check if his child is clicked, we deduce that he is clicked too
+                    If mChildren(mI).Visible AndAlso mChildren(mI).MouseIsInside Then ' If he check if his child is clicked, we deduce that he is clicked too
                         Return True 'A way to Check if is Me or a Child, to return TRUE, and cancel the "event" when mouse click the main window and is on his child
                     End If
                 Next

@@ -126,6 +126,9 @@ Namespace GUI
 
             'Process controls
             CanCheckMouse = True
+            ' A frame with no button held ends the press, so the next press can move focus again
+            ' (after BringToFront, or a release outside the pressed control).
+            If Not (Input.Mouse_Buttons(eMouseButton.Button_1) OrElse Input.Mouse_Buttons(eMouseButton.Button_2)) Then FocusTaken = False
 
             'Process container
             mContainer.Size = Manager.mEngine.Viewport.ZW
@@ -133,6 +136,9 @@ Namespace GUI
             ' happen before input is processed, and input is processed before drawing, so a frame
             ' already shows the result of its own input.
             mContainer.Process_Children(Input)
+            ' The keys typed since the last frame go to the control holding focus (the root holds
+            ' it only while no control has taken it, and then the keys stay for the game to read).
+            If FocusedControl IsNot Nothing AndAlso FocusedControl IsNot mContainer Then FocusedControl.Process_Keys(Input.Key_Read_Pressed())
 
             'Render container
             mContainer.Render_Children()

@@ -357,4 +357,100 @@ Public Class GuiInputTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Disposing_A_Child_Keeps_Sorting_And_Each_Press_Can_Move_Focus()
+        Start("GuiFocusScene")
+        Dim window As New TZPanel(20, 20, 300, 100)
+        Dim a As New TZButton(10, 10, 50, 30, "a"), b As New TZButton(70, 10, 50, 30, "b"), c As New TZButton(130, 10, 50, 30, "c")
+        window.Add(a) : window.Add(b) : window.Add(c)
+        Windows.Add(window)
+        Try
+            a.Dispose()
+            Click(175, 45)
+            Assert.True(c.Focused)
+            window.BringToFront()
+            Click(115, 45)
+            Assert.True(b.Focused)
+            ' A press on c released outside it, then a click on b.
+            MoveTo(175, 45) : F.Frame()
+            Press(175, 45) : F.Frame()
+            MoveTo(400, 300, MouseButtons.Left) : F.Frame()
+            Release(400, 300) : F.Frame()
+            Click(115, 45)
+            Assert.True(b.Focused And Not c.Focused)
+        Finally
+            Finish(window)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Hidden_Controls_Take_No_Mouse_And_The_Wheel_Reaches_The_Control_Under_It()
+        Start("GuiHiddenScene")
+        Dim window As New TZPanel(20, 20, 200, 100)
+        Dim button As New TZButton(10, 10, 100, 30, "w") With {.Visible = False}
+        window.Add(button)
+        Windows.Add(window)
+        Dim log As New List(Of String)
+        AddHandler button.MouseEnter, Sub(s, e) log.Add("Enter")
+        AddHandler button.MouseDown, Sub(s, e) log.Add("Down")
+        AddHandler button.Click, Sub(s, e) log.Add("Click")
+        AddHandler button.MouseWheel, Sub(s, e) log.Add("Wheel" & e.Delta)
+        Try
+            Click(80, 45)
+            button.Visible = True : window.Visible = False
+            MoveTo(81, 45) : F.Frame()
+            Assert.False(Windows.MouseIsInside)
+            Assert.Empty(log)
+            window.Visible = True
+            MoveTo(80, 45) : F.Frame()
+            Raise("OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 80, 45, 120)) : F.Frame()
+            Assert.Equal({"Enter", "Wheel120"}, log.ToArray())
+        Finally
+            Finish(window)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Typed_Keys_Reach_The_Focused_Control()
+        Start("GuiKeysScene")
+        Dim window As New TZPanel(20, 20, 200, 100)
+        Dim button As New TZButton(10, 10, 100, 30, "k")
+        window.Add(button)
+        Windows.Add(window)
+        Dim log As New List(Of String)
+        AddHandler button.KeyDown, Sub(s, e) log.Add("Down" & e.KeyCode.ToString())
+        AddHandler button.KeyPress, Sub(s, e) log.Add("Press" & e.KeyChar)
+        AddHandler button.KeyUp, Sub(s, e) log.Add("Up" & e.KeyCode.ToString())
+        Try
+            Click(80, 45)
+            Assert.True(button.Focused)
+            Raise("OnKeyDown", New KeyEventArgs(Keys.F5)) : Raise("OnKeyUp", New KeyEventArgs(Keys.F5))
+            Raise("OnKeyDown", New KeyEventArgs(Keys.A)) : Raise("OnKeyPress", New KeyPressEventArgs("a"c)) : Raise("OnKeyUp", New KeyEventArgs(Keys.A))
+            F.Frame()
+            Assert.Equal({"DownF5", "UpF5", "Pressa"}, log.ToArray())
+        Finally
+            Finish(window)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Combo_Rows_Follow_Its_Items_And_A_Lone_Colour_Separator_Is_Text()
+        Start("GuiComboItemsScene")
+        Dim window As New TZPanel(0, 0, 400, 300)
+        Dim combo As New TZCombo(50, 50, 200, 100, "Item #1")
+        combo.Items.AddRange({"one", "two", "three"})
+        window.Add(combo)
+        Windows.Add(window)
+        Try
+            F.Frame()
+            combo.Items.RemoveAt(2) : F.Frame()
+            Assert.Equal(4, combo.Controls.Count)
+            combo.Items.Add("four") : F.Frame()
+            Assert.Equal(5, combo.Controls.Count)
+            Assert.Equal("Item #1", combo.Value)
+        Finally
+            Finish(window)
+        End Try
+    End Sub
+
 End Class
