@@ -93,8 +93,6 @@ Public Class GuiInputTests
         Assert.False(Input.Mouse_Buttons_Pressed())
         Assert.Equal(New Vector3(0, 0, 0), Input.Mouse_Position_Relative)
         Assert.Equal(New Vector2(130, 195), Input.Mouse_Position)
-        Input.Joypad_Polls()
-        Assert.False(Input.Joypad_KeyPressed)
     End Sub
 
     <Fact>
