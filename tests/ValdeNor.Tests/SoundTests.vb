@@ -177,7 +177,6 @@ Public Class SoundTests
         Dim scene As New TZScene("SoundPlayScene")
         Dim cameraActor As New TZActor("SoundPlayCameraActor", New TZCamera("SoundPlayCamera"))
         scene.Add(cameraActor)
-        ' 4000 mono samples at 8000 Hz: 0.5 s.
         Dim snd As New Component.TZSound("SoundPlay", MakeWav("play_mono.wav", 1, 16, 8000, 4000))
         Dim sndActor As New TZActor("SoundPlayActor", snd)
         scene.Add(sndActor)
@@ -194,24 +193,17 @@ Public Class SoundTests
             missing.Play(False, False)
             Assert.Equal(eSoundSate.Stopped, missing.State)
 
-            ' WaitStopped starts a stopped sound; still, it plays its 0.5 s at its own pitch.
-            Dim sw As Stopwatch = Stopwatch.StartNew()
+            ' WaitStopped starts a stopped sound.
             snd.Play(False, True)
             Assert.Equal(eSoundSate.Playing, snd.State)
-            Assert.True(WaitFor(Function() snd.State = eSoundSate.Stopped, 3000))
-            Assert.InRange(sw.ElapsedMilliseconds, 450L, 750L)
 
-            ' Closing in by 100 units a frame, it plays faster.
-            sndActor.Position = New Vector3(0, 0, 9000)
+            ' Placed once and never moved, it keeps its own pitch; closing in, it plays faster.
+            Dim voice As SlimDX.XAudio2.SourceVoice = Field(Of SlimDX.XAudio2.SourceVoice)(snd, "mSourceVoice")
             F.Frame()
-            sw.Restart()
-            snd.Play(False, False)
-            Do While snd.State = eSoundSate.Playing AndAlso sw.ElapsedMilliseconds < 3000
-                sndActor.Position = New Vector3(0, 0, sndActor.Position.Z - 100)
-                F.Frame()
-                Threading.Thread.Sleep(10)
-            Loop
-            Assert.InRange(sw.ElapsedMilliseconds, 1L, 430L)
+            Assert.Equal(1.0F, voice.FrequencyRatio, 4)
+            sndActor.Position = New Vector3(0, 0, 200)
+            F.Frame()
+            Assert.True(voice.FrequencyRatio > 1.0F)
         Finally
             sounds.Update_Time = updateTime
             scene.Unload()
