@@ -203,9 +203,9 @@ Namespace Component
                 ' Every instance shares Scale and has no rotation.
                 mMatrix = Matrix.Set_World(Position(i), Scale, Vector3.Zero)
 
-                Geometry_Analyze(Position(i) + mBaseMesh.Geometry_Min)
+                Geometry_Analyze(Position(i) + mBaseMesh.Geometry_Min * Scale)
 
-                Geometry_Analyze(Position(i) + mBaseMesh.Geometry_Max)
+                Geometry_Analyze(Position(i) + mBaseMesh.Geometry_Max * Scale)
 
                 ' The actor's current absolute matrix is baked in. Moving the actor later does not
                 ' move the instances until Set_Meshs runs again.

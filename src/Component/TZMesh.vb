@@ -52,9 +52,10 @@ Namespace Component
         Private mPool_Physic_ShapeDescription As Dictionary(Of Integer, ValdeNor.Physic.TZPhysic.Struct_ShapeDescription)
 
         ''' <summary>
-        ''' A single value, not per index, applied to every submesh; default Front.
+        ''' A single value, not per index, applied to every submesh once the game sets it; reads
+        ''' Front while unset.
         ''' </summary>
-        Private mPool_CullMode As eCullMode = eCullMode.Front
+        Private mPool_CullMode As eCullMode?
 
         ''' <summary>
         ''' Visible submesh pool
@@ -347,8 +348,8 @@ Namespace Component
                     End If
                 End If
 
-                '; Set CullMode
-                SubMesh.Material.CullMode = mPool_CullMode
+                '; Set CullMode (only when the game set one; otherwise the file's culling stays)
+                If mPool_CullMode.HasValue Then SubMesh.Material.CullMode = mPool_CullMode.Value
 
                 ' *** SET THE SUBMESH PARAMETERS from the LOADED MESH ***
                 ' *** SET THE SUBMESH PARAMETERS from the LOADED MESH ***
@@ -373,7 +374,7 @@ Namespace Component
                 ' *** SET THE SUBMESH ACTOR PARAMETERS from the LOADED MESH ***
                 ' *** SET THE SUBMESH ACTOR PARAMETERS from the LOADED MESH ***
                 ' *** SET THE SUBMESH ACTOR PARAMETERS from the LOADED MESH ***
-                NewActor.Position = mMeshData.Transform(Index).Pos + mMeshData.mData(Index).mCenter
+                NewActor.Position = mMeshData.Transform(Index).Pos + Vector3.TransformCoordinate(mMeshData.mData(Index).mCenter, Matrix.Scaling(mMeshData.Transform(Index).Scale) * Matrix.RotationQuaternion(mMeshData.Transform(Index).Rot))
                 NewActor.Pivot = mMeshData.mData(Index).mPivot
                 NewActor.Scale = mMeshData.Transform(Index).Scale
                 NewActor.RotationQ = mMeshData.Transform(Index).Rot
@@ -1006,7 +1007,7 @@ Namespace Component
         ''' <value></value>
         Public Property CullMode() As eCullMode
             Get
-                Return mPool_CullMode
+                Return If(mPool_CullMode, eCullMode.Front)
             End Get
             Set(ByVal value As eCullMode)
                 ' if its a Direct3D Engine DirectX

@@ -67,7 +67,7 @@ Namespace Component
         Private mLogic As AnimationLogic
         Private mMaterial() As Texture.TZMaterial
         Private mPool_Material As Generic.Dictionary(Of Integer, TZMaterial)
-        Private mPool_CullMode As eCullMode = eCullMode.Front
+        Private mPool_CullMode As eCullMode?
 
 #End Region
 
@@ -129,7 +129,7 @@ Namespace Component
                 Else
                     mMaterial(i) = mSkinnedMeshData.Meshs(i).Material
                 End If
-                mMaterial(i).CullMode = mPool_CullMode
+                If mPool_CullMode.HasValue Then mMaterial(i).CullMode = mPool_CullMode.Value
             Next
 
             ' Pushes axis locks that were set before the instance data existed.
@@ -199,7 +199,7 @@ Namespace Component
 
         Public Property CullMode As eCullMode
             Get
-                Return mPool_CullMode
+                Return If(mPool_CullMode, eCullMode.Front)
             End Get
             Set(value As eCullMode)
                 If Loaded Then

@@ -1337,6 +1337,7 @@ Namespace Scene
         ' Compute_Transform with Geometry_Components).
         If Not mGeometry_Components_Computed Then
             mGeometry_Components_Computed = True
+            mGeometry_Components.Reset()
 
             SyncLock mLockComponent
                 For i As Integer = 0 To mComponents.Count - 1
@@ -1983,7 +1984,7 @@ Namespace Scene
                         .Inherit_Parent_Scaling = True
                     }
                     SubMeshActor.Add_Component(Mesh(i))
-                    SubMeshActor.Position = Mesh.mMeshData.Transform(i).Pos + Mesh.mMeshData.mData(i).mCenter
+                    SubMeshActor.Position = Mesh.mMeshData.Transform(i).Pos + Vector3.TransformCoordinate(Mesh.mMeshData.mData(i).mCenter, Matrix.Scaling(Mesh.mMeshData.Transform(i).Scale) * Matrix.RotationQuaternion(Mesh.mMeshData.Transform(i).Rot))
                     SubMeshActor.Pivot = Mesh.mMeshData.mData(i).mPivot
                     SubMeshActor.Scale = Mesh.mMeshData.Transform(i).Scale
                     SubMeshActor.RotationQ = Mesh.mMeshData.Transform(i).Rot

@@ -80,6 +80,34 @@ Public Class MeshTests
     End Sub
 
     <Fact>
+    Public Sub Parts_Under_Scaled_Or_Turned_Nodes_Sit_Where_The_File_Places_Them()
+        ' offset.gltf: the quad (0,0,0)-(2,2,0) under a node at (5,0,0) scaled by 2 (part "A") and
+        ' under a node turned 90 degrees about Z (part "B").
+        Dim model As New TZMesh(IO.Path.Combine(F.DataPath, "offset.gltf"), "MTOffset")
+        Dim actor As New TZActor("MTOffsetActor", model)
+        LoadScene("MTOffsetScene", actor)
+        AssertBox(actor.Get_Child("A").Bounding_Box, 5, 0, 0, 9, 4, 0)
+        AssertBox(actor.Get_Child("B").Bounding_Box, -2, 0, 0, 0, 2, 0)
+        ' The loaded mesh added to another actor places its parts the same way.
+        Dim other As New TZActor("MTOffsetOther", model)
+        Assert.Equal(actor.Get_Child("A").Position, other.Get_Child(0).Position)
+        Assert.Equal(actor.Get_Child("B").Position, other.Get_Child(1).Position)
+    End Sub
+
+    <Fact>
+    Public Sub Two_Sided_File_Materials_Keep_Their_Culling_Unless_The_Game_Sets_One()
+        ' offset.gltf's material is two-sided; the skinned copy is made two-sided here.
+        Dim skinFile As String = IO.Path.Combine(TempDir(), "twosided.gltf")
+        IO.File.WriteAllText(skinFile, IO.File.ReadAllText(IO.Path.Combine(F.DataPath, "skinned.gltf")).Replace("""name"": ""Skin"",", """name"": ""Skin"", ""doubleSided"": true,"))
+        Dim path As String = IO.Path.Combine(F.DataPath, "offset.gltf")
+        Dim fromFile As New TZMesh(path, "MTCullFile")
+        Dim chosen As New TZMesh(path, "MTCullSet") With {.CullMode = eCullMode.Back}
+        Dim skinned As New TZSkinnedMesh(skinFile, "MTCullSkin")
+        LoadScene("MTCullScene", New TZActor("MTCullA", fromFile), New TZActor("MTCullB", chosen), New TZActor("MTCullC", skinned))
+        Assert.Equal({eCullMode.None, eCullMode.Back, eCullMode.None}, {fromFile.Material(1).CullMode, chosen.Material(1).CullMode, skinned.Material(0).CullMode})
+    End Sub
+
+    <Fact>
     Public Sub Model_File_Missing_Or_Unreadable_Fails()
         Dim dir As String = TempDir()
         Dim bad As String = IO.Path.Combine(dir, "bad.gltf")
@@ -164,14 +192,17 @@ Public Class MeshTests
                     F.Engine.WaitLoad(False, False, False, False)
                     F.Frame()
                 End Sub)
-        cloud.Set_Meshs({New Vector3(0, 0, 0), New Vector3(10, 0, 0), New Vector3(0, 5, 0), New Vector3(99, 0, 0)}, Vector3.One)
+        cloud.Set_Meshs({New Vector3(0, 0, 0), New Vector3(10, 0, 0), New Vector3(0, 5, 0), New Vector3(99, 0, 0)}, New Vector3(2, 2, 2))
         Assert.Equal(shared3 + 1, F.DrawCalls())
         Assert.Equal(3, Field(Of Integer)(cloud, "mInstanceCount"))
-        AssertBox(cloudActor.Bounding_Box, -0.375F, -0.375F, -0.375F, 10.375F, 5.375F, 0.375F)
+        ' Drawn at scale 2: each instance's box is twice the base mesh's.
+        AssertBox(cloudActor.Bounding_Box, -0.75F, -0.75F, -0.75F, 10.75F, 5.75F, 0.75F)
         Dim one As New TZCloudMeshs.Struct_Instance With {.Color = New Vector3(1, 0, 0), .Mat = Matrix.Translation(New Vector3(0, 0, 4))}
         cloud.Set_Meshs({one})
         Assert.Equal(1, Field(Of Integer)(cloud, "mInstanceCount"))
-        AssertBox(New Cube With {.Min = cloud.Geometry_Min, .Max = cloud.Geometry_Max}, -0.375F, -0.375F, 3.625F, 0.375F, 0.375F, 4.375F)
+        ' The actor's bounds shrink to the new set.
+        F.Frame()
+        AssertBox(cloudActor.Bounding_Box, -0.375F, -0.375F, 3.625F, 0.375F, 0.375F, 4.375F)
     End Sub
 
     ''' <summary>A 2x2 TGA: 18-byte header (type, bits per pixel, descriptor) then the pixel bytes.</summary>
