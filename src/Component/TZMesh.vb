@@ -374,7 +374,7 @@ Namespace Component
                 ' *** SET THE SUBMESH ACTOR PARAMETERS from the LOADED MESH ***
                 ' *** SET THE SUBMESH ACTOR PARAMETERS from the LOADED MESH ***
                 ' *** SET THE SUBMESH ACTOR PARAMETERS from the LOADED MESH ***
-                NewActor.Position = mMeshData.Transform(Index).Pos + Vector3.TransformCoordinate(mMeshData.mData(Index).mCenter, Matrix.Scaling(mMeshData.Transform(Index).Scale) * Matrix.RotationQuaternion(mMeshData.Transform(Index).Rot))
+                NewActor.Position = Part_Position(Index)
                 NewActor.Pivot = mMeshData.mData(Index).mPivot
                 NewActor.Scale = mMeshData.Transform(Index).Scale
                 NewActor.RotationQ = mMeshData.Transform(Index).Rot
@@ -416,6 +416,13 @@ Namespace Component
             mManager.Threads.OnLoadMesh -= 1
             Load_Done()
         End Sub
+
+        ''' <summary>Where part Index sits: its node's position plus its centre turned and scaled by the node.</summary>
+        Friend Function Part_Position(Index As Integer) As Vector3
+            With mMeshData.Transform(Index)
+                Return .Pos + Vector3.TransformCoordinate(mMeshData.mData(Index).mCenter, Matrix.Scaling(.Scale) * Matrix.RotationQuaternion(.Rot))
+            End With
+        End Function
 
 #Region "mMesh Ref count"
 

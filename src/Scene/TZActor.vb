@@ -1992,7 +1992,7 @@ Namespace Scene
                         .Inherit_Parent_Scaling = True
                     }
                     SubMeshActor.Add_Component(Mesh(i))
-                    SubMeshActor.Position = Mesh.mMeshData.Transform(i).Pos + Vector3.TransformCoordinate(Mesh.mMeshData.mData(i).mCenter, Matrix.Scaling(Mesh.mMeshData.Transform(i).Scale) * Matrix.RotationQuaternion(Mesh.mMeshData.Transform(i).Rot))
+                    SubMeshActor.Position = Mesh.Part_Position(i)
                     SubMeshActor.Pivot = Mesh.mMeshData.mData(i).mPivot
                     SubMeshActor.Scale = Mesh.mMeshData.Transform(i).Scale
                     SubMeshActor.RotationQ = Mesh.mMeshData.Transform(i).Rot
