@@ -168,7 +168,7 @@ Namespace Component
         End Sub
 
         Public Sub [Stop]()
-            mSourceVoice.Stop()
+            If Not mSoundData.Load_Failed Then mSourceVoice.Stop()
             mState = eSoundSate.Stopped
         End Sub
 

@@ -111,13 +111,18 @@ Namespace GUI
         ''' KeyDown then KeyUp, any other character KeyPress.
         ''' </summary>
         Friend Sub Process_Keys(Typed As String)
-            Dim i As Integer = 0, k As System.Windows.Forms.Keys
+            Dim i As Integer = 0
+            Dim Key As System.Windows.Forms.Keys
             Do While i < Typed.Length
-                Dim e As Integer = If(Typed(i) = "{"c, Typed.IndexOf("}"c, i), -1)
-                If e > i + 1 AndAlso Char.IsLetter(Typed(i + 1)) AndAlso [Enum].TryParse(Typed.Substring(i + 1, e - i - 1), True, k) Then
-                    OnKeyDown(Me, New KeyEventArgs(k))
-                    OnKeyUp(Me, New KeyEventArgs(k))
-                    i = e + 1
+                Dim Closing As Integer = -1
+                If (Typed(i) = "{"c) Then
+                    Closing = Typed.IndexOf("}"c, i)
+                End If
+                If (Closing > i + 1) AndAlso (Char.IsLetter(Typed(i + 1))) AndAlso
+                   ([Enum].TryParse(Typed.Substring(i + 1, Closing - i - 1), True, Key)) Then
+                    OnKeyDown(Me, New KeyEventArgs(Key))
+                    OnKeyUp(Me, New KeyEventArgs(Key))
+                    i = Closing + 1
                 Else
                     OnKeyPress(Me, New KeyPressEventArgs(Typed(i)))
                     i += 1

@@ -121,6 +121,8 @@ Namespace GUI
 
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Public Sub Render()
+            ' The keys typed since the last frame are read every frame, so none wait for a later focus.
+            Dim Typed As String = Input.Key_Read_Gui()
             ' Nothing is processed or drawn while disabled or before any control has been added.
             If Enable = False OrElse mContainer.HasChildren = False Then Exit Sub
 
@@ -136,9 +138,9 @@ Namespace GUI
             ' happen before input is processed, and input is processed before drawing, so a frame
             ' already shows the result of its own input.
             mContainer.Process_Children(Input)
-            ' The keys typed since the last frame go to the control holding focus (the root holds
-            ' it only while no control has taken it, and then the keys stay for the game to read).
-            If FocusedControl IsNot Nothing AndAlso FocusedControl IsNot mContainer Then FocusedControl.Process_Keys(Input.Key_Read_Pressed())
+            ' The keys typed since the last frame go to the control holding focus, if it isn't the
+            ' root; the game still reads them all with Key_Read_Pressed.
+            If FocusedControl IsNot Nothing AndAlso FocusedControl IsNot mContainer Then FocusedControl.Process_Keys(Typed)
 
             'Render container
             mContainer.Render_Children()

@@ -20,6 +20,8 @@ Namespace Manager
         Private ReadOnly mDown(4) As Boolean
         Private ReadOnly mReleased(4) As Boolean
         Private ReadOnly mKeys As New System.Text.StringBuilder
+        ' The same keys for the GUI, read apart so that the game's buffer is left as it is.
+        Private ReadOnly mKeysGui As New System.Text.StringBuilder
         Private mJoypadPressed As Boolean
 
         Public Shared Function Instance() As TZInput
@@ -105,6 +107,7 @@ Namespace Manager
                      System.Windows.Forms.Keys.Insert, System.Windows.Forms.Keys.Delete
                     SyncLock mKeys
                         mKeys.Append("{" & e.KeyCode.ToString().ToUpper() & "}")
+                        mKeysGui.Append("{" & e.KeyCode.ToString().ToUpper() & "}")
                     End SyncLock
             End Select
         End Sub
@@ -112,6 +115,7 @@ Namespace Manager
         Private Sub Window_KeyPress(sender As Object, e As System.Windows.Forms.KeyPressEventArgs)
             SyncLock mKeys
                 mKeys.Append(e.KeyChar)
+                mKeysGui.Append(e.KeyChar)
             End SyncLock
         End Sub
 #End Region
@@ -170,9 +174,19 @@ Namespace Manager
             End SyncLock
         End Function
 
+        ''' <summary>The keys typed since the last call, for the window manager; the game's keys stay.</summary>
+        Friend Function Key_Read_Gui() As String
+            SyncLock mKeys
+                Dim Text As String = mKeysGui.ToString()
+                mKeysGui.Clear()
+                Return Text
+            End SyncLock
+        End Function
+
         Public Sub Clear_KeysStates()
             SyncLock mKeys
                 mKeys.Clear()
+                mKeysGui.Clear()
             End SyncLock
         End Sub
 #End Region

@@ -409,7 +409,7 @@ Public Class GuiInputTests
     End Sub
 
     <Fact>
-    Public Sub Typed_Keys_Reach_The_Focused_Control()
+    Public Sub Typed_Keys_Reach_The_Focused_Control_And_Still_The_Game()
         Start("GuiKeysScene")
         Dim window As New TZPanel(20, 20, 200, 100)
         Dim button As New TZButton(10, 10, 100, 30, "k")
@@ -426,6 +426,12 @@ Public Class GuiInputTests
             Raise("OnKeyDown", New KeyEventArgs(Keys.A)) : Raise("OnKeyPress", New KeyPressEventArgs("a"c)) : Raise("OnKeyUp", New KeyEventArgs(Keys.A))
             F.Frame()
             Assert.Equal({"DownF5", "UpF5", "Pressa"}, log.ToArray())
+            Assert.Equal("{F5}a", Input.Key_Read_Pressed())
+            ' A later frame hands on only what was typed since.
+            Raise("OnKeyPress", New KeyPressEventArgs("b"c)) : F.Frame()
+            Assert.Equal("Pressb", log.Last())
+            Assert.Equal(4, log.Count)
+            Assert.Equal("b", Input.Key_Read_Pressed())
         Finally
             Finish(window)
         End Try

@@ -94,10 +94,8 @@ Public Class RenderTests
 
     <Fact>
     Public Sub Post_Render_Runs_Its_Shaders_In_Order()
-        Dim fx As String = IO.Path.Combine(IO.Path.GetTempPath(), "post_second.fx")
-        IO.File.WriteAllText(fx, "Texture2D SOURCE_MAP;" & vbLf & "cbuffer c { float4 VIEWPORT_SIZE; }" & vbLf & "technique11 b {}")
         Dim first As New ValdeNor.Shader.TZShader("string://technique11 a {}", "PostFirst", False)
-        Dim second As New ValdeNor.Shader.TZShader(fx, "PostSecond")
+        Dim second As New ValdeNor.Shader.TZShader("string://Texture2D SOURCE_MAP;" & vbLf & "cbuffer c { float4 VIEWPORT_SIZE; }" & vbLf & "technique11 b {}", "PostSecond")
         Dim pr As New Graphics.TZPostRender(eTexFormat.R8G8B8A8_UNorm, 0.5)
         pr.Add_Shader(first, False)
         pr.Add_Shader(New ValdeNor.Shader.TZShader("missing_post_shader.fx", "PostMissing"), True)

@@ -172,7 +172,7 @@ Public Class SoundTests
     End Sub
 
     <Fact>
-    Public Sub Sound_Play_Skips_Failed_File_WaitStopped_Starts_Stopped_Sound_Still_Emitter_Keeps_Pitch()
+    Public Sub Sound_Play_And_Stop_Skip_Failed_File_WaitStopped_Starts_Stopped_Sound_Still_Emitter_Keeps_Pitch()
         Dim sounds As Audio.TZSoundManager = ValdeNor.Manager.TZManager.Instance.Sounds
         Dim scene As New TZScene("SoundPlayScene")
         Dim cameraActor As New TZActor("SoundPlayCameraActor", New TZCamera("SoundPlayCamera"))
@@ -191,6 +191,7 @@ Public Class SoundTests
             sounds.From_CameraActor(cameraActor)
             F.Frame()
             missing.Play(False, False)
+            missing.Stop()
             Assert.Equal(eSoundSate.Stopped, missing.State)
 
             ' WaitStopped starts a stopped sound.

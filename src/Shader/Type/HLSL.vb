@@ -31,7 +31,7 @@ Partial Friend Class HLSL
         Dim Errors As String = Nothing
 
         ' Only this prefix test lowers Path first. The other prefixes must match in lower case,
-        ' and the text after any prefix is lower-cased before use.
+        ' and the name after any prefix but string:// is lower-cased before use.
         If Path.ToLower.StartsWith("ressource://") Then
             Dim newfile As String = Path.ToLower.Replace("ressource://", "")
             Dim shaderCode As String = TZGlobal.Resources.ReadFileFromResources(newfile)
@@ -45,7 +45,7 @@ Partial Friend Class HLSL
             End Try
 
         ElseIf Path.StartsWith("string://") Then
-            Dim String_ As String = Path.ToLower.Replace("string://", "")
+            Dim String_ As String = Path.Substring("string://".Length)
             Try
                 Dim StringEncoded As Byte() = (New System.Text.UTF8Encoding).GetBytes(String_)
                 mShaderBytecode = SlimDX.D3DCompiler.ShaderBytecode.Compile(StringEncoded, "fx_5_0", Manager.mShaders.myShaderFlag, SlimDX.D3DCompiler.EffectFlags.None, Nothing, Nothing, Errors)

@@ -1,6 +1,6 @@
 ' Stand-in for SlimDX's Direct3D 11 renderer: an effect accepts any bytecode, has a one-pass technique for any
 ' name and a variable for any name; variables store what is set on them. An effect built from source lists as its
-' global variables the ones the source declares (name and type), found by a deliberately small reader of the
+' global variables the names the source declares, found by a deliberately small reader of the
 ' source, not a compiler; compiled bytes declare none.
 Imports SlimDX.D3DCompiler
 
@@ -15,20 +15,20 @@ Namespace SlimDX.Direct3D11
 
         Public Sub New(device As Device, data As ShaderBytecode)
             If data.Source Is Nothing Then Exit Sub
-            For Each v In Declared(data.Source)
-                If mVariables.ContainsKey(v.Key) Then Continue For
-                mVariables.Add(v.Key, New EffectVariable.Storage With {.Name = v.Key, .Type = v.Value})
-                mOrder.Add(v.Key)
+            For Each name In Declared(data.Source)
+                If mVariables.ContainsKey(name) Then Continue For
+                mVariables.Add(name, New EffectVariable.Storage With {.Name = name})
+                mOrder.Add(name)
             Next
         End Sub
 
         ''' <summary>
-        ''' The global variables a source declares, in order, as name and type: declarations at file level or in a
+        ''' The names of the global variables a source declares, in order: declarations at file level or in a
         ''' cbuffer/tbuffer, skipping comments, preprocessor lines, functions, structs, techniques, typedefs and
         ''' static variables. There is no preprocessing.
         ''' </summary>
-        Private Shared Function Declared(source As String) As List(Of KeyValuePair(Of String, String))
-            Dim list As New List(Of KeyValuePair(Of String, String))
+        Private Shared Function Declared(source As String) As List(Of String)
+            Dim list As New List(Of String)
             Dim code As String = Text.RegularExpressions.Regex.Replace(source, "//[^\n]*|/\*.*?\*/|^[ \t]*#[^\n]*", " ", Text.RegularExpressions.RegexOptions.Singleline Or Text.RegularExpressions.RegexOptions.Multiline)
             Dim statement As New System.Text.StringBuilder
             Dim angle, depth As Integer
@@ -66,14 +66,14 @@ Namespace SlimDX.Direct3D11
         End Function
 
         ''' <summary>Adds the names one declaration statement declares: modifiers, a type, then names.</summary>
-        Private Shared Sub AddDeclared(statement As String, list As List(Of KeyValuePair(Of String, String)))
-            Dim m = Text.RegularExpressions.Regex.Match(statement, "^\s*((?:(?:static|const|uniform|shared|extern|volatile|row_major|column_major|precise|groupshared|typedef)\s+)*)(\w+(?:\s*<[^>]*>)?)\s+(\w+)\s*(\[[^\]]*\])?")
+        Private Shared Sub AddDeclared(statement As String, list As List(Of String))
+            Dim m = Text.RegularExpressions.Regex.Match(statement, "^\s*((?:(?:static|const|uniform|shared|extern|volatile|row_major|column_major|precise|groupshared|typedef)\s+)*)\w+(?:\s*<[^>]*>)?\s+(\w+)")
             If Not m.Success OrElse Text.RegularExpressions.Regex.IsMatch(m.Groups(1).Value, "static|typedef") Then Exit Sub
-            list.Add(New KeyValuePair(Of String, String)(m.Groups(3).Value, m.Groups(2).Value & m.Groups(4).Value))
+            list.Add(m.Groups(2).Value)
             ' further names after commas, once calls, annotations and strings are taken out
             Dim rest As String = Text.RegularExpressions.Regex.Replace(statement.Substring(m.Length), "\([^()]*\)|<[^<>]*>|""[^""]*""", "")
-            For Each more As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(rest, ",\s*([A-Za-z_]\w*)\s*(\[[^\]]*\])?")
-                list.Add(New KeyValuePair(Of String, String)(more.Groups(1).Value, m.Groups(2).Value & more.Groups(2).Value))
+            For Each more As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(rest, ",\s*([A-Za-z_]\w*)")
+                list.Add(more.Groups(1).Value)
             Next
         End Sub
 
@@ -163,8 +163,6 @@ Namespace SlimDX.Direct3D11
     Public Class EffectVariable
         Friend Class Storage
             Friend Name As String
-            ''' <summary>The type the source declares, such as float4x4 or Texture2D; Nothing for an undeclared name.</summary>
-            Friend Type As String
             Friend Value As Object
         End Class
 
