@@ -105,17 +105,19 @@ Namespace Manager
                 Case System.Windows.Forms.Keys.F1 To System.Windows.Forms.Keys.F24,
                      System.Windows.Forms.Keys.PageUp To System.Windows.Forms.Keys.Down,
                      System.Windows.Forms.Keys.Insert, System.Windows.Forms.Keys.Delete
-                    SyncLock mKeys
-                        mKeys.Append("{" & e.KeyCode.ToString().ToUpper() & "}")
-                        mKeysGui.Append("{" & e.KeyCode.ToString().ToUpper() & "}")
-                    End SyncLock
+                    Key_Add("{" & e.KeyCode.ToString().ToUpper() & "}")
             End Select
         End Sub
 
         Private Sub Window_KeyPress(sender As Object, e As System.Windows.Forms.KeyPressEventArgs)
+            Key_Add(e.KeyChar)
+        End Sub
+
+        ' Each typed key goes to the game's buffer and to the GUI's.
+        Private Sub Key_Add(Typed As String)
             SyncLock mKeys
-                mKeys.Append(e.KeyChar)
-                mKeysGui.Append(e.KeyChar)
+                mKeys.Append(Typed)
+                mKeysGui.Append(Typed)
             End SyncLock
         End Sub
 #End Region
@@ -167,18 +169,18 @@ Namespace Manager
         ''' <summary>The keys typed since the last call ("" when none); reading consumes them.</summary>
         Public Function Key_Read_Pressed() As String
             Hook_Windows()
-            SyncLock mKeys
-                Dim Text As String = mKeys.ToString()
-                mKeys.Clear()
-                Return Text
-            End SyncLock
+            Return Key_Take(mKeys)
         End Function
 
         ''' <summary>The keys typed since the last call, for the window manager; the game's keys stay.</summary>
         Friend Function Key_Read_Gui() As String
+            Return Key_Take(mKeysGui)
+        End Function
+
+        Private Function Key_Take(Keys As System.Text.StringBuilder) As String
             SyncLock mKeys
-                Dim Text As String = mKeysGui.ToString()
-                mKeysGui.Clear()
+                Dim Text As String = Keys.ToString()
+                Keys.Clear()
                 Return Text
             End SyncLock
         End Function
