@@ -92,13 +92,13 @@ Namespace Audio
 
             With mWaveformat
                 .BitsPerSample = 16 'tjs ca pour compatibilite wave
-                .BlockAlignment = 4
+                .BlockAlignment = CShort(CInt(Channel) * 2)
                 .Channels = CType(Channel, Short)
                 .FormatTag = WaveFormatTag.Pcm
                 .SamplesPerSecond = CType(SamplePerSecond, Integer)
-                ' BlockAlignment 4 and rate × 4 bytes per second match 2 channels of 2 bytes each.
-                ' At 44100 Hz that gives 176400 bytes per second.
-                .AverageBytesPerSecond = CInt(SamplePerSecond) * 4
+                ' BlockAlignment is channels × 2 bytes, and bytes per second is rate × BlockAlignment.
+                ' At 44100 Hz stereo that gives 176400 bytes per second.
+                .AverageBytesPerSecond = CInt(SamplePerSecond) * CInt(Channel) * 2
             End With
 
             'etablit liste ordre sources sons joues
@@ -212,8 +212,14 @@ Namespace Audio
             St.filename = FileName
             St.IdVoice = -1
             St.Spatial = Spacial
-            ' Dictionary.Add throws on a duplicate Name, after the stream has already been opened.
-            Sounds.Add(Name, St)
+            ' Dictionary.Add throws on a duplicate Name, after the stream has already been opened,
+            ' so the stream is closed before the error is passed on.
+            Try
+                Sounds.Add(Name, St)
+            Catch
+                St.Stream.Dispose()
+                Throw
+            End Try
 
             ' This is a count-based position, not a key. Play and Volume look sounds up by Name.
             Return Sounds.Count - 1
@@ -272,7 +278,9 @@ Namespace Audio
             mCurrentSound.Time_Last = Engine.ElapsedMilliseconds
 
             'recupere prochain index voice dispo
-            mIndexVoice = FreeVoice.Dequeue
+            SyncLock FreeVoice
+                mIndexVoice = FreeVoice.Dequeue
+            End SyncLock
             ' Only the latest voice is remembered for this name. Volume(Name, Value) adjusts that
             ' voice alone.
             mCurrentSound.IdVoice = mIndexVoice
@@ -294,7 +302,7 @@ Namespace Audio
                 Else
                     .Volume = mCurrentSound.Volume
                 End If
-                .Start(If(Boucle, PlayFlags.Tails, PlayFlags.None)) 'start output voice audio
+                .Start(PlayFlags.None) 'start output voice audio
             End With
 
             Sounds(Name) = mCurrentSound 'restocke avec temps actualisé
@@ -315,7 +323,7 @@ Namespace Audio
             mCurrentSound = Sounds(Name)
             mCurrentSound.Volume = Value
             ' Voice volume multiplies with any channel volumes set in Play for spatial sounds.
-            If mCurrentSound.IdVoice <> -1 Then mVoice(mCurrentSound.IdVoice).Volume = Value 'reajuste en cours
+            If mCurrentSound.IdVoice <> -1 AndAlso mVoice(mCurrentSound.IdVoice).Buffer.AudioData Is mCurrentSound.Stream Then mVoice(mCurrentSound.IdVoice).Volume = Value 'reajuste en cours
             Sounds(Name) = mCurrentSound
         End Sub
 
@@ -329,7 +337,7 @@ Namespace Audio
             For i As Integer = 0 To mVoice.Count - 1
                 If mVoice(i).Volume > Value Then mVoice(i).Volume = Value
             Next
-            For Each s As String In Sounds.Keys
+            For Each s As String In New List(Of String)(Sounds.Keys)
                 If Sounds(s).Volume > Value Then
                     mCurrentSound = Sounds(s)
                     mCurrentSound.Volume = Value
@@ -378,7 +386,9 @@ Namespace Audio
                 If Voc.Occuped = False Then
                     'voice terminée lecture
                     'liberation
-                    FreeVoice.Enqueue(Voc.Index)
+                    SyncLock FreeVoice
+                        FreeVoice.Enqueue(Voc.Index)
+                    End SyncLock
                     Voc.Finished = True
                 End If
             End If
@@ -414,9 +424,11 @@ Namespace Audio
             Dim VolumeL As Vector2
 
             ToSound = Vector2.Normalize(Sound_Position - Listener_Position)
-            ' The angle is the bearing to the sound minus the facing, in degrees, with no wrap, so
-            ' it ranges over (-360, 360). Facing 170° with the sound at -170° gives -340.
+            ' The angle is the bearing to the sound minus the facing, in degrees, wrapped into
+            ' [-180, 180]. Facing 170° with the sound at -170° gives 20.
             AngleL = TZGlobal.Maths.RadtoDeg(Math.Atan2(ToSound.Y, ToSound.X) - Math.Atan2(Listener_Direction.Y, Listener_Direction.X))
+            If AngleL > 180.0F Then AngleL -= 360.0F
+            If AngleL < -180.0F Then AngleL += 360.0F
 
             ' An exact 0 or 180 keeps both channels at full volume.
             If AngleL = 0.0F OrElse AngleL = 180.0F Then
