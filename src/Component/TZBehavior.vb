@@ -183,6 +183,7 @@ Namespace Component
 
 		Friend mLoaded As Boolean
 		Friend mOnLoad As Boolean
+		Private ReadOnly mLoadLock As New Object
 		Friend mQueryLoad As Boolean
 		Friend mActor As ValdeNor.Scene.TZActor 'Acteur associé au composant
 		Friend mComponentType As eComponentType
@@ -266,20 +267,23 @@ Namespace Component
 		Friend Function Waiting_For_Load() As Boolean
 
 			'wait until other thread job is complete
-			Do Until mOnLoad = False
+			Do
+				SyncLock mLoadLock
+					If mOnLoad = False Then
+						'return false if is the current object is already loaded
+						If mLoaded Then Return False
+
+						'Set loading mode
+						mOnLoad = True
+
+						'return true
+						Return True
+					End If
+				End SyncLock
 				' Yield while another thread is loading or unloading, then check the state it left
 				' behind.
 				Threading.Thread.Yield()
 			Loop
-
-			'return false if is the current object is already loaded
-			If mLoaded Then Return False
-
-			'Set loading mode
-			mOnLoad = True
-
-			'return true
-			Return True
 		End Function
 
 		''' <summary>
@@ -290,18 +294,21 @@ Namespace Component
 		Friend Function Waiting_For_UnLoad() As Boolean
 
 			'wait until other thread job is complete
-			Do Until mOnLoad = False
+			Do
+				SyncLock mLoadLock
+					If mOnLoad = False Then
+						'return false if is the current object is not loaded
+						If mLoaded = False Then Return False
+
+						'Set loading mode
+						mOnLoad = True
+
+						'return true
+						Return True
+					End If
+				End SyncLock
 				Threading.Thread.Yield()
 			Loop
-
-			'return false if is the current object is not loaded
-			If mLoaded = False Then Return False
-
-			'Set loading mode
-			mOnLoad = True
-
-			'return true
-			Return True
 		End Function
 		''' <summary>
 		''' Set loading mode to false and loaded state to true
