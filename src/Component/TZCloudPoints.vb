@@ -371,8 +371,7 @@ Namespace Component
 
 
         ''' <summary>
-        ''' Points must hold at least one element, because element 0 and the last element are read
-        ''' directly.
+        ''' Element 0 and the last element are read directly; an empty array leaves the bounds reset.
         ''' </summary>
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Private Sub Compute_Bounding_Points_Fast(ByVal Points() As Vector3)
@@ -380,9 +379,13 @@ Namespace Component
             'Search the first element and the last one:
             Geometry_Reset()
 
-            Geometry_Analyze(Points(0))
+            If (Points.Length > 0) Then
 
-            Geometry_Analyze(Points(Points.Length - 1))
+                Geometry_Analyze(Points(0))
+
+                Geometry_Analyze(Points(Points.Length - 1))
+
+            End If
 
             mActor.Compute_Transform(False, True, False)
 
@@ -667,9 +670,8 @@ Namespace Component
                     ' A later Load runs Init again.
                     mInited = False
 
-                    ' The constant data returns to the structure's zero defaults, so size, colours
-                    ' and depth range no longer hold the constructor values.
-                    mConstantBufferData = New TZCloudPointsManager.Struct_ConstantBuffer
+                    ' The constant data is kept, so size, colours and depth range survive a
+                    ' reload.
 
                     If (mSavePoints = True) Then mCPManager.Remove(Me)
 
