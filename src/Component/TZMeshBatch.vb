@@ -487,6 +487,7 @@ Friend Class TZMeshBatch
             If mInputLayout_Depth IsNot Nothing Then mInputLayout_Depth.Dispose()
             If mMaterialBuffer IsNot Nothing Then mMaterialBuffer.Dispose()
             If mInstanceBuffer IsNot Nothing Then mInstanceBuffer.Dispose()
+            If dataS_Constant IsNot Nothing Then dataS_Constant.Dispose()
 
             mRemoveKey.Clear()
             dataB = Nothing
