@@ -23,7 +23,6 @@ Friend Class TZMeshManager
     ''' corners instead of sharing the eight corners.
     ''' </summary>
     Friend mVertex(23) As TZGlobal.Vertices.Vertex
-    Private mInc As Integer
 
     Private Shared ReadOnly mylock As Object = New Object
 
@@ -83,7 +82,7 @@ Friend Class TZMeshManager
         ' The destination must already hold at least 24 elements, because it is filled but not
         ' allocated here.
         Array.Copy(mVertex, myCubeVertex, 24)
-        For mInc = 0 To 23
+        For mInc As Integer = 0 To 23
             ' The sizes scale the ±1 corners, so they are half-extents. For example, Width 0.5
             ' gives X from -0.5 to 0.5.
             myCubeVertex(mInc).Position.X *= Width
