@@ -235,7 +235,7 @@ Namespace Component
                     mEntity.LocalInertiaTensor = mEntityData.LocalInertiaTensor.ToBEPU
                     mEntityData.IsLocalInertiaTensor = False
                 Else
-                    mEntityData.LocalInertiaTensor = Matrix3x3.FromBEPU(mEntity.InertiaTensor)
+                    mEntityData.LocalInertiaTensor = Matrix3x3.FromBEPU(mEntity.LocalInertiaTensor)
                 End If
 
 
@@ -291,6 +291,12 @@ Namespace Component
                         pStaticMesh.Space.Remove(pStaticMesh)
                     End If
                     pStaticMesh = Nothing
+                End If
+                If mCharacterController IsNot Nothing Then
+                    If mCharacterController.Body.Space IsNot Nothing Then
+                        mCharacterController.Body.Space.Remove(mCharacterController)
+                    End If
+                    mCharacterController = Nothing
                 End If
                 ' Shapes are released after the bodies that use them.
                 pConvexHullShape = Nothing
@@ -655,6 +661,7 @@ Namespace Component
                 Return ePositionUpdateMode.Discrete
             End Get
             Set(value As ePositionUpdateMode)
+                mEntityData.PositionUpdateMode = value
                 If mEntity IsNot Nothing Then
                     mEntity.PositionUpdateMode = value
                 End If
