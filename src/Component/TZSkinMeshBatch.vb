@@ -282,6 +282,7 @@ Namespace Component
                 If mInputLayout IsNot Nothing Then mInputLayout.Dispose()
                 If mInputLayoutDepth IsNot Nothing Then mInputLayoutDepth.Dispose()
                 If mMaterialBuffer IsNot Nothing Then mMaterialBuffer.Dispose()
+                If dataS_Constant IsNot Nothing Then dataS_Constant.Dispose()
             End If
             _TZSkinMeshBatch = Nothing
         End Sub
