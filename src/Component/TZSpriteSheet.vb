@@ -195,6 +195,7 @@ Namespace Component
             Set(value As String)
                 mCurrentAnimation = value
                 mCurrentID = 0
+                mNeed_Update = True
             End Set
         End Property
 
@@ -305,6 +306,7 @@ Namespace Component
             End Get
             Set(value As TZTexture)
                 mTexture = value
+                mNeed_Update = True
             End Set
         End Property
         Public Property Color As System.Drawing.Color
