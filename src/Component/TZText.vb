@@ -41,9 +41,10 @@ Namespace Component
                 .mActor = mActor,
                 .mLoaded = mLoaded,
                 .mStarted = False,
+                .ColorSeparator = ColorSeparator,
+                .Text_Position = Text_Position,
                 .Text = Text,
                 .Text_Color = Text_Color,
-                .Text_Position = Text_Position,
                 .Text_Scale = Text_Scale
             }
         End Function
