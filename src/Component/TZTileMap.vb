@@ -111,11 +111,11 @@ Public Class TZTileMap
     End Sub
 
     Public Overrides Function Clone() As TZComponent
-        ' The clone starts as a 40x40 single-layer map and then takes this map's fields. Copying
-        ' the structure copies the Layer array reference, so both maps share the same layers.
+        ' The clone starts as a 40x40 single-layer map and then takes this map's fields. Each
+        ' layer and its tile array are copied, so the two maps do not share layers.
         Return New TZTileMap(Name) With {.mDestination_TileSize = Me.mDestination_TileSize, .mActor = Me.mActor,
                                          .mActor_Position = Me.mActor_Position, .mActor_Rotation = Me.mActor_Rotation, .mActor_Scale = Me.mActor_Scale, .mCurrentActor = Me.mCurrentActor,
-                                         .mHeight = Me.mHeight, .mLayer_Height = Me.mLayer_Height, .mMap = Me.mMap, .mSource_TileSize = Me.mSource_TileSize, .mTexture = Me.mTexture,
+                                         .mHeight = Me.mHeight, .mLayer_Height = Me.mLayer_Height, .mMap = New Struct_Map With {.Layer = Me.mMap.Layer.Select(Function(L) New Struct_Tiles With {.Name = L.Name, .Tiles = CType(L.Tiles.Clone(), Struct_Tile())}).ToArray()}, .mSource_TileSize = Me.mSource_TileSize, .mTexture = Me.mTexture,
                                          .mWidth = Me.mWidth, .mLoaded = Me.mLoaded, .mNeed_Update = True, .mStarted = False}
     End Function
 
@@ -422,9 +422,10 @@ Public Class TZTileMap
 
     Public Property Texture As TZTexture
         Set(value As TZTexture)
-            ' Source rectangles depend on the texture size. A new texture shows only at the next
-            ' map rebuild.
+            ' Source rectangles depend on the texture size, so a new texture marks the map for
+            ' a rebuild.
             mTexture = value
+            mNeed_Update = True
         End Set
         Get
             Return mTexture
