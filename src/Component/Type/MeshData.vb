@@ -64,11 +64,14 @@ Namespace Component.Type
                 ' Assimp as the format hint.
                 Dim ext As String = System.IO.Path.GetExtension(Path)
                 Dim ac As Assimp.AssimpContext = Manager.mScenes.Create_AssimpImporter
-                mAiScene = ac.ImportFileFromStream(TZGlobal.Resources.ReadFileFromResourcesStream(ressPath), LoadingFlag, ext)
-                ' Only the importer is disposed; the scene it returned stays in mAiScene.
+                Using ressStream As Stream = TZGlobal.Resources.ReadFileFromResourcesStream(ressPath)
+                    mAiScene = ac.ImportFileFromStream(ressStream, LoadingFlag, ext)
+                End Using
+                ' The importer is disposed; the scene it returned stays in mAiScene.
                 ac.Dispose()
+            End If
 
-            ElseIf Path.ToLower.StartsWith("primitive://") Then
+            If Path.ToLower.StartsWith("primitive://") Then
                 '===============================================
                 '==== LOAD PRIMITIVE          ==================
                 '===============================================
@@ -210,6 +213,10 @@ Namespace Component.Type
                         End Using
                     End With
 
+                Else
+                    Manager.mLog.Write("MESH: LOAD Primitive: " & shapeType & " Failed! No Shape", eLogState.Error)
+                    Loading_Failed()
+                    Exit Sub
                 End If
 
                 ' Success is still reported even for "missing", so the placeholder cube gets
@@ -229,12 +236,15 @@ Namespace Component.Type
                 '===============================================
                 '==== LOAD FROM FILE           ==================
                 '===============================================
-                If Manager.mEngine.File_Exist(Path) Then
+                If Path.ToLower.StartsWith("ressource://") Then
+                    ' The scene was already imported from the resources above.
+                ElseIf Manager.mEngine.File_Exist(Path) Then
                     ' Only the import itself is guarded; exceptions while building materials or
                     ' buffers are not caught here.
                     Try
-                        Dim myAC As Assimp.AssimpContext = Manager.mScenes.Create_AssimpImporter
-                        mAiScene = myAC.ImportFile(Path, LoadingFlag)
+                        Using myAC As Assimp.AssimpContext = Manager.mScenes.Create_AssimpImporter
+                            mAiScene = myAC.ImportFile(Path, LoadingFlag)
+                        End Using
                     Catch ex As Exception
                         'ERROR
                         Manager.mLog.Write("MESH: LOAD: " & Path & " FAILED! Error found in the file: " & ex.Message, eLogState.Error)
