@@ -46,7 +46,7 @@ Namespace Component.Type
                 Dim MaxTimeInTick As Double = DurationInTicks + DurationInTickAdded
                 'ALL BIG NUMBERS CAN BE CONVERTED TO A SMALLER ONE
                 'Loop the Animation if the Current time is bigger than the Animationduration
-                While AnimTime > MaxTimeInTick
+                While MaxTimeInTick > 0 AndAlso AnimTime > MaxTimeInTick
                     AnimTime -= MaxTimeInTick
                 End While
 
