@@ -37,7 +37,7 @@ Namespace Component.Type
 
         Friend mTotalVertexCount As Integer 'Vertex total size for culling
         Friend mTotalTriangleCount As Integer 'Triangle total size for culling
-        Friend mMaterialDataFile As Texture.TZMaterial_Data()  'Material for each Mesh
+        Friend mMaterialDataFile As Texture.TZMaterial_Data()  'Material for each scene material
 
         'DEFAULT-INSTANCE-DATA
         Friend Default_InstanceData As New SkinnedInstanceData
@@ -55,13 +55,13 @@ Namespace Component.Type
                 If Manager.mEngine.File_Exist(Path) Then
                     Try
                         'CREATE ASSIMP-IMPORTER
-                        Dim mimporter As Assimp.AssimpContext = Manager.mScenes.Create_AssimpImporter
-                        ' The scene goes into the field, not a local, because the material code
-                        ' reads mAiScene directly instead of the scene parameter.
-                        mAiScene = mimporter.ImportFile(Path, LoadingFlag)
-                        ' The importer is not needed once the scene is returned; everything after
-                        ' this reads only the scene.
-                        mimporter.Dispose()
+                        Using mimporter As Assimp.AssimpContext = Manager.mScenes.Create_AssimpImporter
+                            ' The scene goes into the field, not a local, because the material code
+                            ' reads mAiScene directly instead of the scene parameter.
+                            mAiScene = mimporter.ImportFile(Path, LoadingFlag)
+                            ' The importer is not needed once the scene is returned; everything after
+                            ' this reads only the scene.
+                        End Using
                         CreateModel(Default_InstanceData)
                         ' Cleared only after CreateModel has copied what it needs into Meshs,
                         ' mAnimations and the node tree; nothing reads the scene afterwards.
@@ -104,6 +104,8 @@ Namespace Component.Type
             'Read all available animation data from model file:
             PrepareAnimationData(mAiScene, InstanceData, mAnimations)
             'Create Vertex-Index-Buffers:
+            mTotalVertexCount = 0
+            mTotalTriangleCount = 0
             CopyVertexIndexData(mAiScene) 'MESH-DATA OF EACH MESH
             'Save First_Node_Translation:
             SaveFirstNodePosition(InstanceData.RootNodeOfTree, InstanceData)
@@ -210,7 +212,7 @@ Namespace Component.Type
                     End If
                 End With
                 'LOAD STATIC MATERIAL FOR ASSET-SCREEN-FORM:
-                With mMaterialDataFile(i)
+                With mMaterialDataFile(sMesh.Material_Index)
                     .mColorDiffuse = sMesh.Material.ColorDiffuse
                     .mColorSpecular = sMesh.Material.ColorSpecular
                     .mCullMode = sMesh.Material.CullMode
@@ -409,9 +411,9 @@ Namespace Component.Type
             'Load FBX:
             Dim mAiScene As Assimp.Scene
             SyncLock Manager.mEngine.mLockAssimp
-                Dim mimporter As Assimp.AssimpContext = Manager.mScenes.Create_AssimpImporter
-                mAiScene = mimporter.ImportFile(AnimationPath, LoadingFlag)
-                mimporter.Dispose()
+                Using mimporter As Assimp.AssimpContext = Manager.mScenes.Create_AssimpImporter
+                    mAiScene = mimporter.ImportFile(AnimationPath, LoadingFlag)
+                End Using
             End SyncLock
             'Read all available animation data from model file:
             PrepareAnimationData(mAiScene, InstanceData, AnimationList)
