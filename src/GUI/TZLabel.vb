@@ -23,6 +23,7 @@ Namespace GUI
         Private mMaxTextSize As Integer
         Private mCalcSizeX, mCalcSizeY As Integer
         Private mNeedCalculate As Boolean
+        Private mTextAlign As eTextAlign
 #End Region
 
 #Region "Constructors"
@@ -90,9 +91,18 @@ Namespace GUI
         End Property
 
         Public Property TextAlign As eTextAlign
+            Get
+                Return mTextAlign
+            End Get
+            Set(ByVal value As eTextAlign)
+                mTextAlign = value
+                If mSplitted IsNot Nothing Then mNeedCalculate = True
+            End Set
+        End Property
 
         Private Sub Calculate_Alignement()
             mNeedCalculate = False
+            mMaxTextSize = 0
             ReDim TextSize_Div2(mSplitted.Length - 1)
             For mInc = 0 To mSplitted.Length - 1
                 mCleanedText = TZGlobal.Text.Clean_Text(mSplitted(mInc), ColorSeparator)
@@ -114,7 +124,14 @@ Namespace GUI
             'if autosize, adjust control size
             If AutoSize Then
                 ' AutoSize only grows the control and never shrinks it.
-                If Size.X < mMaxTextSize Then Size = New Vector2(mMaxTextSize, Size.Y)
+                If Size.X < mMaxTextSize Then
+                    Dim oldHalf As Single = Size.X * 0.5F
+                    Size = New Vector2(mMaxTextSize, Size.Y)
+                    For mInc = 0 To mSplitted.Length - 1
+                        If TextAlign = eTextAlign.Left Then TextSize_Div2(mInc).X += Size.X * 0.5F - oldHalf
+                        If TextAlign = eTextAlign.Right Then TextSize_Div2(mInc).X -= Size.X * 0.5F - oldHalf
+                    Next
+                End If
                 mCalcSizeY = CInt(mSplitted.Length * Windows.mText.CharSize.Y * Font_Scale)
                 If Size.Y < mCalcSizeY Then Size = New Vector2(Size.X, mCalcSizeY)
 
