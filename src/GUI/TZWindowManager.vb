@@ -69,6 +69,7 @@ Namespace GUI
         'Texture
         '*********
         Private mTexture As TZTexture
+        Private mDefaultTexture As TZTexture
 
         '*********
         ' Disposable
@@ -106,7 +107,8 @@ Namespace GUI
             '*********
             'Init textures
             '*********
-            mTexture = New TZTexture("empty", "solrorix_interface")
+            mDefaultTexture = New TZTexture("empty", "solrorix_interface")
+            mTexture = mDefaultTexture
         End Sub
 
         Public ReadOnly Property MouseIsInside As Boolean
@@ -171,7 +173,7 @@ Namespace GUI
         Public Property Texture As TZTexture
             Set(ByVal value As TZTexture)
                 ' The previous texture is not disposed here. Dispose frees whichever texture is
-                ' assigned at that time.
+                ' assigned at that time, and the one Init created.
                 mTexture = value
             End Set
             Get
@@ -218,6 +220,7 @@ Namespace GUI
                 'Textures
                 '*********
                 mTexture.Dispose()
+                If mDefaultTexture IsNot mTexture Then mDefaultTexture.Dispose()
             End If
 
             ' This is cleared even when disposing is False. The next Instance call then builds a
