@@ -244,6 +244,8 @@ Namespace Graphics
                         End If
 
                         If bool = False Then
+                            mLast_ShadowID -= 1
+                            mLast_ShadowIDArray(i) = -1
                             Return mLast_ShadowIDArray
                         End If
 
@@ -302,6 +304,8 @@ Namespace Graphics
                     End If
 
                     If bool = False Then
+                        mLast_ShadowID -= 1
+                        mLast_ShadowIDArray(0) = -1
                         Return mLast_ShadowIDArray
                     End If
 
@@ -387,13 +391,14 @@ Namespace Graphics
         Private mList_VisibleActor(0) As Integer
         Private mVisibleActorCount As Integer = 0
         Private mList_Actor As List(Of TZActor)
+        Private ReadOnly mVisibleLock As New Object
 
         Private Sub Visibility_Actor(ByVal Index As Integer)
             If Not mList_Actor(Index).Check_IsVisible_Light(mLight_Camera) Then Exit Sub
 
             ' Growth and append happen together under the lock, so no index is written twice or
             ' lost during ReDim.
-            SyncLock mList_VisibleActor.SyncRoot
+            SyncLock mVisibleLock
                 If mVisibleActorCount >= mList_VisibleActor.Count Then
                     ' Grows the array to 11 more elements than the current count.
                     ReDim Preserve mList_VisibleActor(mVisibleActorCount + 10)
