@@ -39,6 +39,7 @@ Public Class TZSkyBox
 
     Private mLoaded As Boolean
     Private mOnLoad As Boolean
+    Private ReadOnly mLoadLock As New Object
     Public Sub New(ByVal Texture3D As Texture.TZTexture)
         mTexture = Texture3D
         mManager = Manager.TZManager.Instance
@@ -59,9 +60,9 @@ Public Class TZSkyBox
     Public Property Enable As Boolean = True
 
     Private Sub Load()
-        ' Waits while another Load or Unload holds mOnLoad, then re-checks mLoaded so the GPU
+        ' Waits while another Load or Unload holds mLoadLock, then re-checks mLoaded so the GPU
         ' resources are built only once.
-        If mOnLoad Then Do While mOnLoad : Loop
+        SyncLock mLoadLock
         If mLoaded Then Exit Sub
         mOnLoad = True
 
@@ -97,10 +98,11 @@ Public Class TZSkyBox
         'ConstantBuffer
         mByteArraySize = Struct_ConstantBuffer.mySize
         TZDirectX.ConstantBuffer_Create(mManager.mEngine.mDev, mConstantBuffer, dataS_Constant, dataB_Constant, mByteArray, mByteArraySize)
-        ' mLoaded is set before mOnLoad clears so a caller spinning in Load or Unload sees the
+        ' mLoaded is set inside mLoadLock so a caller waiting in Load or Unload sees the
         ' finished state.
         mLoaded = True
         mOnLoad = False
+        End SyncLock
     End Sub
 
 
@@ -134,7 +136,7 @@ Public Class TZSkyBox
         mShader.Shader_End()
     End Sub
     Public Sub Unload()
-        If mOnLoad Then Do While mOnLoad : Loop
+        SyncLock mLoadLock
         ' Before any Load nothing is released, not even the texture.
         If Not mLoaded Then Exit Sub
         mOnLoad = True
@@ -147,6 +149,7 @@ Public Class TZSkyBox
         mTexture.Dispose()
         mLoaded = False
         mOnLoad = False
+        End SyncLock
     End Sub
 
     Private disposedValue As Boolean ' Pour détecter les appels redondants
