@@ -291,6 +291,7 @@ Namespace Graphics
         <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
         Friend Sub Resize(ByVal ID As Integer, ByVal Viewport_Width As Integer, ByVal Viewport_Height As Integer)
 
+            Dim mMultiThread As Boolean = Manager.Threads.MultiThread_Enable
             Manager.Threads.MultiThread_Enable = False
 
             Dim Window As Struct_ViewportTile = mWindows(ID)
@@ -320,7 +321,7 @@ Namespace Graphics
             mConstant_Context_Modified = True
 
 
-            Manager.Threads.MultiThread_Enable = True
+            Manager.Threads.MultiThread_Enable = mMultiThread
 
         End Sub
         <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
@@ -688,6 +689,7 @@ Namespace Graphics
 
 
                 For Each Window As Struct_ViewportTile In mWindows
+                    If Not Window.Inited Then Continue For
 
                     Window.mRt.Dispose()
                     Window.mRT_Final.Dispose()
