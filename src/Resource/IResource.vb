@@ -5,12 +5,14 @@ Friend MustInherit Class IResource
     Friend OnLoad As Boolean
     Friend Load_Failed As Boolean
     Private ReadOnly ResManag As TZResourceManager = TZResourceManager.Instance
+    Private ReadOnly mLoadLock As New Object
 ''' <summary>
 ''' Waits for any running load to end, then returns False if the resource is already loaded or the
 ''' engine is quitting. Each True return must be matched by one call to Loading_Success,
 ''' Loading_Failed or Loading_Error, which clear OnLoad and decrement the load counter.
 ''' </summary>
 Friend Function Loading_Start() As Boolean
+        SyncLock mLoadLock
         Do While OnLoad = True
         Loop
         If Loaded = True Then Return False
@@ -19,6 +21,7 @@ Friend Function Loading_Start() As Boolean
         Load_Failed = False
         Manager.TZManager.Instance.Threads.OnLoadRessource += 1
         Return True
+        End SyncLock
     End Function
     Friend Sub Loading_Error()
         ' Loaded stays True even on failure, so Loading_Start will not start another load while
