@@ -178,15 +178,10 @@ Namespace Scene
                     ' Bodies are removed for the actor and all of its descendants.
                     Remove_Physic_Body(Actor)
 
-                    Dim pChild As TZActor
+                    ' An actor that is also a child is detached from its parent.
+                    If Actor.Parent IsNot Nothing Then
 
-                    ' After the removal, a remaining actor with the same name is looked up, among
-                    ' root actors first and then in child trees, and detached from its parent.
-                    pChild = Get_Actor(Actor.Name)
-
-                    If pChild IsNot Nothing Then
-
-                        pChild.Parent.Remove_Child(pChild)
+                        Actor.Parent.Remove_Child(Actor)
 
                     End If
 
@@ -901,7 +896,9 @@ Namespace Scene
         <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
         Private Sub Update_Camera()
 
-            ' mCamera_ID must already hold a valid actor index here.
+            ' mCamera_ID stays -1 until a camera actor index has been resolved.
+            If mCamera_ID < 0 Then Exit Sub
+
             mList_Actor(mCamera_ID).Start()
 
             mList_Actor(mCamera_ID).Update(Me)
