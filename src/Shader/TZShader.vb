@@ -121,9 +121,10 @@ Public Class TZShader
             Return mTechnique
         End Get
         Set(ByVal Value As String)
-            ' The name is only stored here. If Begin has already resolved a technique, the new
-            ' name is not used until Reset clears mEffectTechnique.
+            ' The name is stored and the resolved technique is cleared, so the next Begin
+            ' resolves the new name.
             mTechnique = Value
+            mEffectTechnique = Nothing
         End Set
     End Property
 
@@ -228,7 +229,8 @@ Public Class TZShader
     Public ReadOnly Property Loaded() As Boolean
         Get
             ' This is True only when the effect has finished loading without failure and Init has
-            ' completed. After Dispose, HLSL is Nothing and this throws.
+            ' completed. After Dispose, HLSL is Nothing and this returns False.
+            If HLSL Is Nothing Then Return False
             If Not HLSL.Loaded Then Return False
             If HLSL.Load_Failed Then Return False
             If HLSL.OnLoad Then Return False
