@@ -159,11 +159,13 @@ Partial Friend Class HLSL
 #End Region
 
 	''' <summary>
-	''' Spins until mOnUse is cleared so the effect is not disposed while in use. The parent is
+	''' Waits until mOnUse is cleared so the effect is not disposed while in use. The parent is
 	''' marked unloaded until it is reset after the reload.
 	''' </summary>
 	Protected Friend Overrides Sub FileChanged()
-        Do : Loop While mOnUse
+        Do While Threading.Volatile.Read(mOnUse)
+            Threading.Thread.Sleep(1)
+        Loop
         Parent.mLoaded = False
         Dispose(True)
         Load()
