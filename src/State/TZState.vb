@@ -50,8 +50,9 @@ Namespace State
         Private mSencilState As eStencilState = eStencilState.None
 
         ''' <summary>
-        ''' Code of the last blend sent. The fixed blends use 4, 11, 12 and 13, and Blend uses a
-        ''' computed sum. The initial -1 matches none of them, so the first blend call always sends.
+        ''' Code of the last blend sent. The fixed blends use 4, 11, 12 and 13, and Blend packs its
+        ''' three values into a code above these. The initial -1 matches none of them, so the first
+        ''' blend call always sends.
         ''' </summary>
         Private mBlendState As Integer = -1
 
@@ -314,13 +315,14 @@ Namespace State
 
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Friend Sub Blend(Enable As Boolean, Op As eBlendOperation, Source As eBlendOption, Destination As eBlendOption)
-            ' The code is the sum of the three enum values, minus 1 when enabled. With Enable
-            ' False the request goes to Blend_Disable, which records 12 instead of this sum.
-            If Not mBlendState = Op + Source + Destination - If(Enable = True, 1, 0) Then
+            ' The code packs the three enum values (Op below 8, Source below 32), so no two
+            ' combinations share it. With Enable False the request goes to Blend_Disable, which
+            ' records 12.
+            If Enable = False OrElse Not mBlendState = Op + Source * 8 + Destination * 256 Then
                 If Enable = False Then
                     Blend_Disable()
                 Else
-                    mBlendState = Op + Source + Destination - If(Enable = True, 1, 0)
+                    mBlendState = Op + Source * 8 + Destination * 256
                     ' Only the color blend varies. The alpha part is always Add with Zero source
                     ' and destination, and all channels are written.
                     mCurrentContext.OutputMerger.BlendState = mBlend.Get_Blend(Enable, Op, Source, Destination, eBlendOperation.Add, eBlendOption.Zero, eBlendOption.Zero, eColorWriteMask.All)
