@@ -27,7 +27,7 @@ Namespace State.Type
         Private list_rasterizer As Dictionary(Of (eCullMode, Integer, Single, eFillMode, Boolean, Boolean, Boolean, Boolean, Boolean, Single), RasterizerState)
         ''' <summary>
         ''' Written only on a cache miss, so after a hit it still holds the last newly created
-        ''' description, not the one returned. The getters and Save read this field.
+        ''' description, not the one returned. The ten-field Set_Rasterizer overload reads this field.
         ''' </summary>
         Private mRasterizerDescription As RasterizerStateDescription
         Private mRasterizerDescriptionSaved As RasterizerStateDescription
@@ -67,11 +67,11 @@ Namespace State.Type
         End Sub
 
         ''' <summary>
-        ''' Right after Create_Default on a new object the cache is empty, so that call was a miss
-        ''' and this copies the defaults.
+        ''' Copies the description of the bound state, so right after Create_Default this copies
+        ''' the defaults.
         ''' </summary>
         Friend Sub Save()
-            mRasterizerDescriptionSaved = mRasterizerDescription
+            mRasterizerDescriptionSaved = mRasterizerDescriptionCurrent
         End Sub
 
         ''' <summary>
@@ -96,12 +96,11 @@ Namespace State.Type
 
         ''' <summary>
         ''' Each setter below replaces one field and takes the other nine from the bound state, so
-        ''' consecutive setters accumulate their changes. The getters read mRasterizerDescription,
-        ''' which can differ from the bound state.
+        ''' consecutive setters accumulate their changes. The getters read the bound state.
         ''' </summary>
         Friend Property CullMode As eCullMode
             Get
-                Return mRasterizerDescription.CullMode
+                Return mRasterizerDescriptionCurrent.CullMode
             End Get
             Set(value As eCullMode)
                 Set_Rasterizer(Get_Rasterizer(value,
@@ -120,7 +119,7 @@ Namespace State.Type
 
         Friend Property DepthBias As Integer
             Get
-                Return mRasterizerDescription.DepthBias
+                Return mRasterizerDescriptionCurrent.DepthBias
             End Get
             Set(value As Integer)
                 Set_Rasterizer(Get_Rasterizer(mRasterizerDescriptionCurrent.CullMode,
@@ -139,7 +138,7 @@ Namespace State.Type
 
         Friend Property DepthBiasClamp As Single
             Get
-                Return mRasterizerDescription.DepthBiasClamp
+                Return mRasterizerDescriptionCurrent.DepthBiasClamp
             End Get
             Set(value As Single)
                 Set_Rasterizer(Get_Rasterizer(mRasterizerDescriptionCurrent.CullMode,
@@ -158,7 +157,7 @@ Namespace State.Type
 
         Friend Property FillMode As eFillMode
             Get
-                Return mRasterizerDescription.FillMode
+                Return mRasterizerDescriptionCurrent.FillMode
             End Get
             Set(value As eFillMode)
 
@@ -178,7 +177,7 @@ Namespace State.Type
 
         Friend Property IsAntialiasedLineEnabled As Boolean
             Get
-                Return mRasterizerDescription.IsAntialiasedLineEnabled
+                Return mRasterizerDescriptionCurrent.IsAntialiasedLineEnabled
             End Get
             Set(value As Boolean)
                 Set_Rasterizer(Get_Rasterizer(mRasterizerDescriptionCurrent.CullMode,
@@ -197,7 +196,7 @@ Namespace State.Type
 
         Friend Property IsDepthClipEnabled As Boolean
             Get
-                Return mRasterizerDescription.IsDepthClipEnabled
+                Return mRasterizerDescriptionCurrent.IsDepthClipEnabled
             End Get
             Set(value As Boolean)
                 Set_Rasterizer(Get_Rasterizer(mRasterizerDescriptionCurrent.CullMode,
@@ -216,7 +215,7 @@ Namespace State.Type
 
         Friend Property IsFrontCounterclockwise As Boolean
             Get
-                Return mRasterizerDescription.IsFrontCounterclockwise
+                Return mRasterizerDescriptionCurrent.IsFrontCounterclockwise
             End Get
             Set(value As Boolean)
                 Set_Rasterizer(Get_Rasterizer(mRasterizerDescriptionCurrent.CullMode,
@@ -235,7 +234,7 @@ Namespace State.Type
 
         Friend Property IsMultisampleEnabled As Boolean
             Get
-                Return mRasterizerDescription.IsMultisampleEnabled
+                Return mRasterizerDescriptionCurrent.IsMultisampleEnabled
             End Get
             Set(value As Boolean)
                 Set_Rasterizer(Get_Rasterizer(mRasterizerDescriptionCurrent.CullMode,
@@ -254,7 +253,7 @@ Namespace State.Type
 
         Friend Property IsScissorEnabled As Boolean
             Get
-                Return mRasterizerDescription.IsScissorEnabled
+                Return mRasterizerDescriptionCurrent.IsScissorEnabled
             End Get
             Set(value As Boolean)
 
@@ -274,7 +273,7 @@ Namespace State.Type
 
         Friend Property SlopeScaledDepthBias As Single
             Get
-                Return mRasterizerDescription.SlopeScaledDepthBias
+                Return mRasterizerDescriptionCurrent.SlopeScaledDepthBias
             End Get
             Set(value As Single)
                 Set_Rasterizer(Get_Rasterizer(mRasterizerDescriptionCurrent.CullMode,
