@@ -53,6 +53,7 @@ Namespace Texture
             End If
 
             bmp = New Bitmap(img, width, height)
+            img.Dispose()
 
 
             i_Width = bmp.Width
@@ -159,7 +160,7 @@ Namespace Texture
             Dim bmData As BitmapData
             Dim r As New Rectangle(0, 0, bmp.Width, bmp.Height)
 
-            bmData = bmp.LockBits(r, ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
+            bmData = bmp.LockBits(r, ImageLockMode.[WriteOnly], PixelFormat.Format32bppArgb)
             System.Runtime.InteropServices.Marshal.Copy(b, 0, bmData.Scan0, b.Length)
             bmp.UnlockBits(bmData)
             Return bmp
@@ -173,7 +174,7 @@ Namespace Texture
             Dim bmData As BitmapData
             Dim r As New Rectangle(0, 0, bmp.Width, bmp.Height)
 
-            bmData = bmp.LockBits(r, ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
+            bmData = bmp.LockBits(r, ImageLockMode.[WriteOnly], PixelFormat.Format32bppArgb)
             System.Runtime.InteropServices.Marshal.Copy(b, 0, bmData.Scan0, b.Length)
             bmp.UnlockBits(bmData)
 
@@ -202,6 +203,7 @@ Namespace Texture
         Private Shared Function DecodeJfif(ByVal binaryReader As BinaryReader) As Vector2
             While binaryReader.ReadByte() = &HFF
                 Dim marker As Byte = binaryReader.ReadByte()
+                If marker = &HD8 Then Continue While
                 Dim chunkLength As Short = ReadLittleEndianInt16(binaryReader)
                 If marker = &HC0 Then
                     binaryReader.ReadByte()
