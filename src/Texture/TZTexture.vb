@@ -55,6 +55,7 @@ Namespace Texture
 
         Friend Texture As ValdeNor.Texture.Type.Texture
         Private m_Name As String
+        Private mKey As String
         Friend myIndex As Integer
 
         Friend mybitmapRef As Drawing.Bitmap
@@ -112,6 +113,7 @@ Namespace Texture
             mLoadInfo = LoadInfo
 
             m_Name = Manager.mTextures.Add(Me)
+            mKey = m_Name
             ' The bitmap must be stored before Load, because Create passes mybitmapRef to the
             ' resource loader.
             mybitmapRef = mybitmap
@@ -142,6 +144,7 @@ Namespace Texture
             myIndex = Manager.mIndex.Get_Index
             mLoadInfo = LoadInfo
             m_Name = Manager.mTextures.Add(Me)
+            mKey = m_Name
             Me.myData = CompressedData
             Me.myDataFormat = Compressedformat
             Me.mIsEmbeded = True
@@ -163,6 +166,7 @@ Namespace Texture
             myIndex = Manager.mIndex.Get_Index
             mLoadInfo = LoadInfo
             m_Name = Manager.mTextures.Add(Me)
+            mKey = m_Name
             Me.myTexelData = NonCompressedData
             Me.mIsEmbeded = True
 
@@ -243,7 +247,7 @@ Namespace Texture
             End Get
             Set(ByVal value As String)
                 ' Changes only this handle's name. Dispose removes the manager entry by the
-                ' current Name.
+                ' key it was registered under.
                 m_Name = value
             End Set
         End Property
@@ -334,9 +338,9 @@ Namespace Texture
                     Texture = Nothing
                 End If
 
-                ' The entry is removed by Name, which must still match the key that Add returned.
+                ' The entry is removed by the key that Add returned.
                 If Not Manager.mTextures Is Nothing Then
-                    Manager.mTextures.RemoveOnly(Name)
+                    Manager.mTextures.RemoveOnly(mKey)
                 End If
             End If
 
