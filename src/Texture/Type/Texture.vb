@@ -90,7 +90,7 @@ Friend Class Texture
                         .BindFlags = BindFlags.ShaderResource
                         .CpuAccessFlags = Nothing
                         .Usage = Nothing '<-- Texture, no usage needed
-                        If .Format Then
+                        If LoadArgument.Format Then
                             .Format = LoadArgument.Format
                         Else
                             .Format = Dxgi.Format.R8G8B8A8_UNorm
@@ -125,6 +125,14 @@ Friend Class Texture
                 ' Six array slices mark a cube map. Reclassifying it stops Resize from rebuilding
                 ' it as a flat target.
                 If desc.Description.ArraySize = 6 Then Me.TextureType = eTextureLoadType.CubeTexture
+            Case "Texture3D"
+                Dim desc As Texture3D = tex
+                Me.Width = desc.Description.Width
+                Me.Height = desc.Description.Height
+            Case "Texture1D"
+                Dim desc As Texture1D = tex
+                Me.Width = desc.Description.Width
+                Me.Height = 1
             Case Else
                 MsgBox(type.Name)
         End Select

@@ -107,6 +107,27 @@ Namespace SlimDX.Direct3D11
         End Property
     End Class
 
+    ''' <summary>Volume and line textures: the stand-in loads none; the engine reads their sizes.</summary>
+    Public Class Texture3D
+        Inherits Resource
+
+        Public ReadOnly Property Description As Texture3DDescription
+    End Class
+
+    Public Structure Texture3DDescription
+        Public Width, Height As Integer
+    End Structure
+
+    Public Class Texture1D
+        Inherits Resource
+
+        Public ReadOnly Property Description As Texture1DDescription
+    End Class
+
+    Public Structure Texture1DDescription
+        Public Width As Integer
+    End Structure
+
     Public Structure Texture2DDescription
         Public Width, Height, MipLevels, ArraySize As Integer
         Public Format As Format
