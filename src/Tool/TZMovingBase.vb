@@ -252,7 +252,7 @@ Namespace Tool
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Public Sub RemoveCone(ByVal Guid As Integer)
             SyncLock mLockThread
-                mCones.Remove(Guid)
+                If mCones.Remove(Guid) Then mConeCount -= 1
             End SyncLock
         End Sub
 
@@ -291,17 +291,18 @@ Namespace Tool
                 Next
             End SyncLock
 
-            ' The cone pass runs outside the outer lock. Each read and write takes the lock on its
-            ' own.
-            For Id As Integer = 0 To mConeCount - 1
-                mCTemp = ReadConeKey(Id)
-                If mCTemp.IsEnable = False Then Continue For
-                If mCTemp.IsCollided Then Continue For 'Already collided
-                If TZFrustum.Sphere_Visible(Position, Radius, mCTemp.ConePlane) Then
-                    mCTemp.IsCollided = True
-                End If
-                WriteConeKey(Id, mCTemp)
-            Next
+            ' The cone pass holds the lock across the whole pass, like the point pass.
+            SyncLock mLockThread
+                For Id As Integer = 0 To mConeCount - 1
+                    mCTemp = ReadConeKey(Id)
+                    If mCTemp.IsEnable = False Then Continue For
+                    If mCTemp.IsCollided Then Continue For 'Already collided
+                    If TZFrustum.Sphere_Visible(Position, Radius, mCTemp.ConePlane) Then
+                        mCTemp.IsCollided = True
+                    End If
+                    WriteConeKey(Id, mCTemp)
+                Next
+            End SyncLock
         End Sub
 
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
