@@ -148,7 +148,7 @@ Public Structure Vector2
     Public Shared Function Cross(ByVal left As Vector2, ByVal right As Vector2) As Vector2
         Dim mResult As Vector3
         mResult.mVector3 = SlimDX.Vector3.Cross(New SlimDX.Vector3(left.X, left.Y, 0), New SlimDX.Vector3(right.X, right.Y, 0))
-        Return mResult.XY
+        Return New Vector2(mResult.Z, mResult.Z)
     End Function
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
     Public Shared Function Distance(ByVal left As Vector2, ByVal right As Vector2) As Single
