@@ -164,7 +164,7 @@ Namespace Component
             mState = eSoundSate.Playing
 
             mSourceVoice.SubmitSourceBuffer(mAudioBuffer)
-            mSourceVoice.Start(If([Loop], PlayFlags.Tails, PlayFlags.None))
+            mSourceVoice.Start(PlayFlags.None)
         End Sub
 
         Public Sub [Stop]()
