@@ -329,7 +329,7 @@ Friend Class TZCloudPointsManager
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Private Sub Transform_Point(ByVal WORLD As Matrix)
 
-        If WORLD.IsIdentity Then Exit Sub
+        If WORLD.IsIdentity OrElse Me.mCPoints.Count = 0 Then Exit Sub
         'PARALLEL PROCESS
         If Me.mRangeCount <> Me.mCPoints.Count Then
             Me.mRangePartitioner = Nothing
