@@ -101,6 +101,8 @@ Public Class SceneTests
         Assert.False(b.Get_Actor("RegBCamActor").Loaded)
         F.Engine.WaitLoad(False, False, False, False)
         Assert.True(c.Get_Actor("RegDCube").Loaded)
+        ' A scene with no camera still runs its frames.
+        F.Frame()
 
         c.Dispose()
         Assert.Null(scenes.Get_Scene("RegD"))
@@ -139,6 +141,13 @@ Public Class SceneTests
 
         scene.Remove(root)
         Assert.Null(scene.Get_Actor("TreeRoot"))
+        ' Of two root actors sharing a name, removing one leaves the other.
+        Dim twinA As New TZActor("TreeTwin")
+        Dim twinB As New TZActor("TreeTwin")
+        scene.Add(twinA)
+        scene.Add(twinB)
+        scene.Remove(twinA)
+        Assert.Same(twinB, scene.Get_Actor("TreeTwin"))
     End Sub
 
     <Fact>

@@ -81,6 +81,14 @@ Public Class SkinnedTests
         Assert.Equal(1000.0, clip.DurationInTicks / clip.TickPerSecond * 1000, 3)
         ' channels bound to the model's nodes by name (file order: Bone1 rotation, Bone0 translation)
         Assert.Equal({Node(sk, "Bone1"), Node(sk, "Bone0")}, clip.AnimatedNodes.Select(Function(n) n.NodeRef).ToArray)
+
+        ' Two meshes sharing the one material load too.
+        Dim twin As String = IO.Path.Combine(IO.Path.GetTempPath(), "vn_twin_skin.gltf")
+        Dim gltf As String = IO.File.ReadAllText(IO.Path.Combine(F.DataPath, "skinned.gltf"))
+        IO.File.WriteAllText(twin, Text.RegularExpressions.Regex.Replace(gltf, "(""primitives"": \[)(\s*\{[^]]*?""material"": 0\s*\})", "$1$2,$2"))
+        Dim two As New TZSkinnedMesh(twin, "SkTwinModel")
+        Dim twoLog As String = Logged(Sub() LoadScene("SkTwin", two))
+        Assert.Contains("SKINNEDMESH: LOAD: vn_twin_skin.gltf Success! (SubMesh=2 Animations=1 Vertex=12 Triangle=8)", twoLog)
     End Sub
 
     <Fact>

@@ -143,6 +143,10 @@ Public Class SoundTests
             Assert.True(WaitFor(Function() free.Count = 2, 3000))
             pool.Play("shot")
             Assert.Equal(1, free.Count)
+
+            ' The pool volume caps the voices and the sounds' own volumes.
+            pool.Volume(0.25F)
+            Assert.Equal(0.25F, voices(0).Volume)
         Finally
             pool.Dispose()
         End Try
@@ -159,6 +163,11 @@ Public Class SoundTests
             Assert.Equal(200, pool("stereo16"))
             Assert.Equal(0, pool("unknown"))
             Assert.Equal(-1, pool.Add("valdenor_no_such_pool.wav", "missing"))
+            ' A mono pool plays 2 bytes a sample: 17640 bytes at 44100 Hz last 200 ms.
+            Using mono As New Audio.TZSound(1, eSamplesPerSecond.s44100, eAudioChannel.Mono)
+                mono.Add(MakeWav("dur_mono16.wav", 1, 16, 44100, 8820), "mono16")
+                Assert.Equal(200, mono("mono16"))
+            End Using
 
             ' Within its duration × delay factor (from the engine clock) the same sound does not start again.
             Assert.True(WaitFor(Function() F.Engine.ElapsedMilliseconds > 250, 1000))

@@ -328,6 +328,11 @@ Public Class SpriteTextLineTests
             Assert.DoesNotContain(New Vector3(15, -1, 0), F.Engine.Get_CloudPoints())
             Assert.Equal(0, cloud.mCountRange)
         Next
+        ' With first-and-last bounds, an empty array sends nothing.
+        cloud.Compute_Bounding_Mode = eCloudPoints_BoundingMode.Fast
+        F.Frame()
+        cloud.Set_Points(New Vector3() {})
+        Assert.Equal(0, cloud.mCountRange)
         F.Engine.CloudsPoint_Clear_BrutForce()
         Assert.Null(F.Engine.Get_CloudPoints())
     End Sub
