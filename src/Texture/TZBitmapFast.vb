@@ -232,7 +232,7 @@ Namespace Texture
         End Function
 
         Protected Friend Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
-            b = Nothing : b = Nothing
+            b = Nothing
         End Sub
 
         Friend Overloads Sub Dispose() Implements IDisposable.Dispose

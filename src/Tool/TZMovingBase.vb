@@ -360,7 +360,7 @@ Namespace Tool
         Private Function IsCollide(ByVal Position1 As Vector3, ByVal Radius1 As Single, ByVal Position2 As Vector3, ByVal Radius2 As Single) As Boolean
             ' Strict less-than means spheres that only touch do not count. Example: centres 5
             ' apart with radii 2 and 3 give 5 < 5, so no hit.
-            Return CType(Vector3.Distance(Position1, Position2) < Radius1 + Radius2, Boolean)
+            Return Vector3.Distance(Position1, Position2) < Radius1 + Radius2
         End Function
 
         Private disposedValue As Boolean
