@@ -188,7 +188,7 @@ Namespace Texture
         ''' On a little-endian host the first byte read becomes the high byte, so this reads the
         ''' big-endian lengths and sizes stored in JPEG segments.
         ''' </summary>
-        Private Shared Function ReadLittleEndianInt16(ByVal binaryReader As BinaryReader) As Short
+        Private Shared Function ReadBigEndianInt16(ByVal binaryReader As BinaryReader) As Short
             Dim bytes As Byte() = New Byte(1) {}
             For index As Integer = 0 To 1
                 bytes(1 - index) = binaryReader.ReadByte()
@@ -204,12 +204,12 @@ Namespace Texture
             While binaryReader.ReadByte() = &HFF
                 Dim marker As Byte = binaryReader.ReadByte()
                 If marker = &HD8 Then Continue While
-                Dim chunkLength As Short = ReadLittleEndianInt16(binaryReader)
+                Dim chunkLength As Short = ReadBigEndianInt16(binaryReader)
                 If marker = &HC0 Then
                     binaryReader.ReadByte()
 
-                    Dim height As Integer = ReadLittleEndianInt16(binaryReader)
-                    Dim width As Integer = ReadLittleEndianInt16(binaryReader)
+                    Dim height As Integer = ReadBigEndianInt16(binaryReader)
+                    Dim width As Integer = ReadBigEndianInt16(binaryReader)
                     Return New Vector2(width, height)
                 End If
 
