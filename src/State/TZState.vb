@@ -47,7 +47,7 @@ Namespace State
         ''' <summary>
         ''' DefaultValue sets this to StencilDepth_Enable to match the state it binds.
         ''' </summary>
-        Private mSencilState As eStencilState = eStencilState.None
+        Private mStencilState As eStencilState = eStencilState.None
 
         ''' <summary>
         ''' Code of the last blend sent. The fixed blends use 4, 11, 12 and 13, and Blend packs its
@@ -177,7 +177,7 @@ Namespace State
             ' again.
             mCurrentContext.OutputMerger.BlendState = mBlend.Blend_Disable()
             mCurrentContext.OutputMerger.DepthStencilState = mStencilDepth_Enable
-            mSencilState = eStencilState.StencilDepth_Enable
+            mStencilState = eStencilState.StencilDepth_Enable
 
         End Sub
 
@@ -362,13 +362,13 @@ Namespace State
 #Region "Depth/Stencil"
 
         ''' <summary>
-        ''' Each of the five methods below binds its prebuilt state only when mSencilState shows
+        ''' Each of the five methods below binds its prebuilt state only when mStencilState shows
         ''' that another one is bound.
         ''' </summary>
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Friend Sub StencilDepth_Enable()
-            If Not mSencilState = eStencilState.StencilDepth_Enable Then
-                mSencilState = eStencilState.StencilDepth_Enable
+            If Not mStencilState = eStencilState.StencilDepth_Enable Then
+                mStencilState = eStencilState.StencilDepth_Enable
                 mCurrentContext.OutputMerger.DepthStencilState = mStencilDepth_Enable
                 Manager.mEngine.StateCall_Add()
             End If
@@ -376,8 +376,8 @@ Namespace State
 
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Friend Sub Depth_Disable_Stencil_Enable()
-            If Not mSencilState = eStencilState.Depth_Disable_Stencil_Enable Then
-                mSencilState = eStencilState.Depth_Disable_Stencil_Enable
+            If Not mStencilState = eStencilState.Depth_Disable_Stencil_Enable Then
+                mStencilState = eStencilState.Depth_Disable_Stencil_Enable
                 mCurrentContext.OutputMerger.DepthStencilState = mDepth_Disable_Stencil_Enable
                 Manager.mEngine.StateCall_Add()
             End If
@@ -385,8 +385,8 @@ Namespace State
 
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Friend Sub Depth_Enable_Stencil_Disable()
-            If Not mSencilState = eStencilState.Depth_Enable_Stencil_Disable Then
-                mSencilState = eStencilState.Depth_Enable_Stencil_Disable
+            If Not mStencilState = eStencilState.Depth_Enable_Stencil_Disable Then
+                mStencilState = eStencilState.Depth_Enable_Stencil_Disable
                 mCurrentContext.OutputMerger.DepthStencilState = mDepth_Enable_Stencil_Disable
                 Manager.mEngine.StateCall_Add()
             End If
@@ -394,8 +394,8 @@ Namespace State
 
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Friend Sub Depth_Disable_Stencil_Disable()
-            If Not mSencilState = eStencilState.Depth_Disable_Stencil_Disable Then
-                mSencilState = eStencilState.Depth_Disable_Stencil_Disable
+            If Not mStencilState = eStencilState.Depth_Disable_Stencil_Disable Then
+                mStencilState = eStencilState.Depth_Disable_Stencil_Disable
                 mCurrentContext.OutputMerger.DepthStencilState = mDepth_Disable_Stencil_Disable
                 Manager.mEngine.StateCall_Add()
             End If
@@ -403,8 +403,8 @@ Namespace State
 
         <MethodImpl(MethodImplOptions.AggressiveInlining)>
         Friend Sub Stencil_Clear()
-            If Not mSencilState = eStencilState.Stencil_Clear Then
-                mSencilState = eStencilState.Stencil_Clear
+            If Not mStencilState = eStencilState.Stencil_Clear Then
+                mStencilState = eStencilState.Stencil_Clear
                 mCurrentContext.OutputMerger.DepthStencilState = mStencilClear
                 Manager.mEngine.StateCall_Add()
             End If
