@@ -63,45 +63,45 @@ Public Class TZSkyBox
         ' Waits while another Load or Unload holds mLoadLock, then re-checks mLoaded so the GPU
         ' resources are built only once.
         SyncLock mLoadLock
-        If mLoaded Then Exit Sub
-        mOnLoad = True
+            If mLoaded Then Exit Sub
+            mOnLoad = True
 
-        'Create vertices
-        Dim V(23) As TZGlobal.Vertices.VertexPos
-        mManager.mMeshs.Construct_CubeVertex(V, 0.5F, 0.5F, 0.5F)
-        Using Stream As DataStream = New DataStream(TZGlobal.Vertices.VertexPos.mySize * 24, True, True)
-            Stream.WriteRange(V)
-            V = Nothing
-            Stream.Position = 0
-            ' Byte size is 24 vertices times VertexPos.mySize, the same count as the array filled
-            ' above.
-            mVertexBuffer = New Buffer(mManager.mEngine.mDev, Stream, TZGlobal.Vertices.VertexPos.mySize * 24, ResourceUsage.Immutable, BindFlags.VertexBuffer, CpuAccessFlags.None, ResourceOptionFlags.None, TZGlobal.Vertices.VertexPos.mySize)
-        End Using
-        ' Stride is one Vector3, matching the single R32G32B32_Float POSITION element of the input
-        ' layout built below.
-        mVertexBufferBinding = New VertexBufferBinding(mVertexBuffer, Vector3.mySize, 0)
-        ' Indices are 32-bit: the buffer takes 4 bytes each and Render binds it as R32_UInt; for
-        ' example 36 indices take 144 bytes.
-        mIndexCount = TZGlobal.Useful.indices.Length
+            'Create vertices
+            Dim V(23) As TZGlobal.Vertices.VertexPos
+            mManager.mMeshs.Construct_CubeVertex(V, 0.5F, 0.5F, 0.5F)
+            Using Stream As DataStream = New DataStream(TZGlobal.Vertices.VertexPos.mySize * 24, True, True)
+                Stream.WriteRange(V)
+                V = Nothing
+                Stream.Position = 0
+                ' Byte size is 24 vertices times VertexPos.mySize, the same count as the array filled
+                ' above.
+                mVertexBuffer = New Buffer(mManager.mEngine.mDev, Stream, TZGlobal.Vertices.VertexPos.mySize * 24, ResourceUsage.Immutable, BindFlags.VertexBuffer, CpuAccessFlags.None, ResourceOptionFlags.None, TZGlobal.Vertices.VertexPos.mySize)
+            End Using
+            ' Stride is one Vector3, matching the single R32G32B32_Float POSITION element of the input
+            ' layout built below.
+            mVertexBufferBinding = New VertexBufferBinding(mVertexBuffer, Vector3.mySize, 0)
+            ' Indices are 32-bit: the buffer takes 4 bytes each and Render binds it as R32_UInt; for
+            ' example 36 indices take 144 bytes.
+            mIndexCount = TZGlobal.Useful.indices.Length
 
-        'Create a DataStream for a native memory
-        Using List_I As DataStream = New DataStream(TZGlobal.Useful.indices, True, True)
-            List_I.Position = 0
-            'New Buffer
-            mIndexBuffer = New Buffer(mManager.mEngine.mDev, List_I, mIndexCount * 4, ResourceUsage.Immutable, BindFlags.IndexBuffer, CpuAccessFlags.None, ResourceOptionFlags.None, 4)
-        End Using
-        'Shader
-        mShader = mManager.Shaders.Get_Skybox
-        'Input layout
-        Dim ELEM_V() As InputElement = New InputElement() {New InputElement("POSITION", 0, Format.R32G32B32_Float, 0, 0, InputClassification.PerVertexData, 0)}
-        mInputLayout = New InputLayout(mManager.mEngine.mDev, mShader.Signature, ELEM_V)
-        'ConstantBuffer
-        mByteArraySize = Struct_ConstantBuffer.mySize
-        TZDirectX.ConstantBuffer_Create(mManager.mEngine.mDev, mConstantBuffer, dataS_Constant, dataB_Constant, mByteArray, mByteArraySize)
-        ' mLoaded is set inside mLoadLock so a caller waiting in Load or Unload sees the
-        ' finished state.
-        mLoaded = True
-        mOnLoad = False
+            'Create a DataStream for a native memory
+            Using List_I As DataStream = New DataStream(TZGlobal.Useful.indices, True, True)
+                List_I.Position = 0
+                'New Buffer
+                mIndexBuffer = New Buffer(mManager.mEngine.mDev, List_I, mIndexCount * 4, ResourceUsage.Immutable, BindFlags.IndexBuffer, CpuAccessFlags.None, ResourceOptionFlags.None, 4)
+            End Using
+            'Shader
+            mShader = mManager.Shaders.Get_Skybox
+            'Input layout
+            Dim ELEM_V() As InputElement = New InputElement() {New InputElement("POSITION", 0, Format.R32G32B32_Float, 0, 0, InputClassification.PerVertexData, 0)}
+            mInputLayout = New InputLayout(mManager.mEngine.mDev, mShader.Signature, ELEM_V)
+            'ConstantBuffer
+            mByteArraySize = Struct_ConstantBuffer.mySize
+            TZDirectX.ConstantBuffer_Create(mManager.mEngine.mDev, mConstantBuffer, dataS_Constant, dataB_Constant, mByteArray, mByteArraySize)
+            ' mLoaded is set inside mLoadLock so a caller waiting in Load or Unload sees the
+            ' finished state.
+            mLoaded = True
+            mOnLoad = False
         End SyncLock
     End Sub
 
@@ -137,18 +137,18 @@ Public Class TZSkyBox
     End Sub
     Public Sub Unload()
         SyncLock mLoadLock
-        ' Before any Load nothing is released, not even the texture.
-        If Not mLoaded Then Exit Sub
-        mOnLoad = True
-        If mVertexBuffer IsNot Nothing Then mVertexBuffer.Dispose()
-        If mIndexBuffer IsNot Nothing Then mIndexBuffer.Dispose()
-        If mConstantBuffer IsNot Nothing Then mConstantBuffer.Dispose()
-        If dataS_Constant IsNot Nothing Then dataS_Constant.Dispose()
-        If mInputLayout IsNot Nothing Then mInputLayout.Dispose()
-        'Dispose all
-        mTexture.Dispose()
-        mLoaded = False
-        mOnLoad = False
+            ' Before any Load nothing is released, not even the texture.
+            If Not mLoaded Then Exit Sub
+            mOnLoad = True
+            If mVertexBuffer IsNot Nothing Then mVertexBuffer.Dispose()
+            If mIndexBuffer IsNot Nothing Then mIndexBuffer.Dispose()
+            If mConstantBuffer IsNot Nothing Then mConstantBuffer.Dispose()
+            If dataS_Constant IsNot Nothing Then dataS_Constant.Dispose()
+            If mInputLayout IsNot Nothing Then mInputLayout.Dispose()
+            'Dispose all
+            mTexture.Dispose()
+            mLoaded = False
+            mOnLoad = False
         End SyncLock
     End Sub
 

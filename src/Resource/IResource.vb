@@ -13,14 +13,14 @@ Friend MustInherit Class IResource
 ''' </summary>
 Friend Function Loading_Start() As Boolean
         SyncLock mLoadLock
-        Do While OnLoad = True
-        Loop
-        If Loaded = True Then Return False
-        If Manager.TZManager.Instance.mEngine.mOnQuit = True Then Return False
-        OnLoad = True
-        Load_Failed = False
-        Manager.TZManager.Instance.Threads.OnLoadRessource += 1
-        Return True
+            Do While OnLoad = True
+            Loop
+            If Loaded = True Then Return False
+            If Manager.TZManager.Instance.mEngine.mOnQuit = True Then Return False
+            OnLoad = True
+            Load_Failed = False
+            Manager.TZManager.Instance.Threads.OnLoadRessource += 1
+            Return True
         End SyncLock
     End Function
     Friend Sub Loading_Error()
