@@ -98,7 +98,7 @@ Namespace Audio
                 .SamplesPerSecond = CType(SamplePerSecond, Integer)
                 ' BlockAlignment is channels × 2 bytes, and bytes per second is rate × BlockAlignment.
                 ' At 44100 Hz stereo that gives 176400 bytes per second.
-                .AverageBytesPerSecond = CInt(SamplePerSecond) * CInt(Channel) * 2
+                .AverageBytesPerSecond = CInt(SamplePerSecond) * .BlockAlignment
             End With
 
             'etablit liste ordre sources sons joues
