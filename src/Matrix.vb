@@ -1341,15 +1341,17 @@ Public Structure Matrix
     ''' </summary>
     Public ReadOnly Property UnScale() As Matrix
         Get
-            ' Only the first column, M11, M21 and M31, is normalized; every other element is
-            ' copied unchanged.
+            ' Each of the first three rows, whose length is the scale on that axis, is
+            ' normalized; the translation row is copied unchanged.
             Dim pM As Matrix = Me
-            Dim mTemp As New Vector3(Me.M11, Me.M21, Me.M31)
-            mTemp.Normalize()
+            For Row As Integer = 0 To 2
+                Dim mTemp As New Vector3(Me(Row, 0), Me(Row, 1), Me(Row, 2))
+                mTemp.Normalize()
 
-            pM.M11 = mTemp.X
-            pM.M21 = mTemp.Y
-            pM.M31 = mTemp.Z
+                pM(Row, 0) = mTemp.X
+                pM(Row, 1) = mTemp.Y
+                pM(Row, 2) = mTemp.Z
+            Next
 
             Return pM
 

@@ -729,11 +729,12 @@ Public Class TZEngine
             Dim myW As Struct_Window = mWindows(WindowID)
             If myW.Actif Then
                 ' Buffers are rebuilt only when the size really changes. Every view on the
-                ' back buffer is released before ResizeBuffers, because DXGI refuses to resize
-                ' while references to the buffers are still held.
+                ' back buffer is unbound from the context and released before ResizeBuffers,
+                ' because DXGI refuses to resize while references to the buffers are still held.
                 If Not Width = myW.Viewport.Width OrElse Not Height = myW.Viewport.Height Then
 
                     'Release the resources
+                    mImmediateContext.OutputMerger.SetTargets(CType(Nothing, DepthStencilView), CType(Nothing, RenderTargetView))
                     myW.RenderTargetView.Dispose()
                     myW.DepthStencilView.Dispose()
                     myW.DepthStencil.Dispose()
@@ -2200,11 +2201,11 @@ Public Class TZEngine
                     myColor2 = mGrid_ColorZ
                 End If
 
-                ' Each step draws one line along Forward and one along Left, so N lines per
+                ' Each step draws one line along Forward and one along Right, so N lines per
                 ' axis give 2N lines. All of them start from Grid_Position and run size × (N −
                 ' 1); the defaults give 16 × 49 = 784 units.
-                Manager.mLines.Draw_Line(mGrid_Position + Vector3.Left * mGrid_Size * Z, mGrid_Position + Vector3.Left * mGrid_Size * Z + Vector3.Forward * mGrid_Size * (mGrid_LinesCount - 1), myColor2, mySize, True, False)
-                Manager.mLines.Draw_Line(mGrid_Position + Vector3.Forward * mGrid_Size * Z, mGrid_Position + Vector3.Forward * mGrid_Size * Z + Vector3.Left * mGrid_Size * (mGrid_LinesCount - 1), myColor1, mySize, True, False)
+                Manager.mLines.Draw_Line(mGrid_Position + Vector3.Right * mGrid_Size * Z, mGrid_Position + Vector3.Right * mGrid_Size * Z + Vector3.Forward * mGrid_Size * (mGrid_LinesCount - 1), myColor2, mySize, True, False)
+                Manager.mLines.Draw_Line(mGrid_Position + Vector3.Forward * mGrid_Size * Z, mGrid_Position + Vector3.Forward * mGrid_Size * Z + Vector3.Right * mGrid_Size * (mGrid_LinesCount - 1), myColor1, mySize, True, False)
             Next
             mGrid_Count = Manager.mLines(True, False) - mGrid_Index
 

@@ -1624,12 +1624,16 @@ Public NotInheritable Class TZGlobal
 
         ''' <summary>
         ''' Integer hash of a lattice point, shifted by Seed. Masking with &amp;H7FFFFFFF keeps it
-        ''' non-negative; dividing by 2^30 gives [0,2), so the result lies in (-1,1].
+        ''' non-negative; dividing by 2^30 gives [0,2), so the result lies in (-1,1]. Only the low
+        ''' 31 bits are kept, so the products are taken in Long on those bits and wrap instead of
+        ''' overflowing.
         ''' </summary>
         Public Function NoiseGeneration(x As Integer, y As Integer) As Double
             Dim n As Integer = x + y * 57
             n = (n << 13) Xor n
-            Return 1.0 - ((n * (n * n * 15731 + 789221) + Seed) And &H7FFFFFFF) / 1073741824.0
+            Dim m As Long = n And &H7FFFFFFF
+            m = ((m * m And &H7FFFFFFF) * 15731 + 789221) And &H7FFFFFFF
+            Return 1.0 - ((m * (n And &H7FFFFFFF) + Seed) And &H7FFFFFFF) / 1073741824.0
         End Function
 
         ''' <summary>

@@ -45,10 +45,10 @@ Public Structure Vector3
         Return New Vector3(0, -1, 0)
     End Function
     Public Shared Function Left() As Vector3
-        Return New Vector3(1, 0, 0)
+        Return New Vector3(-1, 0, 0)
     End Function
     Public Shared Function Right() As Vector3
-        Return New Vector3(-1, 0, 0)
+        Return New Vector3(1, 0, 0)
     End Function
     Public Shared Function MinValue() As Vector3
         Return New Vector3(Single.MinValue, Single.MinValue, Single.MinValue)

@@ -1082,14 +1082,15 @@ Public Class TZCamera
 
     Public ReadOnly Property Right() As Vector3
         Get
-            Return New Vector3(m_viewMatrix.M11, m_viewMatrix.M12, m_viewMatrix.M13)
+            ' The camera's axes are the columns of the view matrix, as m_xAxis and m_yAxis are read.
+            Return New Vector3(m_viewMatrix.M11, m_viewMatrix.M21, m_viewMatrix.M31)
         End Get
     End Property
 
 
     Public ReadOnly Property Up() As Vector3
         Get
-            Return New Vector3(m_viewMatrix.M21, m_viewMatrix.M22, m_viewMatrix.M23)
+            Return New Vector3(m_viewMatrix.M12, m_viewMatrix.M22, m_viewMatrix.M32)
         End Get
     End Property
 

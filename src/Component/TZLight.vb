@@ -554,10 +554,13 @@ Namespace Component
                 ' camera first.
                 Return Vector3.Distance(TZEngine.Instance.mCamera_Active.Position, Me.mDataLight.Position).CompareTo(Vector3.Distance(TZEngine.Instance.mCamera_Active.Position, mother.mDataLight.Position))
 
+            ElseIf Me.Type = mother.Type Then
+
+                ' Two directional lights rank equal.
+                Return 0
+
             Else
 
-                ' Also reached when both lights are directional, so each of two directional lights
-                ' is reported as smaller than the other.
                 Return -1
 
             End If

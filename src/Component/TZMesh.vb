@@ -170,12 +170,12 @@ Namespace Component
         ''' </summary>
         ''' <remarks></remarks>
         Public Overrides Function Clone() As TZComponent
-            ' The new mesh shares the submesh list, the pools and the MeshData with this one
-            ' rather than getting its own; mStarted is False so the clone goes through Starting
-            ' again.
+            ' The new mesh shares the pools and the MeshData with this one, and gets copies of
+            ' the submeshes, which its Unload disposes; mStarted is False so the clone goes
+            ' through Starting again.
             Dim NewMesh As New TZMesh(mPath, Name) With { _
             .mActor = mActor, _
-            .mList_SubMesh = mList_SubMesh, _
+            .mList_SubMesh = mList_SubMesh?.ConvertAll(Function(s) CType(s.Clone, TZSubMesh)), _
             .mLoaded = mLoaded, _
             .mMeshData = mMeshData, _
             .mPath = mPath, _
@@ -947,14 +947,13 @@ Namespace Component
         ''' <remarks></remarks>
         Public Property Physic_Shape_SubMesh(ByVal Index As Integer) As Physic.TZPhysic.Struct_ShapeDescription
             Get
-                ' Before loading this returns the default shape value.
-                If mLoaded Then
+                ' Before loading, or after a failed load, this returns the default shape value.
+                If mLoaded And Not Load_Failed Then
                     Return mList_SubMesh(Index).Physic_Shape
                 End If
             End Get
             Set(ByVal value As Physic.TZPhysic.Struct_ShapeDescription)
-                ' Unlike the other setters this checks only mLoaded, not Load_Failed.
-                If mLoaded = False Then
+                If mLoaded = False Or Load_Failed Then
                     If mPool_Physic_ShapeDescription Is Nothing Then
                         mPool_Physic_ShapeDescription = New Dictionary(Of Integer, Physic.TZPhysic.Struct_ShapeDescription)
                     End If

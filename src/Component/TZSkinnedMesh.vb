@@ -202,7 +202,7 @@ Namespace Component
                 Return If(mPool_CullMode, eCullMode.Front)
             End Get
             Set(value As eCullMode)
-                If Loaded Then
+                If Loaded And Not Load_Failed Then
                     For i As Integer = 0 To mMaterial.Count - 1
                         mMaterial(i).CullMode = value
                     Next
@@ -411,7 +411,7 @@ Namespace Component
         Private Sub Send_AnimationLock()
             ' Before loading this does nothing, and Complete pushes the locks once the data
             ' exists.
-            If mSkinnedMeshData Is Nothing Then Return
+            If mInstanceData Is Nothing Then Return
             mInstanceData.Lock_Animation_X = mLockAnimation_X
             mInstanceData.Lock_Animation_Y = mLockAnimation_Y
             mInstanceData.Lock_Animation_Z = mLockAnimation_Z

@@ -62,9 +62,10 @@ Public Class TZCombo
         If (Visible = False) Then Return
         MyBase.Render()
 
-        ' Rows are only resynced when the item count differs from the button count. Rows past
+        ' Rows are rebuilt only when the item count differs from the button count. Rows past
         ' the new count are disposed (they leave the children), ReDim Preserve keeps the others,
-        ' and new or reused rows always start hidden.
+        ' and new or reused rows always start hidden. With the same count, the texts still
+        ' follow items replaced in place.
         If (mList.Count <> mButton_List.Count) Then
             For i As Integer = mList.Count To mButton_List.Count - 1
                 mButton_List(i).Dispose()
@@ -89,6 +90,10 @@ Public Class TZCombo
                     mButton_List(i).Position = New Vector2(0, mSizeChar.Y + (i * 20))
                     mButton_List(i).Visible = False
                 End If
+            Next
+        Else
+            For i As Integer = 0 To mList.Count - 1
+                If mButton_List(i).Text <> mList(i) Then mButton_List(i).Text = mList(i)
             Next
         End If
 

@@ -249,11 +249,12 @@ Namespace GUI
                 Next
 
                 ' Remove yourself from your parent control's child list; the siblings after it
-                ' move down one place, so their mDepth follows the list position again.
+                ' move down one place, so their mDepth and mID follow the list position again.
                 If Not Me.Parent Is Nothing Then
                     Me.Parent.mChildren.Remove(Me)
                     For i As Integer = 0 To Me.Parent.mChildren.Count - 1
                         Me.Parent.mChildren.Item(i).mDepth = i
+                        Me.Parent.mChildren.Item(i).mID = i
                     Next
                 End If
 
@@ -657,6 +658,7 @@ Namespace GUI
                 ' Re-create the previous real depth information linked to the "new" hierarchy switch (user work with mDepth v instead of mID v, mID is update automatically !) 
                 For i As Integer = 0 To Parent.mChildren.Count - 1
                     Parent.mChildren.Item(i).mDepth = i
+                    Parent.mChildren.Item(i).mID = i
                 Next
                 ' * End *
                 ' At the end, if a Parent exist at this new position, finish to tran

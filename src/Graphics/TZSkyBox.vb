@@ -137,7 +137,8 @@ Public Class TZSkyBox
     End Sub
     Public Sub Unload()
         SyncLock mLoadLock
-            ' Before any Load nothing is released, not even the texture.
+            ' Before any Load nothing is released. The texture stays for a later Load and is
+            ' released by Dispose.
             If Not mLoaded Then Exit Sub
             mOnLoad = True
             If mVertexBuffer IsNot Nothing Then mVertexBuffer.Dispose()
@@ -145,8 +146,6 @@ Public Class TZSkyBox
             If mConstantBuffer IsNot Nothing Then mConstantBuffer.Dispose()
             If dataS_Constant IsNot Nothing Then dataS_Constant.Dispose()
             If mInputLayout IsNot Nothing Then mInputLayout.Dispose()
-            'Dispose all
-            mTexture.Dispose()
             mLoaded = False
             mOnLoad = False
         End SyncLock
@@ -158,6 +157,7 @@ Public Class TZSkyBox
         If Not Me.disposedValue Then
             If disposing Then
                 Unload()
+                If mTexture IsNot Nothing Then mTexture.Dispose()
             End If
             Me.disposedValue = True
         End If

@@ -387,9 +387,6 @@ Public Class TZSprite
             dataB.Data.WriteRange(InstanceData.DataPointer, (Struct_InstanceData.mySize * mInstanceFrameCount))
             Manager.mEngine.mImmediateContext.UnmapSubresource(mInstanceBuffer, 0)
 
-            ' The staging stream is rewound on every draw, whether or not Clear is set.
-            InstanceData.Position = 0
-
             With Manager.mEngine.mImmediateContext
                 .InputAssembler.PrimitiveTopology = PrimitiveTopology.TriangleStrip
                 .InputAssembler.SetVertexBuffers(0, mVertexBufferBinding)
@@ -413,10 +410,12 @@ Public Class TZSprite
 
             mShader.Shader_End()
 
-            ' With Clear False the count is kept. A later Rendering with no new Draw calls copies
-            ' the same staging bytes and draws them again.
+            ' With Clear False the count and the stream position are kept. A later Rendering with
+            ' no new Draw calls copies the same staging bytes and draws them again, and new Draw
+            ' calls add after them.
             If Clear = True Then
                 mInstanceFrameCount = 0
+                InstanceData.Position = 0
             End If
         End If
     End Sub

@@ -60,7 +60,8 @@ Friend Class TZResourceManager
     End Sub
     Friend Sub Load(ByVal Path As String, ByRef Res As SkinnedData, ByVal flag As PostProcessSteps)
         mMutexRes.WaitOne()
-        If String.IsNullOrEmpty(Path) Then Path = "primitive://missing|1|1|1"
+        ' A key of its own, apart from the mesh placeholder, which is another type in the cache.
+        If String.IsNullOrEmpty(Path) Then Path = "primitive://missing_skinned"
         If m_ressources.Contains(Path) Then
             Res = m_ressources(Path)
             If Res.Loaded = False Then Res.Load()

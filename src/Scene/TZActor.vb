@@ -1121,7 +1121,10 @@ Namespace Scene
             Dim TempScale As Vector3 = Scale
             Dim TempQuaternion As Quaternion = RotationQ
             Dim TempVector As Vector3 = Position
-            mMatrix_Absolut.Decompose2(TempScale, TempQuaternion, TempVector)
+            ' The parent's part, as Transform_Down applies it, is taken out first, so what is
+            ' decomposed is the relative matrix.
+            Dim mRelative As Matrix = value * Matrix.Invert(If(mParent Is Nothing OrElse mInherit_Parent_Scaling OrElse mParent.mScale = Vector3.One, Parent_Matrix, Matrix_Unscale))
+            mRelative.Decompose2(TempScale, TempQuaternion, TempVector)
 
             ' The decomposed values go through the public setters, which store them as the
             ' relative position, rotation and scale. This updates velocity and dirty flags and

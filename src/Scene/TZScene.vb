@@ -1173,7 +1173,7 @@ Namespace Scene
 
             If mSkyBox IsNot Nothing Then
 
-                mSkyBox.Dispose()
+                mSkyBox.Unload()
 
             End If
 

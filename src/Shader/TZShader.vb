@@ -95,8 +95,10 @@ Public Class TZShader
     ' Effectue un clone de la class Shader
     Public Function Clone() As TZShader
         ' MemberwiseClone is shallow. The copy shares HLSL, the handle dictionaries and the
-        ' technique with this instance, so Reset or Dispose on either one affects the other.
+        ' technique with this instance, so Reset on either one clears the other's handles. The
+        ' copy holds its own reference to HLSL, which its Dispose releases.
         Clone = MyBase.MemberwiseClone
+        Clone.HLSL.Add_Ref()
     End Function
 
     ''' <summary>
@@ -420,8 +422,8 @@ Public Class TZShader
                 Manager.mLog.Write("DISPOSE CLASS TZShader (" & m_Name & ")", eLogState.Destruction)
 
                 ' Removal goes by the current Name, so a rename through the Name property changes
-                ' which entry is looked for.
-                Manager.mShaders.RemoveOnly(Name)
+                ' which entry is looked for; an entry held by another shader of that name stays.
+                If Manager.mShaders.GetShader(Name) Is Me Then Manager.mShaders.RemoveOnly(Name)
 
                 ' After this the dictionaries and HLSL are Nothing, so any later SendValue or
                 ' Begin call on this instance throws.

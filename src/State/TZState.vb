@@ -55,6 +55,7 @@ Namespace State
         ''' blend call always sends.
         ''' </summary>
         Private mBlendState As Integer = -1
+        Private mAlphaToCoverage As BlendState
 
         Private mCurrentContext As DeviceContext
 
@@ -280,8 +281,8 @@ Namespace State
         End Sub
 
         ''' <summary>
-        ''' Builds a new BlendState from the description of the one bound now, on every call. The
-        ''' result is not cached and mBlendState is not changed.
+        ''' Builds a new BlendState from the description of the one bound now, on every call. It
+        ''' replaces, and releases, the one the previous call built; mBlendState is not changed.
         ''' </summary>
         Friend WriteOnly Property AlphaToCoverage As Boolean
             Set(value As Boolean)
@@ -289,7 +290,10 @@ Namespace State
                 mCurrentBlend = mCurrentContext.OutputMerger.BlendState.Description
                 mCurrentBlend.AlphaToCoverageEnable = value
 
-                mCurrentContext.OutputMerger.BlendState = BlendState.FromDescription(Manager.mEngine.mDev, mCurrentBlend)
+                Dim mPrevious As BlendState = mAlphaToCoverage
+                mAlphaToCoverage = BlendState.FromDescription(Manager.mEngine.mDev, mCurrentBlend)
+                mCurrentContext.OutputMerger.BlendState = mAlphaToCoverage
+                If mPrevious IsNot Nothing Then mPrevious.Dispose()
                 Manager.mEngine.StateCall_Add()
             End Set
         End Property
@@ -433,6 +437,8 @@ Namespace State
 
                 mBlend.Dispose()
                 mBlend = Nothing
+
+                If mAlphaToCoverage IsNot Nothing Then mAlphaToCoverage.Dispose()
             End If
         End Sub
 

@@ -51,8 +51,10 @@ Public Class CameraLightTests
 
         cam.Rotate(90, 0, 0)
         Near(V(1, 0, 0), actor.Direction)
+        Near(V(0, 0, -1), cam.Right)
         cam.Rotate(0, 30, 0)
         Near(V(0.8660254F, -0.5F, 0), cam.Direction)
+        Near(V(0.5F, 0.8660254F, 0), cam.Up)
         ' LookAt seeds the pitch (45 here); the lock trims the step at 60.
         cam.Pitch_Lock = 60
         cam.LookAt(V(0, 0, 0), V(0, 1, 1))
@@ -287,6 +289,13 @@ Public Class CameraLightTests
         Assert.Equal(eMovingDetectorType.Point, point.mMovingType)
         point.Type = eLight_Type.Spot
         Assert.Equal(eMovingDetectorType.Cone, point.mMovingType)
+        ' Two directional lights rank equal, so a list holding them sorts.
+        Dim sun As TZLight = CType(F.Engine.Current_Scene.Get_Actor("CL_Lit_SunActor").Get_Component(eComponentType.Light), TZLight)
+        Dim sun2 As New TZLight("CL_Lit_Sun2") With {.Type = eLight_Type.Directional}
+        Assert.Equal({0, 0}, {sun.CompareTo(sun), sun.CompareTo(sun2)})
+        Dim sorted As New List(Of TZLight) From {sun, sun2, point}
+        sorted.Sort()
+        Assert.Same(point, sorted(0))
 
         ' The tiles and the automatic aspect follow the window's new size.
         Try

@@ -364,6 +364,7 @@ Public Class GuiInputTests
         Windows.Add(window)
         Try
             a.Dispose()
+            Assert.Equal({0, 1}, {b.ID, c.ID})
             Click(175, 45)
             Assert.True(c.Focused)
             window.BringToFront()
@@ -376,6 +377,10 @@ Public Class GuiInputTests
             Release(400, 300) : F.Frame()
             Click(115, 45)
             Assert.True(b.Focused And Not c.Focused)
+            ' Each child's ID is its place in the list, which tab order reads.
+            Dim kids As List(Of TZControl) = window.Controls.ToList()
+            Assert.Equal({c, b}, kids)
+            Assert.Equal({0, 1}, kids.Select(Function(k) k.ID))
         Finally
             Finish(window)
         End Try
@@ -452,6 +457,9 @@ Public Class GuiInputTests
             combo.Items.Add("four") : F.Frame()
             Assert.Equal(5, combo.Controls.Count)
             Assert.Equal("Item #1", combo.Value)
+            ' An item replaced in place shows in its row.
+            combo.Items(0) = "uno" : F.Frame()
+            Assert.Equal({"uno", "two", "four"}, combo.Controls.OfType(Of TZButton)().Select(Function(r) r.Text).Where(Function(t) t <> "v"))
         Finally
             Finish(window)
         End Try

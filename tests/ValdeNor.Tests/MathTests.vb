@@ -15,6 +15,10 @@ Public Class MathTests
         Near(New Vector3(2, 4, 6), a * 2)
         Assert.Equal(32.0F, Vector3.Dot(a, b))
         Near(New Vector3(0, 0, 1), Vector3.Cross(New Vector3(1, 0, 0), New Vector3(0, 1, 0)))
+        ' Left-handed: right is up crossed with forward, as a matrix's first row.
+        Near(Vector3.Cross(Vector3.Up, Vector3.Forward), Vector3.Right)
+        Near(Matrix.Identity.Right, Vector3.Right)
+        Near(-Vector3.Right, Vector3.Left)
         Near(New Vector3(0.6F, 0, 0.8F), Vector3.Normalize(New Vector3(3, 0, 4)))
         Dim v As New Vector3(0, 3, 4)
         v.Normalize()
@@ -49,6 +53,11 @@ Public Class MathTests
         Dim r As Matrix = Matrix.RotationQuaternion(q)
         Near(Vector3.TransformNormal(New Vector3(0, 0, 1), Matrix.RotationY(0.5F)), Vector3.TransformNormal(New Vector3(0, 0, 1), r))
         Assert.False(Matrix.Scaling(0, 1, 1).Decompose2(s, q, p))
+        ' UnScale leaves each axis row at length one, the rotation alone.
+        Dim unscaled As Matrix = world.UnScale
+        Assert.True(unscaled.Decompose2(s, q, p))
+        Near(New Vector3(1, 1, 1), s)
+        Near(Vector3.TransformNormal(New Vector3(0, 0, 1), Matrix.RotationY(0.5F)), Vector3.TransformNormal(New Vector3(0, 0, 1), unscaled))
     End Sub
 
     <Fact>
@@ -73,6 +82,9 @@ Public Class MathTests
         q.Rotate(CSng(Math.PI / 2), 0, 0)
         Near(New Vector3(1, 0, 0), q.Forward)
         Assert.Equal(CSng(Math.PI / 2), TZGlobal.Maths.Get_Angle(0, 1), 4)
+        ' Noise wraps its lattice hash instead of overflowing.
+        Dim value As Double = New TZGlobal.PerlinNoise().Noise(1, 0)
+        Assert.InRange(value, -1.0, 1.0)
     End Sub
 
     <Fact>

@@ -119,6 +119,9 @@ Public Class MeshTests
 
         Assert.Equal({True, True, True, True}, {missing.Loaded, missing.Load_Failed, broken.Loaded, broken.Load_Failed})
         Assert.Equal(0, missing.SubMesh_Count)
+        ' A failed file keeps a part's physic shape as a pending value.
+        missing.Physic_Shape_SubMesh(0) = New Physic.TZPhysic.Struct_ShapeDescription
+        Assert.Equal(New Physic.TZPhysic.Struct_ShapeDescription, missing.Physic_Shape_SubMesh(0))
         Assert.Contains("MESH: LOAD: " & missingPath & " FAILED! File not found.", log)
         Assert.Contains("MESH: LOAD: " & bad & " FAILED! Error found in the file", log)
     End Sub

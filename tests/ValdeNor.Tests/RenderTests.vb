@@ -156,6 +156,18 @@ Public Class RenderTests
             Assert.True(M.LightEngine.SSAO.Enable)
             Assert.Equal(0.75F, CSng(Sent(Field(M.LightEngine.SSAO, "Shader_SSAO"), "mRadius")))
             Assert.Same(sky.Texture.Texture.ShaderResource, skySent)
+            ' Unloaded on its own or with its scene, the skybox draws its texture again.
+            sky.Unload()
+            F.Frame()
+            F.Frame(Sub() skySent = Sent(Field(sky, "mShader"), "TEXTURE_DIFFUSE"))
+            Assert.Same(sky.Texture.Texture.ShaderResource, skySent)
+            Dim scene As TZScene = F.Engine.Current_Scene
+            scene.Unload()
+            F.Engine.Load_Scene(scene)
+            Settle()
+            F.Frame()
+            F.Frame(Sub() skySent = Sent(Field(sky, "mShader"), "TEXTURE_DIFFUSE"))
+            Assert.Same(sky.Texture.Texture.ShaderResource, skySent)
         Finally
             F.Engine.Current_Scene.Bloom_Enable = False
             F.Engine.Current_Scene.SSAO_Enable = False
@@ -176,6 +188,10 @@ Public Class RenderTests
         Assert.Equal(1, s.Begin())
         Assert.Equal("Glow", s.mEffectTechnique.Description.Name)
         s.Shader_End()
+        ' A disposed copy leaves the shader registered, its effect still shared by its path.
+        s.Clone().Dispose()
+        Assert.Same(s, M.mShaders.GetShader("ShaderString"))
+        Assert.Same(s.HLSL, New ValdeNor.Shader.TZShader("string://technique11 s {}", "ShaderString2").HLSL)
 
         s.SendValue("I", 7)
         s.SendValue("F", 2.5F)
@@ -212,6 +228,13 @@ Public Class RenderTests
         st.Stencil_Clear()
         st.CullMode = eCullMode.Back
         Assert.Equal(before + 3, StateCalls())
+        ' Alpha to coverage keeps one state of its own and releases the one it replaces.
+        st.AlphaToCoverage = True
+        Dim coverage As SlimDX.Direct3D11.BlendState = F.Engine.mImmediateContext.OutputMerger.BlendState
+        st.AlphaToCoverage = True
+        Assert.True(coverage.Disposed)
+        Assert.True(F.Engine.mImmediateContext.OutputMerger.BlendState.Description.AlphaToCoverageEnable)
+        st.AlphaToCoverage = False
         F.Engine.Filter = eFilter.Point
         Dim point = F.Engine.mFilter_Current
         F.Engine.Filter = eFilter.Bilinear

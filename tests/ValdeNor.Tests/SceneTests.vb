@@ -138,6 +138,9 @@ Public Class SceneTests
         Assert.Equal(3, root.Child_Count)
         Assert.Equal(1, root.Get_Child("TreeFront2").Child_Count)
         Assert.Equal(1, front.Clone("TreeFront3", False, True).Child_Count)
+        ' Unloading a deep clone's mesh leaves the source's parts.
+        front.Clone("TreeFront4", False, True).GetMesh().Unload()
+        Assert.Equal(1, front.GetMesh().SubMesh_Count)
 
         scene.Remove(root)
         Assert.Null(scene.Get_Actor("TreeRoot"))
@@ -178,6 +181,10 @@ Public Class SceneTests
         parent.Scale = New Vector3(2, 2, 2)
         F.Frame()
         Near(New Vector3(21, 0, 0), child.Position)
+        ' An absolute matrix given to a child is where the child ends up.
+        child.Matrix_Absolut = Matrix.Translation(5, 6, 7)
+        F.Frame()
+        Near(New Vector3(5, 6, 7), child.Position)
 
         Dim q As New TZActor("TrQuat")
         q.RotationQ = Quaternion.RotationAxis(Vector3.Up, CSng(Math.PI / 2))

@@ -104,7 +104,17 @@ Public Class SkinnedTests
             Assert.True(sk.Loaded)
             Assert.True(sk.Load_Failed)
             Assert.Equal(0, sk.Material_Count)
+            sk.CullMode = eCullMode.None
         Next
+        ' An empty path fails too, beside a mesh that holds the empty path's cube.
+        Dim emptyMesh As New TZMesh("SkEmptyMesh")
+        Dim empty As New TZSkinnedMesh("", "SkEmptyModel")
+        F.Engine.Current_Scene.Add(New TZActor("SkEmptyMeshActor", emptyMesh))
+        F.Engine.Current_Scene.Add(New TZActor("SkEmptyActor", empty))
+        F.Frame()
+        F.Engine.WaitLoad(False, False, False, False)
+        Assert.Equal({True, True}, {empty.Loaded, empty.Load_Failed})
+        Assert.Equal(24, emptyMesh.Get_Points().Length)
     End Sub
 
     <Fact>
@@ -193,6 +203,9 @@ Public Class SkinnedTests
         Dim b As New TZSkinnedMesh("skinned.gltf", "SkTwinB")
         LoadScene("SkTwin", a, b)
         Assert.Same(a.mSkinnedMeshData, b.mSkinnedMeshData)
+        ' A copy takes an axis lock before it has its own instance data.
+        Dim copy As TZSkinnedMesh = CType(a.Clone(), TZSkinnedMesh)
+        copy.Lock_Animation_X = True
         ' a starts 150 ms before b
         Dim a0 As Long = F.Engine.ElapsedMilliseconds
         a.Animation_Begin(0)

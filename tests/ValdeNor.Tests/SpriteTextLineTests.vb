@@ -90,6 +90,16 @@ Public Class SpriteTextLineTests
         Assert.Equal(New Rectangle(10, 20, 30, 40), scissor())
         sprite.Area_End()
         Assert.Equal(Rectangle.Empty, scissor())
+
+        ' Drawn without clearing, the queue keeps its instance and the next Draw goes after it.
+        sprite.Draw(New Vector4(1, 0, 1, 1), New Vector4(0, 0, 8, 4), Color.Red)
+        sprite.Render(white, False)
+        F.Frame()
+        sprite.Draw(New Vector4(2, 0, 1, 1), New Vector4(0, 0, 8, 4), Color.Red)
+        Assert.Equal(2, Count(sprite))
+        Same(Staged(sprite, 0), 4, 1)
+        Same(Staged(sprite, 1), 4, 2)
+        sprite.Clear()
     End Sub
 
     <Fact>

@@ -349,15 +349,16 @@ Namespace Component.Type
                 animation = scene.Animations(l)
                 raniminfo = New RigAnimation
                 raniminfo.Animation_Name = animation.Name
-                raniminfo.TickPerSecond = animation.TicksPerSecond
+                ' A file that gives no rate reports 0; such clips run at 25 ticks per second, the
+                ' importer's usual default.
+                raniminfo.TickPerSecond = If(animation.TicksPerSecond = 0, 25, animation.TicksPerSecond)
                 raniminfo.DurationInTicks = animation.DurationInTicks
                 ' Copied from the instance at load time; later changes to addedLoppingDuration do
                 ' not reach clips already prepared.
                 raniminfo.DurationInTickAdded = InstanceData.addedLoppingDuration
                 ' Ticks divided by ticks per second, rounded by CInt. Example: 96 ticks at 24 per
-                ' second give 4. A zero TicksPerSecond gives an infinite or NaN quotient, which
-                ' CInt rejects with an OverflowException.
-                raniminfo.TotalFrames = CInt(animation.DurationInTicks / animation.TicksPerSecond)
+                ' second give 4.
+                raniminfo.TotalFrames = CInt(animation.DurationInTicks / raniminfo.TickPerSecond)
                 raniminfo.HasNodeAnims = animation.HasNodeAnimations
                 raniminfo.HasMeshAnims = animation.HasMeshAnimations
                 raniminfo.AnimatedNodes = New List(Of AnimNodes)
