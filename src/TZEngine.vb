@@ -1903,7 +1903,7 @@ Public Class TZEngine
             If IO.Directory.Exists(Path) Then
                 ' The trailing separator makes GetDirectoryName return the folder itself:
                 ' "C:\Media" becomes "C:\Media\", which yields "C:\Media".
-                If String.IsNullOrEmpty(IO.Path.GetExtension(Path)) Then Path += "\"
+                Path += "\"
                 'is a directory
                 If Not mMedia_Path.Contains(System.IO.Path.GetDirectoryName(Path)) Then
                     'Add folder

@@ -1649,15 +1649,15 @@ Public NotInheritable Class TZGlobal
         ''' Blends the four surrounding lattice values, first along X and then along Y.
         ''' </summary>
         Private Function Smooth(x As Double, y As Double) As Double
-            Dim v1 As Double = NoiseGeneration(CInt(x), CInt(y))
-            Dim v2 As Double = NoiseGeneration(CInt(x) + 1, CInt(y))
-            Dim v3 As Double = NoiseGeneration(CInt(x), CInt(y) + 1)
-            Dim v4 As Double = NoiseGeneration(CInt(x) + 1, CInt(y) + 1)
+            Dim v1 As Double = NoiseGeneration(Math.Floor(x), Math.Floor(y))
+            Dim v2 As Double = NoiseGeneration(Math.Floor(x) + 1, Math.Floor(y))
+            Dim v3 As Double = NoiseGeneration(Math.Floor(x), Math.Floor(y) + 1)
+            Dim v4 As Double = NoiseGeneration(Math.Floor(x) + 1, Math.Floor(y) + 1)
 
-            Dim i1 As Double = Interpolate(v1, v2, x - CInt(x))
-            Dim i2 As Double = Interpolate(v3, v4, x - CInt(x))
+            Dim i1 As Double = Interpolate(v1, v2, x - Math.Floor(x))
+            Dim i2 As Double = Interpolate(v3, v4, x - Math.Floor(x))
 
-            Return Interpolate(i1, i2, y - CInt(y))
+            Return Interpolate(i1, i2, y - Math.Floor(y))
         End Function
     End Class
 #End Region

@@ -373,8 +373,8 @@ Public Structure Vector3
         Result.Y = V2xV3.Y + V3xV1.Y + V1xV2.Y
         Result.Z = V2xV3.Z + V3xV1.Z + V1xV2.Z
 
-        'divisor
-        Dim fDivisor As Single = Vector3.Dot(V1, Vector3.Cross(V2, V3))
+        'divisor, negated since each plane holds A*x + B*y + C*z + D = 0
+        Dim fDivisor As Single = -Vector3.Dot(V1, Vector3.Cross(V2, V3))
 
         ' LÖsung:
         Return New Vector3(Result.X / fDivisor, Result.Y / fDivisor, Result.Z / fDivisor)
@@ -411,19 +411,20 @@ Public Structure Vector3
         ' the division at the end then yields infinities or NaN.
         Dim vzz As Single = vz1 + vz2 + vz3 - vn1 - vn2 - vn3
 
+        ' Each VecN is the plane's intercept on the first axis it crosses, a point on the plane.
         If plane1.A <> 0 Then Vec1.X = -1 * (plane1.D / plane1.A) Else Vec1.X = 0
-        If plane1.B <> 0 Then Vec1.Y = -1 * (plane1.D / plane1.B) Else Vec1.Y = 0
-        If plane1.C <> 0 Then Vec1.Z = -1 * (plane1.D / plane1.C) Else Vec1.Z = 0
+        If plane1.B <> 0 AndAlso plane1.A = 0 Then Vec1.Y = -1 * (plane1.D / plane1.B) Else Vec1.Y = 0
+        If plane1.C <> 0 AndAlso plane1.A = 0 AndAlso plane1.B = 0 Then Vec1.Z = -1 * (plane1.D / plane1.C) Else Vec1.Z = 0
 
         Dim Vec2 As Vector3
         If plane2.A <> 0 Then Vec2.X = -1 * (plane2.D / plane2.A) Else Vec2.X = 0
-        If plane2.B <> 0 Then Vec2.Y = -1 * (plane2.D / plane2.B) Else Vec2.Y = 0
-        If plane2.C <> 0 Then Vec2.Z = -1 * (plane2.D / plane2.C) Else Vec2.Z = 0
+        If plane2.B <> 0 AndAlso plane2.A = 0 Then Vec2.Y = -1 * (plane2.D / plane2.B) Else Vec2.Y = 0
+        If plane2.C <> 0 AndAlso plane2.A = 0 AndAlso plane2.B = 0 Then Vec2.Z = -1 * (plane2.D / plane2.C) Else Vec2.Z = 0
 
         Dim Vec3 As Vector3
         If plane3.A <> 0 Then Vec3.X = -1 * (plane3.D / plane3.A) Else Vec3.X = 0
-        If plane3.B <> 0 Then Vec3.Y = -1 * (plane3.D / plane3.B) Else Vec3.Y = 0
-        If plane3.C <> 0 Then Vec3.Z = -1 * (plane3.D / plane3.C) Else Vec3.Z = 0
+        If plane3.B <> 0 AndAlso plane3.A = 0 Then Vec3.Y = -1 * (plane3.D / plane3.B) Else Vec3.Y = 0
+        If plane3.C <> 0 AndAlso plane3.A = 0 AndAlso plane3.B = 0 Then Vec3.Z = -1 * (plane3.D / plane3.C) Else Vec3.Z = 0
 
         Dim Xx As Vector3 = Vector3.Cross(VecY, VecZ)
         Xx *= Vector3.Dot(Vec1, VecX)

@@ -324,6 +324,7 @@ Namespace Component
         End Sub
         Public Property CurrentAnimationIndex As Integer
             Get
+                If mLogic Is Nothing Then Return 0
                 Return mLogic.CurrentAnimation
             End Get
             Set(value As Integer)

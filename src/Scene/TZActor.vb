@@ -1112,7 +1112,8 @@ Namespace Scene
             Return mMatrix_Absolut
         End Get
         Set(value As Matrix)
-            If mMatrix_Absolut = value Then Return
+            ' The getter brings a dirty actor up to date before the comparison.
+            If Matrix_Absolut = value Then Return
 
             mMatrix_Absolut = value
 
@@ -2160,9 +2161,9 @@ Namespace Scene
 
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Function Get_ComponentArray(Component_Type As eComponentType) As List(Of Component.TZComponent)
-        ' When the actor has no component of the type, this returns Nothing, not an empty list.
-        ' Callers such as GetMeshs call Cast on it, so they need at least one such component.
-        If Not mHaveComponent(Component_Type) Then Return Nothing
+        ' When the actor has no component of the type, this returns an empty list, so callers
+        ' such as GetMeshs give an empty array.
+        If Not mHaveComponent(Component_Type) Then Return New List(Of Component.TZComponent)
         SyncLock mLockComponent
             Return mComponents.FindAll(Function(s) s.mComponentType = Component_Type)
         End SyncLock
@@ -2173,8 +2174,7 @@ Namespace Scene
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Function Get_ComponentArray(Component_Type As eComponentType, WithChild As Boolean) As List(Of Component.TZComponent)
         If WithChild Then
-            ' With children included, the result is an empty list rather than Nothing when nothing
-            ' matches.
+            ' With children included, the result is also an empty list when nothing matches.
             Dim Temp_Component As New List(Of Component.TZComponent)
             If mHaveComponent(Component_Type) Then
                 SyncLock mLockComponent
@@ -2188,7 +2188,7 @@ Namespace Scene
             Next
             Return Temp_Component
         Else
-            If Not mHaveComponent(Component_Type) Then Return Nothing
+            If Not mHaveComponent(Component_Type) Then Return New List(Of Component.TZComponent)
             SyncLock mLockComponent
                 Return mComponents.FindAll(Function(s) s.mComponentType = Component_Type)
             End SyncLock

@@ -85,6 +85,11 @@ Public Class MathTests
         ' Noise wraps its lattice hash instead of overflowing.
         Dim value As Double = New TZGlobal.PerlinNoise().Noise(1, 0)
         Assert.InRange(value, -1.0, 1.0)
+        ' At 0.6 noise blends lattice points 0 and 1 with the cosine weight.
+        Dim perlin As New TZGlobal.PerlinNoise()
+        perlin.GenerateNoise(1, 1, 0.1, 1)
+        Dim w As Double = (1 - Math.Cos(0.6 * Math.PI)) * 0.5
+        Assert.Equal((perlin.NoiseGeneration(0, 0) * (1 - w) + perlin.NoiseGeneration(1, 0) * w) / 2.4, perlin.Noise(6, 0), 6)
     End Sub
 
     <Fact>
@@ -102,6 +107,10 @@ Public Class MathTests
         Dim ground As New Plane(New Vector3(0, 1, 0), -2)
         Assert.Equal(3.0F, Plane.DotCoordinate(ground, New Vector3(0, 5, 0)), 5)
         Assert.Equal(3.0F, Plane.Distance(New Plane(0, 0, 2, -4), New Vector3(0, 0, 5)), 5)
+        ' x + y = 3, x - y = 1 and z = 2 meet at (2,1,2).
+        Dim p1 As New Plane(1, 1, 0, -3), p2 As New Plane(1, -1, 0, -1), p3 As New Plane(0, 0, 1, -2)
+        Near(New Vector3(2, 1, 2), Vector3.Intersect3Planes(p1, p2, p3))
+        Near(New Vector3(2, 1, 2), Vector3.Intersect3Planes2(p1, p2, p3))
     End Sub
 
     <Fact>

@@ -246,7 +246,7 @@ Public Class RenderTests
 
     <Fact>
     Public Sub Media_Paths_Find_Files_By_Name()
-        For Each d In {"MediaFlat", "MediaDeep"}
+        For Each d In {"MediaFlat", "MediaDeep", "Media.Dot"}
             Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "RenderTests", d)
             IO.Directory.CreateDirectory(IO.Path.Combine(dir, "inner"))
             IO.File.WriteAllText(IO.Path.Combine(dir, "inner", d & "_inner.fx"), "technique11 t {}")
@@ -257,6 +257,8 @@ Public Class RenderTests
         Assert.True(F.Engine.File_Exist(top))
         Assert.Equal(IO.Path.Combine(IO.Path.GetTempPath(), "RenderTests", "MediaFlat", "MediaFlat_top.fx"), top)
         Assert.False(F.Engine.File_Exist(flatInner))
+        Dim dotted As String = "Media.Dot_top.fx"
+        Assert.True(F.Engine.File_Exist(dotted))
         Dim byName As New ValdeNor.Shader.TZShader("MediaDeep_inner.fx", "MediaShader")
         Dim tex As New ValdeNor.Texture.TZTexture("checker.png", "MediaChecker")
         F.Engine.WaitLoad(False, False, False, False)

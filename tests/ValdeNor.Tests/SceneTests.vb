@@ -119,6 +119,8 @@ Public Class SceneTests
         root.Add_Child(front)
         Dim scene = NewScene("Tree", root)
         Assert.Same(grand, scene.Get_Actor("TreeGrand"))
+        Assert.Single(front.GetMeshs())
+        Assert.Empty(root.GetMeshs())
 
         grand.Attach(root)
         Assert.Equal(0, child.Child_Count)
@@ -184,6 +186,11 @@ Public Class SceneTests
         ' An absolute matrix given to a child is where the child ends up.
         child.Matrix_Absolut = Matrix.Translation(5, 6, 7)
         F.Frame()
+        Near(New Vector3(5, 6, 7), child.Position)
+        ' A matrix given to a moved actor is compared with its moved matrix.
+        Dim placed As Matrix = child.Matrix_Absolut
+        child.Position = Vector3.Zero
+        child.Matrix_Absolut = placed
         Near(New Vector3(5, 6, 7), child.Position)
 
         Dim q As New TZActor("TrQuat")

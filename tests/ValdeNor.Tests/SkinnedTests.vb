@@ -104,6 +104,7 @@ Public Class SkinnedTests
             Assert.True(sk.Loaded)
             Assert.True(sk.Load_Failed)
             Assert.Equal(0, sk.Material_Count)
+            Assert.Equal(0, sk.CurrentAnimationIndex)
             sk.CullMode = eCullMode.None
         Next
         ' An empty path fails too, beside a mesh that holds the empty path's cube.
